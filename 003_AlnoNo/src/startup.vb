@@ -1,0 +1,209 @@
+Module startup
+    Dim WDMsg(10) As String
+    Dim WDCounter(10) As Integer
+    'ウォッチドッグスレッド
+    Public Wd_thread As System.Threading.Thread
+
+    Public Lg_thread As System.Threading.Thread
+    Public Pm_thread As System.Threading.Thread
+    'モジュールレベルの変数を宣言 トランザクション管理用
+    Public smFileWrite As Integer
+    Public smStartPM As Integer
+    Public smStartLG As Integer
+
+
+    Dim LogOnOffMode As LogOnOff
+
+    'スレッド
+    Public SIA_thread As System.Threading.Thread
+
+    Dim SIAMMode As SIAM
+
+    Public SIAM_thread As System.Threading.Thread
+
+    Public smStartSIA As Integer
+    Public smStartSIAM As Integer
+
+    Public smTCPConnect As Integer
+
+    Private Const LogNum As Integer = 5
+
+    Public ExtModRevival As Integer
+
+    ''' <summary>
+    ''' システムイベントでの終了処理
+    ''' </summary>
+    ''' <param name="sender"></param>
+    ''' <param name="e"></param>
+    ''' <remarks></remarks>
+    Private Sub SystemEvents_SessionEnding(ByVal sender As Object, ByVal e As Microsoft.Win32.SessionEndingEventArgs)
+        Dim msg As String
+
+
+        ' Cancel is set back to False before returning, so logoff or shutdown proceeds after
+        ' ProcessEndingJob.
+        e.Cancel = True 'ログオフ,ShutDown抑制
+        'データを保存する処理など
+        ProcessEndingJob()
+        e.Cancel = False 'ログオフ,ShutDownを許可
+        '本処理はWindows98/Meでは無効でした
+
+        msg = "LogOff,ShutDownイベント:未定義です"
+        If e.Reason = Microsoft.Win32.SessionEndReasons.Logoff Then
+            msg = "ログオフしようとしています。"
+        ElseIf e.Reason = Microsoft.Win32.SessionEndReasons.SystemShutdown Then
+            msg = "シャットダウンしようとしています。"
+        End If
+
+        WriteLog(LogNum, msg)
+
+    End Sub
+
+    ''' <summary>
+    ''' 終了処理をする場所
+    ''' </summary>
+    ''' <remarks>
+    ''' ProcessEndingイベントと、OnSessionEndingイベントから呼び出されます</remarks>
+    Public Sub ProcessEndingJob()
+        Dim MsgBuffer As String
+        Dim Result As Integer
+        Dim LoopFlag As Boolean
+        Dim EndTickCount As System.DateTime
+        Dim ElapseSec As Integer
+
+        ExtModRevival = 1
+        'ログ書き出し
+        MsgBuffer = "終了処理をおこなっています"
+        Call WriteLog(LogNum, MsgBuffer)
+
+        Call GetAllProcessStatus_ShutDown()
+
+        '拡張モジュールの停止
+        Call WriteLog(LogNum, "DevCtlの終了開始")
+        ' Command &H110 asks DevCtl to stop. Its result is only logged, and the wait below runs
+        ' regardless.
+        Result = SendCommandExtMod(&H110, 0)
+        Call WriteLog(LogNum, "DevCtlの終了通知 Result=" & Result.ToString)
+
+        '拡張モジュールの停止子スレッドが終了するまで待つ
+        LoopFlag = False
+        EndTickCount = Now
+
+        ' Polls every 500 ms for about 10 seconds at most, leaving early once no process matches
+        ' "DevCtl". DoEvents keeps window messages pumping during the wait.
+        Do
+            System.Windows.Forms.Application.DoEvents()
+            System.Threading.Thread.Sleep(500)
+            ' EndTickCount holds the start time, so DateDiff is negative and Abs gives the elapsed
+            ' seconds.
+            ElapseSec = System.Math.Abs(DateDiff(DateInterval.Second, Now, EndTickCount))
+
+            MsgBuffer = "DevCtl"
+            If IsRunning(MsgBuffer) = False Then
+                LoopFlag = True
+                Call WriteLog(LogNum, "DevCtlの終了確認")
+            End If
+        Loop Until (LoopFlag = True) Or (ElapseSec >= 10) 'かOR10秒以上を超過した場合
+
+
+        Call WriteLog(LogNum, "終了処理完了")
+
+    End Sub
+
+
+    Public Sub WatchDebug(ByVal CtlIdx As Integer, ByVal Msg As String)
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Case-insensitive substring match against process names or full paths, so "DevCtl" also
+    ''' matches any longer name containing it. With On Error Resume Next, failed calls are skipped.
+    ''' Versions other than 1 or 2 always return False.
+    ''' </summary>
+    Private Function IsRunning(ByRef Process As String) As Boolean
+        On Error Resume Next
+        Dim Result As Integer
+        Dim BufSize As Integer
+        Dim BufRsvSize As Integer
+        Dim RtBufSize As Integer
+        Dim hwnd As Integer
+        Dim hModule As Integer
+        Dim PrBuffer(200) As Integer
+        Dim ModName As String
+        Dim BufLen As Integer
+        Dim ModelHandle As Integer
+
+        Dim SnapShot As Integer
+        Dim PrStruct As ProcessDEF.PROCESSENTRY32
+        Dim Result2 As Integer
+        Dim ProcessName As String
+        Dim ProcessList() As Integer
+
+
+        IsRunning = False
+
+        '======================== Win98 Get WindowsTaskProcessor ========================
+
+        Select Case OSVersion.getVersion
+            Case 1
+                SnapShot = ProcessDEF.CreateToolhelp32Snapshot(&H2, 0) 'TH32CS_SNAPPROCESS
+                If SnapShot = 0 Then
+                    Exit Function
+                End If
+
+                PrStruct.dwSize = Len(PrStruct)
+
+                Result2 = ProcessDEF.Process32First(SnapShot, PrStruct)
+
+                While Result2 <> 0
+                    ProcessName = ProcessDEF.StrZToStr(PrStruct.szExeFile)
+                    If InStr(1, UCase(ProcessName), UCase(Process), vbBinaryCompare) > 0 Then
+                        IsRunning = True
+                    End If
+                    Result2 = ProcessDEF.Process32Next(SnapShot, PrStruct)
+                End While
+
+                ProcessDEF.CloseHandle(SnapShot)
+
+
+                '======================== Win2000,XP Get WindowsTaskProcessor ========================
+            Case 2
+                'ブロックサイズの設定受信データ半分だから
+                BufSize = 8
+                BufRsvSize = 96
+
+                ' EnumProcesses reports the bytes it filled in BufRsvSize. The buffer doubles
+                ' while it came back full. For 40 processes (160 bytes) the sizes go 16, 32, 64,
+                ' 128, 256 and stop. The starting 96 forces at least 128.
+                Do While BufSize <= BufRsvSize
+                    BufSize = BufSize * 2
+                    ' IDs are written from index 1, which is why the loop below starts at 1. Index
+                    ' 0 is unused.
+                    ReDim ProcessList(CInt(BufSize / 4))
+                    Result = ProcessDEF.EnumProcesses(ProcessList(1), BufSize, BufRsvSize)
+                Loop
+                RtBufSize = CInt(BufRsvSize / 4)
+
+                For hwnd = 1 To RtBufSize
+                    hModule = ProcessDEF.OpenProcess(&H410, 0, ProcessList(hwnd)) 'PROCESS_QUERY_INFORMATION Or PROCESS_VM_READ
+                    If hModule <> 0 Then
+                        ' The first module handle is the process executable, so the name below is
+                        ' its full path.
+                        Result = ProcessDEF.EnumProcessModules(hModule, PrBuffer(1), 200, ModelHandle)
+                        If Result <> 0 Then
+                            ModName = Space(260)
+                            BufLen = 500
+                            Result = ProcessDEF.GetModuleFileNameExA(hModule, PrBuffer(1), ModName, BufLen)
+                            If InStr(1, UCase(Left(ModName, Result)), UCase(Process), vbBinaryCompare) > 0 Then
+                                IsRunning = True
+                            End If
+                        End If
+                    End If
+                    Result = ProcessDEF.CloseHandle(hModule)
+                Next
+        End Select
+    End Function
+
+
+End Module
