@@ -144,7 +144,7 @@ Partial Public Class Form1
             ' And binds tighter than Or. Waiting continues while the flag exists and TimeOut is
             ' not 0, or while ICCIPL is running at all. At TimeOut 0 with no ICCIPL, the launch
             ' branch runs even if the flag is still present.
-            If Dir(FlgPath) <> "" And TimeOut <> 0 Or klib.IsRunning("ICCIPL.EXE") Then
+            If Dir(FlgPath) <> "" And TimeOut <> 0 Or klib.IsRunning("ICCIPL") Then
                 Call LogManagement.WriteLog(LogNum, "SYTAREXPkUSA-Launch アップデート終了確認中")
                 Label1.Text = "システムをアップデート中です。お待ち下さい・・・"
             Else
@@ -255,7 +255,7 @@ Partial Public Class Form1
             ' PkUSA is forced only if PkSys is running. The update flag is deleted so a later run
             ' does not wait on it. No marker or driver check follows.
             If TimeOut < 0 Then
-                EngPath = "SYTAREXPkSys.exe"
+                EngPath = "SYTAREXPkSys"
                 If klib.IsRunning(EngPath) = True Then
                     Call LogManagement.WriteLog(LogNum, "SYTAREXPkUSA-Launch 強制起動")
                     Try

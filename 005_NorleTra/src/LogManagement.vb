@@ -94,7 +94,7 @@ Err_handle:
         Dim filetime As Int64
         ' LogMaxSize is in kilobytes and 0 turns rotation off; 100 means rotating past 102400
         ' bytes.
-        filelen = FileLen(klib.GetAppPath & "\Log" & logname(LogIdx))
+        filelen = Microsoft.VisualBasic.FileLen(klib.GetAppPath & "\Log" & logname(LogIdx))
         ' でかくないなら、なにもせんほうがよかです
         If ((filelen <= LogMaxSize(LogIdx) * 1024) Or (LogMaxSize(LogIdx) = 0)) Then Exit Sub
         ' でかすぎるのでローテーションしよ

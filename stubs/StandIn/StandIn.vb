@@ -1,0 +1,15 @@
+' Stand-in for the suite's programs that are not part of this code (NpLaunch.exe, SYTAREXPkSYS.exe,
+' SYTAREXPkUSA.exe, RbtMsgU.exe, AlnoNoH.exe, SYTAREXAnuKKros.exe, HideRun.exe, MakeSC.exe,
+' myselfupdate.exe, ...). Copied under the name a run needs, it appends one line, its own file name
+' and its arguments, to StandIn.log beside it, and exits 0.
+Module StandIn
+    Sub Main()
+        Dim Me_ As String = System.Reflection.Assembly.GetExecutingAssembly().Location
+        Dim Args As String() = Environment.GetCommandLineArgs()
+        Dim Line As String = System.IO.Path.GetFileName(Me_)
+        For i As Integer = 1 To Args.Length - 1
+            Line = Line & " " & Args(i)
+        Next
+        System.IO.File.AppendAllText(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Me_), "StandIn.log"), Line & vbLf)
+    End Sub
+End Module

@@ -1,0 +1,110 @@
+Imports System.IO
+Imports System.Diagnostics
+
+''' <summary>
+''' A folder of its own, laid out as an install, where a test runs a built exe under Mono and reads
+''' what it leaves. The exe runs through a copy of the mono binary named after it, so that name
+''' checks (Process.ProcessName) see it under its own name.
+''' </summary>
+Public Class AppRun
+    Implements IDisposable
+
+    Public Shared ReadOnly BinDir As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly AppDir As String
+    Public ReadOnly Procs As New List(Of Process)
+    Private ReadOnly Runners As New List(Of String)
+
+    Public Sub New()
+        AppDir = Path.Combine(Path.GetTempPath(), "AppRun" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(AppDir, "Log"))
+        Directory.CreateDirectory(Path.Combine(AppDir, "Data"))
+        Directory.CreateDirectory(Path.Combine(AppDir, "Temp"))
+        For Each F In Directory.GetFiles(BinDir, "System.*.dll")
+            File.Copy(F, Path.Combine(AppDir, Path.GetFileName(F)))
+        Next
+    End Sub
+
+    ''' <summary>Copies a built exe of the test's output under the name given (the name may pick the mode).</summary>
+    Public Function Install(ExeName As String, Optional AsName As String = Nothing) As String
+        AsName = If(AsName, ExeName)
+        File.Copy(Path.Combine(BinDir, ExeName), Path.Combine(AppDir, AsName), True)
+        If File.Exists(Path.Combine(BinDir, ExeName & ".config")) Then
+            File.Copy(Path.Combine(BinDir, ExeName & ".config"), Path.Combine(AppDir, AsName & ".config"), True)
+        End If
+        Return AsName
+    End Function
+
+    ''' <summary>Copies the program stand-in under each name; it records its runs in StandIn.log.</summary>
+    Public Sub StandIns(ParamArray Names As String())
+        For Each N In Names
+            Install("StandIn.exe", N)
+        Next
+    End Sub
+
+    Public Function Path_(Name As String) As String
+        Return Path.Combine(AppDir, Name)
+    End Function
+
+    Public Sub Write(Name As String, Text As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(Path_(Name)))
+        File.WriteAllText(Path_(Name), Text)
+    End Sub
+
+    Public Function Read(Name As String) As String
+        Return If(File.Exists(Path_(Name)), File.ReadAllText(Path_(Name)), "")
+    End Function
+
+    ''' <summary>Runs a native program copied under another name (e.g. sleep as a process named ICCIPL).</summary>
+    Public Function Native(Program As String, AsName As String, Args As String) As Process
+        Run("cp", "-L " & Program & " " & AsName).WaitForExit()
+        Return Run(Path_(AsName), Args)
+    End Function
+
+    ''' <summary>Starts AsName (an exe installed here) under Mono, through a mono binary of its own name.</summary>
+    Public Function Start(AsName As String, Optional Args As String = "") As Process
+        Dim Runner As String = Path.GetFileNameWithoutExtension(AsName)
+        If Not File.Exists(Path_(Runner)) Then Run("cp", "-L /usr/bin/mono " & Runner).WaitForExit()
+        Runners.Add(Runner)
+        Return Run(Path_(Runner), AsName & " " & Args)
+    End Function
+
+    Public Function Run(Program As String, Args As String) As Process
+        Dim Info As New ProcessStartInfo(Program, Args)
+        Info.WorkingDirectory = AppDir
+        Info.UseShellExecute = False
+        Info.Environment("MONO_IOMAP") = "all"
+        Info.Environment("TEMP") = Path_("Temp")
+        Info.Environment("TMP") = Path_("Temp")
+        Info.Environment("TMPDIR") = Path_("Temp")
+        Info.Environment("MONO_REGISTRY_PATH") = Path_("Registry")
+        Dim P As Process = Process.Start(Info)
+        Procs.Add(P)
+        Return P
+    End Function
+
+    ''' <summary>Polls Cond every 200 ms until it holds or Seconds pass.</summary>
+    Public Shared Function WaitFor(Cond As Func(Of Boolean), Seconds As Integer) As Boolean
+        Dim Limit As DateTime = DateTime.Now.AddSeconds(Seconds)
+        While DateTime.Now < Limit
+            If Cond() Then Return True
+            Threading.Thread.Sleep(200)
+        End While
+        Return Cond()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each P In Procs
+            Try
+                If Not P.HasExited Then P.Kill()
+            Catch
+            End Try
+        Next
+        ' Children started through the same runner carry its name, and an orphan's zombie lingers a
+        ' while: wait them out so that the next run's name checks do not see them.
+        WaitFor(Function() Runners.All(Function(N) Process.GetProcessesByName(N).Length = 0), 30)
+        Try
+            Directory.Delete(AppDir, True)
+        Catch
+        End Try
+    End Sub
+End Class
