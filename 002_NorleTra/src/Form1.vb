@@ -142,7 +142,7 @@ Public Class Form1
             End If
         End If
 
-        fno = LogManagement.InitLogManagement(1, "UpDate", 5000, 1)
+        Call LogManagement.InitLogManagement(1, "UpDate", 5000, 1)
 
         CmdLine = System.Environment.GetCommandLineArgs()
 

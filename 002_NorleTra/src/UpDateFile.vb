@@ -21,6 +21,19 @@ Public Class UpDateFile
         <Xml.Serialization.XmlIgnore()> Public CopyStatus As Integer    'ファイル copy,backup status 0:no error 128,129:fileDelete,DirDelete error
     End Structure
 
+    ''' <summary>
+    ''' The codes that CopyUpDateFiles and DeleteUpDateFiles leave in typFileStat.CopyStatus.
+    ''' </summary>
+    Public Enum CopyStatusEnum
+        StatusNull = 0              'no error
+        StatusFileNotFound = 1      'the copy source was not transferred
+        CheckSumError = 2           'MD5 does not match
+        MakeDirectoryError = 3      'the destination folder cannot be made
+        ErrorFile = 4               'the file is in use or write-protected
+        StatusFileDeleteError = 128
+        StatusDirDeleteError = 129
+    End Enum
+
     Structure typProcessInfo
         Public id As Integer
         Public ProcessName As String

@@ -1201,9 +1201,9 @@ End_Of_Control:
         Dim Cmd As String
         Dim NetWrite As System.IO.StreamWriter
 
-        Cmd = Args.Command()
+        Cmd = Args.Command
 
-        NetWrite = Args.WriteStreem()
+        NetWrite = Args.WriteStreem
 
         Select Case StrConv(Cmd, VbStrConv.Uppercase)
             Case "CONNECT" ' Telnet プロトコル処理 無視

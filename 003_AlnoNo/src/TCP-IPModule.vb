@@ -5,23 +5,6 @@ Imports System.Net.Sockets
 Imports System.Text
 
 ''' <summary>
-''' UQID is copied from TCPIP.Params. WriteStreem lets a handler reply on the same connection.
-''' </summary>
-Public Class TCPIPEventParam
-    Inherits EventArgs
-
-    Public msg As String
-    Public Command As String
-    Public UQID As Integer
-    Public Status As Integer
-    Public WriteStreem As System.IO.StreamWriter
-
-    'VB2005 TCP-IP用データエリア
-    Public TransBuf As String
-
-End Class
-
-''' <summary>
 ''' Runs a client or a single-client listener on a background thread. Each received line is raised
 ''' through Receive, so handlers run off the UI thread.
 ''' </summary>

@@ -111,11 +111,6 @@ Module startup
     End Sub
 
 
-    Public Sub WatchDebug(ByVal CtlIdx As Integer, ByVal Msg As String)
-
-    End Sub
-
-
     ''' <summary>
     ''' Case-insensitive substring match against process names or full paths, so "DevCtl" also
     ''' matches any longer name containing it. With On Error Resume Next, failed calls are skipped.

@@ -374,7 +374,7 @@ Public Class WatchDog
 
     Private Function IsInsideFolder(ByVal BaseFolder As String, ByVal FullName As String) As Boolean
         Try
-            Dim BasePath As String = AdjustPath(System.IO.Path.GetFullPath(BaseFolder))
+            Dim BasePath As String = System.IO.Path.GetFullPath(AdjustPath(BaseFolder))
             Dim TargetPath As String = System.IO.Path.GetFullPath(FullName)
             Return TargetPath.Length > BasePath.Length AndAlso _
                 TargetPath.StartsWith(BasePath, StringComparison.OrdinalIgnoreCase)
@@ -655,6 +655,7 @@ Public Class WatchDog
                 Case 1 ''FAILED
                     UpDateResult = "FAILED"
                     ServerConnect()
+                    iTcpIp.Reve_thread.Join()
 
                 Case 2 ''NO PROC
 
