@@ -54,6 +54,12 @@ Public Class AppRun
         Return If(File.Exists(Path_(Name)), File.ReadAllText(Path_(Name)), "")
     End Function
 
+    ''' <summary>ICCWDSet.cfg pointing the program at the server on 127.0.0.1.</summary>
+    Public Sub Settings(ServerPort As Integer, Optional ListenerPort As Integer = 0)
+        Write("ICCWDSet.cfg", "ServerIP,127.0.0.1" & vbCrLf & "ServerPort," & ServerPort & vbCrLf &
+              "ListenerPort," & ListenerPort & vbCrLf & "WindowVisible,False" & vbCrLf)
+    End Sub
+
     ''' <summary>Runs a native program copied under another name (e.g. sleep as a process named ICCIPL).</summary>
     Public Function Native(Program As String, AsName As String, Args As String) As Process
         Run("cp", "-L " & Program & " " & AsName).WaitForExit()
@@ -68,10 +74,49 @@ Public Class AppRun
         Return Run(Path_(Runner), AsName & " " & Args)
     End Function
 
-    Public Function Run(Program As String, Args As String) As Process
+    ''' <summary>
+    ''' Starts the management-server stand-in on Port (serving the files of Folder, if given) and
+    ''' returns the lines it prints, filled as they come.
+    ''' </summary>
+    Public Function Server(Port As Integer, Optional Folder As String = "") As List(Of String)
+        Dim Lines As New List(Of String)
+        Output(Run("mono", Path.Combine(BinDir, "Server.exe") & " " & Port & " " & Folder, True), Lines)
+        WaitFor(Function() Said(Lines, "listening " & Port), 20)
+        Return Lines
+    End Function
+
+    ''' <summary>Collects what P prints into Lines.</summary>
+    Public Shared Function Output(P As Process, Lines As List(Of String)) As Process
+        AddHandler P.OutputDataReceived, Sub(s, e)
+                                             If e.Data IsNot Nothing Then
+                                                 SyncLock Lines
+                                                     Lines.Add(e.Data)
+                                                 End SyncLock
+                                             End If
+                                         End Sub
+        P.BeginOutputReadLine()
+        Return P
+    End Function
+
+    Public Shared Function Said(Lines As List(Of String), Line As String) As Boolean
+        SyncLock Lines
+            Return Lines.Contains(Line)
+        End SyncLock
+    End Function
+
+    Public Shared Function FreePort() As Integer
+        Dim L As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        L.Start()
+        FreePort = CType(L.LocalEndpoint, Net.IPEndPoint).Port
+        L.Stop()
+    End Function
+
+    Public Function Run(Program As String, Args As String, Optional Redirect As Boolean = False) As Process
         Dim Info As New ProcessStartInfo(Program, Args)
         Info.WorkingDirectory = AppDir
         Info.UseShellExecute = False
+        Info.RedirectStandardOutput = Redirect
+        Info.RedirectStandardInput = Redirect
         Info.Environment("MONO_IOMAP") = "all"
         Info.Environment("TEMP") = Path_("Temp")
         Info.Environment("TMP") = Path_("Temp")
