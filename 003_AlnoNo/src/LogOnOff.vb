@@ -378,7 +378,7 @@ Public Class LogOnOff
         ' Str puts a leading space before positive numbers, hence the trims; Right("0" & x, 2)
         ' turns 7 into "07" and keeps 12 as "12".
         TempMonth = Right("0" & LTrim(RTrim(Str(Month(Now)))), 2)
-        TempDay = Right("0" & LTrim(RTrim(Str(Day(Now)))), 2)
+        TempDay = Right("0" & LTrim(RTrim(Str(DateAndTime.Day(Now)))), 2)
         TempHour = Right("0" & LTrim(RTrim(Str(Hour(Now)))), 2)
         TempMinutes = Right("0" & LTrim(RTrim(Str(Minute(Now)))), 2)
         TempSec = Right("0" & LTrim(RTrim(Str(Second(Now)))), 2)
@@ -434,7 +434,7 @@ Public Class LogOnOff
                 ' This string has no zero padding (minute 5 gives "5", not "05"), unlike
                 ' getTimeStamp; LoadStartUpFiles reads it back through CDate, which accepts both
                 ' forms.
-                LogOffFileTimeStampS = LTrim(RTrim(Str(Year(LogOffFileTimeStamp)))) & "-" & LTrim(RTrim(Str(Month(LogOffFileTimeStamp)))) & "-" & LTrim(RTrim(Str(Day(LogOffFileTimeStamp)))) & " " & LTrim(RTrim(Str(Hour(LogOffFileTimeStamp)))) & ":" & LTrim(RTrim(Str(Minute(LogOffFileTimeStamp)))) & ":" & LTrim(RTrim(Str(Second(LogOffFileTimeStamp))))
+                LogOffFileTimeStampS = LTrim(RTrim(Str(Year(LogOffFileTimeStamp)))) & "-" & LTrim(RTrim(Str(Month(LogOffFileTimeStamp)))) & "-" & LTrim(RTrim(Str(DateAndTime.Day(LogOffFileTimeStamp)))) & " " & LTrim(RTrim(Str(Hour(LogOffFileTimeStamp)))) & ":" & LTrim(RTrim(Str(Minute(LogOffFileTimeStamp)))) & ":" & LTrim(RTrim(Str(Second(LogOffFileTimeStamp))))
                 PrintLine(retcode, LogOffFileTimeStampS)
                 FileClose(retcode)
             Catch ex As Exception
@@ -585,7 +585,7 @@ DoneStartUp:
             If DifferenceAmongLastStartUpAndLastShutDown < 0 And DifferenceAmongLastStartUpAndLastShutDown >= -60 Then
                 LogOffFromStartUpFileTimeStamp = DateAdd(DateInterval.Second, 1, CDate(LastStartUpTimestampS))
                 '移動時間があり得ない場合にのみ、起動時間->停止時間の書き換え処理
-                StartUpSequence(LastShutDownLineNumber).StrTimeStamp = LTrim$(RTrim$(Str(Year(LogOffFromStartUpFileTimeStamp)))) & "-" & LTrim$(RTrim$(Str(Month(LogOffFromStartUpFileTimeStamp)))) & "-" & LTrim$(RTrim$(Str(Day(LogOffFromStartUpFileTimeStamp)))) & " " & LTrim$(RTrim$(Str(Hour(LogOffFromStartUpFileTimeStamp)))) & ":" & LTrim$(RTrim$(Str(Minute(LogOffFromStartUpFileTimeStamp)))) & ":" & LTrim$(RTrim$(Str(Second(LogOffFromStartUpFileTimeStamp))))
+                StartUpSequence(LastShutDownLineNumber).StrTimeStamp = LTrim$(RTrim$(Str(Year(LogOffFromStartUpFileTimeStamp)))) & "-" & LTrim$(RTrim$(Str(Month(LogOffFromStartUpFileTimeStamp)))) & "-" & LTrim$(RTrim$(Str(DateAndTime.Day(LogOffFromStartUpFileTimeStamp)))) & " " & LTrim$(RTrim$(Str(Hour(LogOffFromStartUpFileTimeStamp)))) & ":" & LTrim$(RTrim$(Str(Minute(LogOffFromStartUpFileTimeStamp)))) & ":" & LTrim$(RTrim$(Str(Second(LogOffFromStartUpFileTimeStamp))))
                 LogManagement.WriteLog(LogNum, "Adjusting the shutdown time of " & Str(System.Math.Abs(DifferenceAmongLastStartUpAndLastShutDown) + 1) & " seconds")
             End If
         End If

@@ -40,7 +40,7 @@ Public Class SIA
 
     Private strLastUserName As String
     <VBFixedString(1024), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=1024)> Dim strComputerBuffer As String
-    Private strUserBuffer As New VB6.FixedLengthString(1024)
+    Private strUserBuffer As String = Space(1024)
     Private strComputerName As String
     Private mOS As OSInfo
     Private RegKey As RegistryEntry
@@ -246,7 +246,7 @@ Public Class SIA
 
         ' The header line goes first, then every List2 record in the order it was added.
         SendData("Sending PCInfo")
-        For t = 0 To List2.Items.Count()
+        For t = 0 To List2.Items.Count() - 1
             SendData(List2.Items.Item(t))
         Next t
 

@@ -50,11 +50,41 @@ Module Declares
 
     Public NumberOfInterfaces As Short
 	Public NICs() As NIC_Info
-	Public Structure NIC_Info
+	Public Class NIC_Info
 		Dim nic_id As Integer
 		Dim interface_description As String
 		Dim mac_address As String
 		Dim ip_address As String
 		Dim net_mask As String
-	End Structure
+		Public Sub SetId(ByVal Id As Integer)
+			nic_id = Id
+		End Sub
+		Public Function GetId() As Integer
+			Return nic_id
+		End Function
+		Public Sub SetDescription(ByVal Description As String)
+			interface_description = Description
+		End Sub
+		Public Function GetDescription() As String
+			Return interface_description
+		End Function
+		Public Sub SetMACAddress(ByVal MACAddress As String)
+			mac_address = MACAddress
+		End Sub
+		Public Function GetMACAddress() As String
+			Return mac_address
+		End Function
+		Public Sub SetIPAddress(ByVal IPAddress As String)
+			ip_address = IPAddress
+		End Sub
+		Public Function GetIPAddress() As String
+			Return ip_address
+		End Function
+		Public Sub SetNetMask(ByVal NetMask As String)
+			net_mask = NetMask
+		End Sub
+		Public Function GeNetMask() As String
+			Return net_mask
+		End Function
+	End Class
 End Module

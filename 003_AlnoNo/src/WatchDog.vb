@@ -106,10 +106,10 @@ Public Class WatchDog
         End Select
 
         If ExecXMLUpdate = 1 Then         'アップデートXMLの処理
-            ListenerMode = 0
             If ListenerMode = 1 Then
                 iTcpIpListener.AbortListener()
             End If
+            ListenerMode = 0
             System.Threading.Thread.Sleep(500)
             UpDateMain(ExecXMLName)
         End If
@@ -621,7 +621,7 @@ Public Class WatchDog
     'フォルダ内に収まるファイルのフルパスを返す（収まらなければ空文字）
     Private Function GetPathInFolder(ByVal BasePath As String, ByVal FileName As String) As String
         Try
-            Dim BaseFull As String = AdjustPath(System.IO.Path.GetFullPath(BasePath))
+            Dim BaseFull As String = System.IO.Path.GetFullPath(AdjustPath(BasePath))
             Dim FullPath As String = System.IO.Path.GetFullPath(BasePath + "\" & FileName)
             If FullPath.Length > BaseFull.Length AndAlso FullPath.StartsWith(BaseFull, StringComparison.OrdinalIgnoreCase) Then
                 Return FullPath
@@ -652,7 +652,7 @@ Public Class WatchDog
 
         Ret = False
 
-        Select Case getVersion()
+        Select Case OSVersion.getVersion()
             Case 1
                 Dim PE As PROCESSENTRY32
                 TH = CreateToolhelp32Snapshot(2, 0)

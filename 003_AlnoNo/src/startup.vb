@@ -30,6 +30,21 @@ Module startup
 
     Public ExtModRevival As Integer
 
+    Public Sub Main()
+        LogManagement.InitLogManagement(LogNum, "AlnoNo", 10000, 1)
+        AddHandler Microsoft.Win32.SystemEvents.SessionEnding, AddressOf SystemEvents_SessionEnding
+        Wd_thread = New System.Threading.Thread(AddressOf New WatchDog().Form1_Load)
+        LogOnOffMode = New LogOnOff
+        Lg_thread = New System.Threading.Thread(AddressOf LogOnOffMode.LogOnOff_Load)
+        SIAMMode = New SIAM
+        SIAM_thread = New System.Threading.Thread(AddressOf SIAMMode.SIAM_Load)
+        For Each Worker As System.Threading.Thread In {Wd_thread, Lg_thread, SIAM_thread}
+            Worker.IsBackground = True
+            Worker.Start()
+        Next
+        System.Windows.Forms.Application.Run()
+    End Sub
+
     ''' <summary>
     ''' システムイベントでの終了処理
     ''' </summary>
@@ -82,7 +97,7 @@ Module startup
         Call WriteLog(LogNum, "DevCtlの終了開始")
         ' Command &H110 asks DevCtl to stop. Its result is only logged, and the wait below runs
         ' regardless.
-        Result = SendCommandExtMod(&H110, 0)
+        Result = ExtModComm.SendCommandExtMod(&H110, 0)
         Call WriteLog(LogNum, "DevCtlの終了通知 Result=" & Result.ToString)
 
         '拡張モジュールの停止子スレッドが終了するまで待つ
@@ -107,6 +122,11 @@ Module startup
 
 
         Call WriteLog(LogNum, "終了処理完了")
+
+    End Sub
+
+
+    Public Sub WatchDebug(ByVal CtlIdx As Integer, ByVal Msg As String)
 
     End Sub
 

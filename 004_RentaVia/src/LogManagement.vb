@@ -28,7 +28,7 @@ Module LogManagement
 		FileOpen(fn, VB6.GetPath() & "\Log" & logname(LogIdx), OpenMode.Append)
 		' This overwrites the caller's msg with the stamped line. Fields are not zero-padded, so
 		' hour 9 minute 7 shows as 9:7.
-		msg = LTrim(RTrim(Str(Year(Now)))) & "-" & LTrim(RTrim(Str(Month(Now)))) & "-" & LTrim(RTrim(Str(Day(Now)))) & " " & LTrim(RTrim(Str(Hour(Now)))) & ":" & LTrim(RTrim(Str(Minute(Now)))) & ":" & LTrim(RTrim(Str(Second(Now)))) & " " & msg
+		msg = LTrim(RTrim(Str(Year(Now)))) & "-" & LTrim(RTrim(Str(Month(Now)))) & "-" & LTrim(RTrim(Str(DateAndTime.Day(Now)))) & " " & LTrim(RTrim(Str(Hour(Now)))) & ":" & LTrim(RTrim(Str(Minute(Now)))) & ":" & LTrim(RTrim(Str(Second(Now)))) & " " & msg
 		PrintLine(fn, msg)
 		FileClose(fn)
 		
@@ -56,7 +56,7 @@ ErrMngr:
 		Dim fn As Integer
 		fn = FreeFile
 		FileOpen(fn, VB6.GetPath() & "\Log" & logname(LogIdx), OpenMode.Append)
-		msg = LTrim(RTrim(Str(Year(Now)))) & "-" & LTrim(RTrim(Str(Month(Now)))) & "-" & LTrim(RTrim(Str(Day(Now)))) & " " & LTrim(RTrim(Str(Hour(Now)))) & ":" & LTrim(RTrim(Str(Minute(Now)))) & ":" & LTrim(RTrim(Str(Second(Now)))) & " " & msg
+		msg = LTrim(RTrim(Str(Year(Now)))) & "-" & LTrim(RTrim(Str(Month(Now)))) & "-" & LTrim(RTrim(Str(DateAndTime.Day(Now)))) & " " & LTrim(RTrim(Str(Hour(Now)))) & ":" & LTrim(RTrim(Str(Minute(Now)))) & ":" & LTrim(RTrim(Str(Second(Now)))) & " " & msg
 		PrintLine(fn, msg)
 		FileClose(fn)
 		WriteLogNoRotate = True
@@ -108,7 +108,7 @@ ErrMngr:
 		' Zero-padding keeps every field a fixed width, so the name matches WildChar and getTime's
 		' offsets.
 		MonthStr = Right("0" & LTrim(RTrim(Str(Month(Now)))), 2)
-		DayStr = Right("0" & LTrim(RTrim(Str(Day(Now)))), 2)
+		DayStr = Right("0" & LTrim(RTrim(Str(DateAndTime.Day(Now)))), 2)
 		HoursStr = Right("0" & LTrim(RTrim(Str(Hour(Now)))), 2)
 		MinutesStr = Right("0" & LTrim(RTrim(Str(Minute(Now)))), 2)
 		SecondsStr = Right("0" & LTrim(RTrim(Str(Second(Now)))), 2)

@@ -6,6 +6,11 @@ Module startup
         System.Windows.Forms.Application.Run()
     End Sub
 
+    ' The debugging hook that 003's startup holds; it does nothing.
+    Public Sub WatchDebug(ByVal CtlIdx As Integer, ByVal Msg As String)
+
+    End Sub
+
     ''' <summary>
     ''' PkAgent.cfg's REBOOTIPL_UPDATEMODE (KEY=VALUE lines), 0 when it is not set: 0 leaves
     ''' NowUD.flg after an update for VeldeFen.
