@@ -7,6 +7,8 @@ Public Class SIAM
 
     Public Sub SIAM_Load()
         Dim Options As Conf = ConfManagement.GetConf_SIAM(LogNum)
+        ' No run has started yet.
+        startup.smStartSIA = 1
         Do
             System.Threading.Thread.Sleep(Options.SendCountDown * 1000)
             If startup.smStartSIA = 1 Then

@@ -104,11 +104,23 @@ Public Class AppRun
         End SyncLock
     End Function
 
+    Private Shared ReadOnly Ports As New Random()
+
+    ''' <summary>A free port below 32768 (the agents keep some ports in a Short), with the next one free too.</summary>
     Public Shared Function FreePort() As Integer
-        Dim L As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        L.Start()
-        FreePort = CType(L.LocalEndpoint, Net.IPEndPoint).Port
-        L.Stop()
+        Do
+            Dim Port As Integer = Ports.Next(20000, 32000)
+            Try
+                Dim L1 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port)
+                Dim L2 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port + 1)
+                L1.Start()
+                L2.Start()
+                L1.Stop()
+                L2.Stop()
+                Return Port
+            Catch ex As Net.Sockets.SocketException
+            End Try
+        Loop
     End Function
 
     Public Function Run(Program As String, Args As String, Optional Redirect As Boolean = False) As Process

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Net.Sockets
 Imports Xunit
 
 Public Class RentaViaTests
@@ -64,38 +63,26 @@ Public Class RentaViaTests
         End Using
     End Sub
 
+    ''' <summary>26 entries of drive letter, type and state, sent unsorted; the agent sorts them.</summary>
+    Friend Shared ReadOnly Drives As String = "Z21" & String.Concat(Enumerable.Range(Asc("A"), 25).Select(Function(C) Chr(C) & "30"))
+
     <Fact>
     Public Sub AnswersTheServersCommands()
         Dim Port As Integer, Files As String = Nothing
         Using R = NewInstall(Port, Files)
-            Dim Manager As New TcpListener(Net.IPAddress.Loopback, Port)
-            Manager.Start()
-            R.Start(Exe)
-            Using Peer = Manager.AcceptTcpClient(), Reader As New StreamReader(Peer.GetStream()), Writer As New StreamWriter(Peer.GetStream())
-                Dim Ask = Function(Line As String) As String
-                              Writer.WriteLine(Line)
-                              Writer.Flush()
-                              Return Reader.ReadLine()
-                          End Function
-                Assert.Equal("WatchDocUpdate", Ask("Hallo"))
-                Assert.Equal("ALive", Ask("PING"))
-                Assert.Equal("WatchDocUpdate", Ask("MC_AUTOUPDATE"))
-                Assert.Equal("ACK_DNTREQSEND", Ask("DNTREQSEND"))
-                Assert.Equal("AutoUpdate", Ask("ExecuteUpdate"))
+            Using Manager = Peer.Accept(Port, Sub() R.Start(Exe))
+                Assert.Equal("WatchDocUpdate", Manager.Ask("Hallo"))
+                Assert.Equal("ALive", Manager.Ask("PING"))
+                Assert.Equal("WatchDocUpdate", Manager.Ask("MC_AUTOUPDATE"))
+                Assert.Equal("ACK_DNTREQSEND", Manager.Ask("DNTREQSEND"))
+                Assert.Equal("AutoUpdate", Manager.Ask("ExecuteUpdate"))
                 ' A file named outside %TEMP% is refused: no go-ahead comes before PING's answer.
-                Writer.WriteLine("FileInfo:FileName=../evil.txt;FileLength=3;MD5=;")
-                Assert.Equal("ALive", Ask("PING"))
-                ' 26 entries of drive letter, type and state, sent unsorted; the agent sorts them.
-                Dim Drives As String = "Z21"
-                For C As Integer = Asc("A") To Asc("Y")
-                    Drives &= Chr(C) & "30"
-                Next
-                Writer.WriteLine("DNTDataInfo:" & Drives)
-                Writer.Flush()
+                Manager.Send("FileInfo:FileName=../evil.txt;FileLength=3;MD5=;")
+                Assert.Equal("ALive", Manager.Ask("PING"))
+                Manager.Send("DNTDataInfo:" & Drives)
                 ' DevCtl is then told through user32, which ends the session here.
                 Assert.True(AppRun.WaitFor(Function() R.Read("DvcStatus.txt").Contains("</User>"), 20))
             End Using
-            Manager.Stop()
             Dim Status As String = R.Read("DvcStatus.txt")
             Assert.True(Status.IndexOf("<DriveLetter> A </DriveLetter>") < Status.IndexOf("<DriveLetter> Z </DriveLetter>"))
             Assert.Contains(vbTab & vbTab & "<DriveLetter> Z </DriveLetter>" & vbCrLf & vbTab & vbTab & "<DevType> 2 </DevType>" & vbCrLf & vbTab & vbTab & "<WriteMode> Enable </WriteMode>", Status)
