@@ -27,6 +27,7 @@ Public Class AppRun
     ''' <summary>Copies a built exe of the test's output under the name given (the name may pick the mode).</summary>
     Public Function Install(ExeName As String, Optional AsName As String = Nothing) As String
         AsName = If(AsName, ExeName)
+        Directory.CreateDirectory(Path.GetDirectoryName(Path_(AsName)))
         File.Copy(Path.Combine(BinDir, ExeName), Path.Combine(AppDir, AsName), True)
         If File.Exists(Path.Combine(BinDir, ExeName & ".config")) Then
             File.Copy(Path.Combine(BinDir, ExeName & ".config"), Path.Combine(AppDir, AsName & ".config"), True)
@@ -34,7 +35,7 @@ Public Class AppRun
         Return AsName
     End Function
 
-    ''' <summary>Copies the program stand-in under each name; it records its runs in StandIn.log.</summary>
+    ''' <summary>Copies the program stand-in under each name; it records its runs in StandIn.log here.</summary>
     Public Sub StandIns(ParamArray Names As String())
         For Each N In Names
             Install("StandIn.exe", N)
@@ -68,10 +69,10 @@ Public Class AppRun
 
     ''' <summary>Starts AsName (an exe installed here) under Mono, through a mono binary of its own name.</summary>
     Public Function Start(AsName As String, Optional Args As String = "") As Process
-        Dim Runner As String = Path.GetFileNameWithoutExtension(AsName)
-        If Not File.Exists(Path_(Runner)) Then Run("cp", "-L /usr/bin/mono " & Runner).WaitForExit()
-        Runners.Add(Runner)
-        Return Run(Path_(Runner), AsName & " " & Args)
+        Dim Runner As String = Path.Combine(Path.GetDirectoryName(Path_(AsName)), Path.GetFileNameWithoutExtension(AsName))
+        If Not File.Exists(Runner) Then Run("cp", "-L /usr/bin/mono " & Runner).WaitForExit()
+        Runners.Add(Path.GetFileName(Runner))
+        Return Run(Runner, Path_(AsName) & " " & Args)
     End Function
 
     ''' <summary>
@@ -134,6 +135,7 @@ Public Class AppRun
         Info.Environment("TMP") = Path_("Temp")
         Info.Environment("TMPDIR") = Path_("Temp")
         Info.Environment("MONO_REGISTRY_PATH") = Path_("Registry")
+        Info.Environment("STANDIN_LOG") = Path_("StandIn.log")
         Dim P As Process = Process.Start(Info)
         Procs.Add(P)
         Return P
