@@ -494,6 +494,7 @@ Module Setting
     Private OFFLINE_MODE As Integer 'オフラインモード
     Public TMS_STOP_MODE As Integer 'TMS(UsePolicyの)停止モード
     Public RebootIPL_UpdateMode As Integer 'アップデートモード
+    Public Disp_Lang As Integer 'Form1の表示言語 1=日本語 それ以外=英語
 
     Public Function InitStatus() As Object
         OPFMail = 0
@@ -511,6 +512,7 @@ Module Setting
         OFFLINE_MODE = 0
         TMS_STOP_MODE = 0
         RebootIPL_UpdateMode = 0
+        Disp_Lang = 1
     End Function
 
     Public Function ReadConfFile(ByVal TPath As String) As Object
@@ -573,6 +575,8 @@ Module Setting
                         TMS_STOP_MODE = CInt(Param)
                     Case "REBOOTIPL_UPDATEMODE"
                         RebootIPL_UpdateMode = CInt(Param)
+                    Case "DISP_LANG"
+                        Disp_Lang = CInt(Param)
                     Case Else
                         If Cmd <> "" Then
                         End If
@@ -1191,57 +1195,10 @@ ErrorExit:
             SetPermission()
             RegistryWrap.WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "ICCLSYSUSA", """" + klib.GetAppPath() + "\lanchsysusa.exe" + """")
             SetReg2()
-            If PgDousaMode <> 3 And PgDousaMode <> 4 Then
-                If Shell(klib.GetAppPath() + "\InstallUtil.exe" + " " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", AppWinStyle.MinimizedNoFocus, True, 60000) <> 0 Then
-                    ret = 3
-                    SetReg_Main = ret
-                    Exit Function
-                End If
-                z = 10
-                Do While z > 0
-                    Try
-                        RegistryWrap.ReadRegistry(Microsoft.Win32.Registry.LocalMachine, "SYSTEM\CurrentControlSet\Services\ICCPAService", "DisplayName", RetStr2)
-                    Catch ex As Exception
-                        RetStr2 = ""
-                    End Try
-                    If RetStr2 = "" Then
-                        z = z - 1
-                        System.Threading.Thread.Sleep(1000)
-                    Else
-                        z = 0
-                    End If
-                Loop
-                If RetStr2 = "" Then
-                    ret = 4
-                    SetReg_Main = ret
-                    Exit Function
-                End If
-            Else
-                Call LogManagement.WriteLog(1, "オートアップデートモードなので、サービスの再登録を行いません")
-            End If
-
-            If klib.IsRunning("ICCPAService") = False Then
-                'UsePolicyの起動を抑止フラグを見る
-                If PgDousaMode <> 4 Then
-
-                    Call LogManagement.WriteLog(1, "[*]ICCPASERVICEを起動します。")
-                    Dim SC As New System.ServiceProcess.ServiceController("ICCPAService")
-                    Dim stret As Integer = 0
-                    Try
-                        SC.Start()
-                    Catch ex As Exception
-                        '起動失敗
-                        stret = 1
-                    End Try
-                    SC.Close()
-                    If stret = 0 Then
-                        Call LogManagement.WriteLog(1, "[*]ICCPASERVICEは起動しました。")
-                    Else
-                        Call LogManagement.WriteLog(1, "[*]ICCPASERVICEの起動処理を行いました。")
-                    End If
-                End If
-            Else
-                Call LogManagement.WriteLog(1, "ICCPASERVICEは起動しています。")
+            ret = Execute_ICCPAService()
+            If ret <> 0 Then
+                SetReg_Main = ret
+                Exit Function
             End If
         End If
 
@@ -1253,6 +1210,70 @@ ErrorExit:
         End Try
 
         SetReg_Main = ret
+    End Function
+
+    ''' <summary>
+    ''' Registers ICCPAService with InstallUtil (not in auto-update or IPL mode) and starts it. Returns
+    ''' WriteErrLogSR's codes: 0, 3 when InstallUtil fails, 4 when the service does not appear.
+    ''' </summary>
+    Public Function Execute_ICCPAService() As Integer
+        Dim RetStr2 As String
+        Dim z As Integer
+        Dim ret As Integer = 0
+
+        If PgDousaMode <> 3 And PgDousaMode <> 4 Then
+            If Shell(klib.GetAppPath() + "\InstallUtil.exe" + " " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", AppWinStyle.MinimizedNoFocus, True, 60000) <> 0 Then
+                ret = 3
+                Execute_ICCPAService = ret
+                Exit Function
+            End If
+            z = 10
+            Do While z > 0
+                Try
+                    RegistryWrap.ReadRegistry(Microsoft.Win32.Registry.LocalMachine, "SYSTEM\CurrentControlSet\Services\ICCPAService", "DisplayName", RetStr2)
+                Catch ex As Exception
+                    RetStr2 = ""
+                End Try
+                If RetStr2 = "" Then
+                    z = z - 1
+                    System.Threading.Thread.Sleep(1000)
+                Else
+                    z = 0
+                End If
+            Loop
+            If RetStr2 = "" Then
+                ret = 4
+                Execute_ICCPAService = ret
+                Exit Function
+            End If
+        Else
+            Call LogManagement.WriteLog(1, "オートアップデートモードなので、サービスの再登録を行いません")
+        End If
+
+        If klib.IsRunning("ICCPAService") = False Then
+            'UsePolicyの起動を抑止フラグを見る
+            If PgDousaMode <> 4 Then
+
+                Call LogManagement.WriteLog(1, "[*]ICCPASERVICEを起動します。")
+                Dim SC As New System.ServiceProcess.ServiceController("ICCPAService")
+                Dim stret As Integer = 0
+                Try
+                    SC.Start()
+                Catch ex As Exception
+                    '起動失敗
+                    stret = 1
+                End Try
+                SC.Close()
+                If stret = 0 Then
+                    Call LogManagement.WriteLog(1, "[*]ICCPASERVICEは起動しました。")
+                Else
+                    Call LogManagement.WriteLog(1, "[*]ICCPASERVICEの起動処理を行いました。")
+                End If
+            End If
+        Else
+            Call LogManagement.WriteLog(1, "ICCPASERVICEは起動しています。")
+        End If
+        Execute_ICCPAService = ret
     End Function
 
     Public Function SOXBOX_DispNameChg_main(ByVal NewTitle As String, ByVal s As String) As Integer
@@ -1594,6 +1615,31 @@ ErrorExit:
 
             UpdateCryptOption = 0
         End If
+    End Function
+
+    ''' <summary>
+    ''' The crypt option installed by hand in the agent folder (CryptSet.exe beside the agent), which
+    ''' UpdateCryptOption does not find through .icccrypt or the uninstall entry: its files are
+    ''' refreshed from %TEMP% the same way. Returns 0, or -1 when a file could not be replaced.
+    ''' </summary>
+    Public Function Update_MANCryptOption() As Integer
+        Dim TmpPath As String = System.IO.Path.GetTempPath()
+
+        Update_MANCryptOption = 0
+        If Not System.IO.File.Exists(klib.GetAppPath() + "\CryptSet.exe") Then
+            Exit Function
+        End If
+        For Each CrpFile As String In {"CryptSet.exe", "SYTAREXCrypt.ini", "SYTAREXCrypt.dll", "StopIccc.exe"}
+            If System.IO.File.Exists(TmpPath + CrpFile) Then
+                Try
+                    System.IO.File.Copy(TmpPath + CrpFile, klib.GetAppPath() + "\" + CrpFile, True)
+                    System.IO.File.Delete(TmpPath + CrpFile)
+                Catch ex As Exception
+                    Call LogManagement.WriteLog(1, "err E=" & ex.Message & " Target=" & CrpFile)
+                    Update_MANCryptOption = -1
+                End Try
+            End If
+        Next
     End Function
 
 End Module

@@ -136,6 +136,28 @@ Module klib
     ''' apart. Environment.OSVersion reports 6.2 on Windows 8.1 and later unless the manifest
     ''' declares them, and then this returns False.
     ''' </summary>
+    Public Function isWinXPUpper() As Integer
+        Dim osinfo As OSVERSIONINFO
+        Dim retvalue As Short
+        osinfo.dwOSVersionInfoSize = 148
+        osinfo.szCSDVersion = Space(128)
+        retvalue = GetVersionExA(osinfo)
+        isWinXPUpper = 0
+        If osinfo.dwMajorVersion >= 5 Then
+            isWinXPUpper = 1
+            If osinfo.dwMinorVersion = 0 Then
+                'win2000
+                isWinXPUpper = 0
+            Else
+                isWinXPUpper = 1
+            End If
+        End If
+        ' Needed because a 6.0 system would otherwise fall into the minor-0 branch above and
+        ' return 0 like Windows 2000.
+        If osinfo.dwMajorVersion >= 6 Then
+            isWinXPUpper = 1
+        End If
+    End Function
     Function isWindows11() As Boolean
         Dim rtn As Boolean
         rtn = False

@@ -42,6 +42,9 @@ Partial Class Form1
         Me.Controls.Add(Me.Label1)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        ' Shown minimized, as Form1_Load sets it anyway: under Mono a form made visible again inside
+        ' its first Load event returns only when it is already minimized.
+        Me.WindowState = System.Windows.Forms.FormWindowState.Minimized
         Me.Name = "Form1"
         Me.Text = "Agent設定変更中・・・"
         Me.ResumeLayout(False)

@@ -71,28 +71,6 @@ Module klib
         OsExt = osinfo.dwMajorVersion
         getVersion_Ex = osinfo.dwPlatformId
     End Function
-    Public Function isWinXPUpper() As Integer
-        Dim osinfo As OSVERSIONINFO
-        Dim retvalue As Short
-        osinfo.dwOSVersionInfoSize = 148
-        osinfo.szCSDVersion = Space(128)
-        retvalue = GetVersionExA(osinfo)
-        isWinXPUpper = 0
-        If osinfo.dwMajorVersion >= 5 Then
-            isWinXPUpper = 1
-            If osinfo.dwMinorVersion = 0 Then
-                'win2000
-                isWinXPUpper = 0
-            Else
-                isWinXPUpper = 1
-            End If
-        End If
-        ' Needed because a 6.0 system would otherwise fall into the minor-0 branch above and
-        ' return 0 like Windows 2000.
-        If osinfo.dwMajorVersion >= 6 Then
-            isWinXPUpper = 1
-        End If
-    End Function
     ''' <summary>
     ''' Returns 1 for the Win32Windows platform, NT 4 and Windows 2000 (5.0), and 0 for everything
     ''' else, including 5.1 and later.

@@ -83,4 +83,15 @@ Public Class NorleTraTests
             Assert.Contains("アンインストール処理開始", R.Read("Log/UpDate.log"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PkAgentCfgSetsTheDisplayLanguage()
+        NorleTra.Setting.InitStatus()
+        Assert.Equal(1, NorleTra.Setting.Disp_Lang)
+        Dim Cfg As String = Path.GetTempFileName()
+        File.WriteAllText(Cfg, "GUIVIEWMODE=1" & vbCrLf & "DISP_LANG=2" & vbCrLf)
+        NorleTra.Setting.ReadUniConfigFile(Cfg)
+        File.Delete(Cfg)
+        Assert.Equal(2, NorleTra.Setting.Disp_Lang)
+    End Sub
 End Class
