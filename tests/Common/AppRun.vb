@@ -111,15 +111,16 @@ Public Class AppRun
     Public Shared Function FreePort() As Integer
         Do
             Dim Port As Integer = Ports.Next(20000, 32000)
+            Dim L1 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port)
+            Dim L2 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port + 1)
             Try
-                Dim L1 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port)
-                Dim L2 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port + 1)
                 L1.Start()
                 L2.Start()
-                L1.Stop()
-                L2.Stop()
                 Return Port
             Catch ex As Net.Sockets.SocketException
+            Finally
+                L1.Stop()
+                L2.Stop()
             End Try
         Loop
     End Function

@@ -53,8 +53,7 @@ Public Class Peer
     ''' <summary>Offers a file through the FileInfo handshake and sends it.</summary>
     Public Sub Offer(FileName As String)
         Dim Data As Byte() = File.ReadAllBytes(FileName)
-        Dim MD5 As String = BitConverter.ToString(Security.Cryptography.MD5.Create().ComputeHash(Data)).Replace("-", "").ToLower()
-        Xunit.Assert.Equal("WatchDocFile info recieved", Ask("FileInfo:FileName=" & Path.GetFileName(FileName) & ";FileLength=" & Data.Length & ";MD5=" & MD5 & ";"))
+        Xunit.Assert.Equal("WatchDocFile info recieved", Ask("FileInfo:FileName=" & Path.GetFileName(FileName) & ";FileLength=" & Data.Length & ";MD5=" & UpdateXml.MD5Of(Data) & ";"))
         Client.GetStream().Write(Data, 0, Data.Length)
         Xunit.Assert.Equal("WatchDocUpdate recieved", Reader.ReadLine())
     End Sub
