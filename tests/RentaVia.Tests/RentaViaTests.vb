@@ -55,7 +55,7 @@ Public Class RentaViaTests
             R.StandIns("myselfupdate.exe")
             Call New UpdateXml().Add(Files, Exe, "CopyMySelf", "-").Save(Path.Combine(Files, "AgUd832.xml"), Exe)
             Dim Server = R.Server(Port, Files)
-            Assert.True(R.Start(Exe, "-MySeflUpDate").WaitForExit(60000))
+            Assert.True(R.Start(Exe, "-MySeflUpDate").WaitForExit(60000), R.Read("Log\WatchDog.log") & String.Join(vbLf, Server))
             Assert.True(AppRun.Said(Server, "<- WDUpdateStatus SUCCESS"))
             Assert.Contains("<ModuleName>" & Exe & "</ModuleName>", R.Read("MyselfUpdate.xml"))
             Assert.Contains("<CommandLine>-MySeflUpDate</CommandLine>", R.Read("MyselfUpdate.xml"))
