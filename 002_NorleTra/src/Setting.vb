@@ -1128,14 +1128,12 @@ ErrorExit:
     End Function
     Public Function SetReg_Main(ByVal WdVer As Integer) As Integer
         Dim ret As Integer
-        Dim RetStr2 As String
         Dim sCode, sDataName, sData, StrDummy As String
         Dim sCmd As String
         Dim os, dir, dir2 As String
         Dim PC_OSVer As Integer
         Dim iRet As Integer
         Dim txtOut As String
-        Dim z As Integer
         Dim OEMName As String
 
         Call InitStatus()

@@ -91,7 +91,7 @@ Public Class AlnoNoTests
             R.Start("AlnoNo.exe")
             Using Manager = Peer.Connect(Port + 1)
                 ' DevCtl is then told through user32, which ends the session here.
-                Manager.Send("DNTDataInfo:" & "Z21" & String.Concat(Enumerable.Range(Asc("A"), 25).Select(Function(C) Chr(C) & "30")))
+                Manager.Send("DNTDataInfo:" & Peer.Drives)
                 Assert.True(AppRun.WaitFor(Function() R.Read("DvcStatus.txt").Contains("</User>"), 20))
             End Using
             Dim Status As String = R.Read("DvcStatus.txt")

@@ -5,6 +5,9 @@ Imports System.Net.Sockets
 Public Class Peer
     Implements IDisposable
 
+    ''' <summary>DNTDataInfo's 26 entries of drive letter, type and state, unsorted: Z (type 2, enabled) first.</summary>
+    Public Shared ReadOnly Drives As String = "Z21" & String.Concat(Enumerable.Range(Asc("A"), 25).Select(Function(C) Chr(C) & "30"))
+
     Private ReadOnly Client As TcpClient
     Private ReadOnly Reader As StreamReader
     Private ReadOnly Writer As StreamWriter

@@ -63,9 +63,6 @@ Public Class RentaViaTests
         End Using
     End Sub
 
-    ''' <summary>26 entries of drive letter, type and state, sent unsorted; the agent sorts them.</summary>
-    Friend Shared ReadOnly Drives As String = "Z21" & String.Concat(Enumerable.Range(Asc("A"), 25).Select(Function(C) Chr(C) & "30"))
-
     <Fact>
     Public Sub AnswersTheServersCommands()
         Dim Port As Integer, Files As String = Nothing
@@ -79,7 +76,7 @@ Public Class RentaViaTests
                 ' A file named outside %TEMP% is refused: no go-ahead comes before PING's answer.
                 Manager.Send("FileInfo:FileName=../evil.txt;FileLength=3;MD5=;")
                 Assert.Equal("ALive", Manager.Ask("PING"))
-                Manager.Send("DNTDataInfo:" & Drives)
+                Manager.Send("DNTDataInfo:" & Peer.Drives)
                 ' DevCtl is then told through user32, which ends the session here.
                 Assert.True(AppRun.WaitFor(Function() R.Read("DvcStatus.txt").Contains("</User>"), 20))
             End Using
