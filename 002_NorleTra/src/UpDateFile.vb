@@ -563,7 +563,11 @@ Public Class UpDateFile
 
             ReDim Preserve ProInfo(i)
             ProInfo(i).id = AllProcess(i).Id
-            ProInfo(i).ProcessName = AllProcess(i).ProcessName
+            Try
+                ProInfo(i).ProcessName = AllProcess(i).ProcessName
+            Catch ex As Exception
+                ProInfo(i).ProcessName = ""
+            End Try
             Try
                 mn = AllProcess(i).MainModule.ModuleName
             Catch ex As Exception

@@ -12,7 +12,13 @@ Module ProInfo
         Dim TimeStamp As String = Now.ToString("yyyy-MM-dd HH:mm:ss")
         Using Writer As New System.IO.StreamWriter(FileName, False)
             For Each Proc As System.Diagnostics.Process In System.Diagnostics.Process.GetProcesses()
-                Writer.WriteLine("ProcessName=" & Proc.ProcessName & ";TimeStamp=" & TimeStamp)
+                Dim Name As String
+                Try
+                    Name = Proc.ProcessName
+                Catch ex As Exception
+                    Name = ""
+                End Try
+                Writer.WriteLine("ProcessName=" & Name & ";TimeStamp=" & TimeStamp)
             Next
         End Using
     End Sub

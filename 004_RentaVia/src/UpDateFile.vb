@@ -508,7 +508,11 @@ Public Class UpDateFile
         For CntNo = 0 To MaxCount
             ReDim Preserve ProInfo(CntNo)
             ProInfo(CntNo).id = ps(CntNo).Id
-            ProInfo(CntNo).ProcessName = ps(CntNo).ProcessName
+            Try
+                ProInfo(CntNo).ProcessName = ps(CntNo).ProcessName
+            Catch e
+                ProInfo(CntNo).ProcessName = ""
+            End Try
             Try
                 ModuleName = ps(CntNo).MainModule.ModuleName
             Catch e

@@ -576,7 +576,11 @@ Public Class UpDateFile
         For lLoop = 0 To lUbd
             ReDim Preserve ProInfo(lLoop)
             ProInfo(lLoop).id = Myprocess(lLoop).Id
-            ProInfo(lLoop).ProcessName = Myprocess(lLoop).ProcessName
+            Try
+                ProInfo(lLoop).ProcessName = Myprocess(lLoop).ProcessName
+            Catch ex As Exception
+                ProInfo(lLoop).ProcessName = ""
+            End Try
             Try
                 tModName = Myprocess(lLoop).MainModule.ModuleName
                 'MainModuleには実行ファイルのベースネームが含まれます。

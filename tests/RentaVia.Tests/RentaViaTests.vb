@@ -23,6 +23,8 @@ Public Class RentaViaTests
             File.WriteAllText(Path.Combine(Files, "g.txt"), "new g")
             Call New UpdateXml().Add(Files, "f.txt", "COPY").Add(Files, "g.txt", "COPY").Save(Path.Combine(Files, "AgUd832.xml"), Exe)
             Dim Server = R.Server(Port, Files)
+            ' Short-lived processes come and go while the update lists the running ones.
+            R.Run("sh", "-c ""while :; do /bin/true; done""")
             Assert.True(R.Start(Exe).WaitForExit(60000))
             Assert.Equal("new g", R.Read("Temp\g.txt"))
             Assert.Equal("new f", R.Read("f.txt"))
