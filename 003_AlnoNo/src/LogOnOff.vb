@@ -51,6 +51,11 @@ Public Class LogOnOff
         Dim DummyNIC As NICs_INFO
         Dim DummyNIC_NT As NICs_INFO_NT
 
+        tmrSendInterval = New System.Timers.Timer()
+        tmrSendInterval.Enabled = False
+        tmrSendInterval.Interval = 1000
+        AddHandler tmrSendInterval.Elapsed, AddressOf tmrSendInterval_Tick
+
         '設定情報の読み込み
         Options = ConfFileManagement.GetConf(LogNum)
         'ログファイルのクリア
@@ -86,6 +91,8 @@ Public Class LogOnOff
         LogManagement.WriteLog(LogNum, "Send StartUp Info")
         Operation = "StartUp"
         StartConnection()
+        LogManagement.WriteLog(LogNum, "tmrSendInterval Enabled")
+        tmrSendInterval.Enabled = True
 
         startup.smStartLG = 1
     End Sub

@@ -46,6 +46,30 @@ Public Class AlnoNoTests
     End Sub
 
     <Fact>
+    Public Sub ItsTimerWritesTheHeartbeatAndStartsVeldeFenOncePerUpdateFlag()
+        Dim Port As Integer
+        Using R = NewInstall(Port)
+            ' Each tick starts DevCtl through NpLaunch and ICCPMon before it looks for NowUD.flg.
+            For Each Helper In {"NpLaunch.exe", "ICCPMon.exe"}
+                R.Run("cp", "-L /bin/true " & Helper).WaitForExit()
+            Next
+            R.StandIns("VeldeFen.exe")
+            R.Start("AlnoNo.exe")
+            Assert.True(AppRun.WaitFor(Function() R.Read("Data\LogOff.dat") <> "", 30), R.Read("Log\LogOnOffMonitor.log"))
+            Assert.InRange(CDate(R.Read("Data\LogOff.dat").Trim()), Now.AddSeconds(-10), Now)
+            Dim VeldeFenRuns = Function() R.Read("StandIn.log").Split(CChar(vbLf)).Count(Function(L) L = "VeldeFen.exe")
+            R.Write("NowUD.flg", "")
+            Assert.True(AppRun.WaitFor(Function() VeldeFenRuns() = 1, 20), R.Read("Log\LogOnOffMonitor.log"))
+            Threading.Thread.Sleep(3000)
+            Assert.Equal(1, VeldeFenRuns())
+            File.Delete(R.Path_("NowUD.flg"))
+            Threading.Thread.Sleep(3000)
+            R.Write("NowUD.flg", "")
+            Assert.True(AppRun.WaitFor(Function() VeldeFenRuns() = 2, 20))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ListenerAnswersTheManagerAndAppliesAPushedUpdate()
         Dim Port As Integer
         Using R = NewInstall(Port)
