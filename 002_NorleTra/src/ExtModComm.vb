@@ -11,7 +11,7 @@ Public Class ExtModComm
     Private Const LogNum As Integer = 1
 
     ' メッセージ送信 引数省略不可
-    Private Declare Function SendMessage Lib "User32.dll" Alias "SendMessage" _
+    Private Declare Function SendMessage Lib "User32.dll" Alias "SendMessageA" _
         (ByVal hwnd As IntPtr, ByVal wMsg As Integer, _
             ByVal wParam As Integer, ByVal lParam As Integer) As Integer
     ' 列挙ウィンドウコールバック関数

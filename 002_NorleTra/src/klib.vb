@@ -131,11 +131,6 @@ Module klib
             System.Reflection.Assembly.GetExecutingAssembly().Location)
     End Function
 
-    ''' <summary>
-    ''' Windows 11 still reports major version 10, so only the build number 22000 and above tells it
-    ''' apart. Environment.OSVersion reports 6.2 on Windows 8.1 and later unless the manifest
-    ''' declares them, and then this returns False.
-    ''' </summary>
     Public Function isWinXPUpper() As Integer
         Dim osinfo As OSVERSIONINFO
         Dim retvalue As Short
@@ -158,6 +153,12 @@ Module klib
             isWinXPUpper = 1
         End If
     End Function
+
+    ''' <summary>
+    ''' Windows 11 still reports major version 10, so only the build number 22000 and above tells it
+    ''' apart. Environment.OSVersion reports 6.2 on Windows 8.1 and later unless the manifest
+    ''' declares them, and then this returns False.
+    ''' </summary>
     Function isWindows11() As Boolean
         Dim rtn As Boolean
         rtn = False

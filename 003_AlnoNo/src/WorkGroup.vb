@@ -7,12 +7,17 @@ Module WorkGroup
         Return If(Value Is Nothing, "", CStr(Value))
     End Function
 
-    ''' <summary>The domain of Computer (this PC), or its work group when it has no domain.</summary>
+    Public Declare Unicode Function NetGetJoinInformation Lib "netapi32.dll" Alias "NetGetJoinInformation" (ByVal lpServer As String, ByRef lpNameBuffer As IntPtr, ByRef BufferType As Integer) As Integer
+    Public Declare Function NetApiBufferFree Lib "netapi32.dll" Alias "NetApiBufferFree" (ByVal Buffer As IntPtr) As Integer
+
+    ''' <summary>The work group or domain that Computer is joined to, "" when it cannot be read.</summary>
     Public Function GetWorkGroupName(ByVal Computer As String) As String
-        Dim Domain As String = System.Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().DomainName
-        If Domain = "" Then
-            Domain = Environment.UserDomainName
+        Dim Buffer As IntPtr
+        Dim BufferType As Integer
+        If NetGetJoinInformation(Computer, Buffer, BufferType) <> 0 Then
+            Return ""
         End If
-        Return Domain
+        GetWorkGroupName = System.Runtime.InteropServices.Marshal.PtrToStringUni(Buffer)
+        NetApiBufferFree(Buffer)
     End Function
 End Module

@@ -10,7 +10,7 @@ Imports System.Math
 ''' ProID and WinCaption from shared fields that are set just before EnumWindows runs.
 ''' </summary>
 Public Class ExtModComm
-    Private Declare Function SendMessage Lib "User32.dll" Alias "SendMessage" (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+    Private Declare Function SendMessage Lib "User32.dll" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
     Private Shared ProID As Integer
     Private Shared WinCaption As String
     Private Shared ExhWnd As IntPtr

@@ -5,7 +5,7 @@ Imports System.Diagnostics
 
 Public Class ExtModComm
 
-    Private Declare Function SendMessage Lib "User32.dll" Alias "SendMessage" _
+    Private Declare Function SendMessage Lib "User32.dll" Alias "SendMessageA" _
                                     (ByVal hwnd As IntPtr, ByVal wMsg As Integer, _
                                      ByVal wParam As Integer, ByVal lParam As Integer) As Integer
 

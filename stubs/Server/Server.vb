@@ -62,7 +62,6 @@ Module Server
             Return Line
         End Function
 
-        ''' <summary>FileInfo line, the agent's go-ahead, the bytes, the agent's receipt.</summary>
         ''' <summary>The FileInfo line of a file: its name, real length and lower-case MD5.</summary>
         Public Function Offer(ByVal FileName As String) As Byte()
             Dim Data As Byte() = File.ReadAllBytes(FileName)
@@ -79,7 +78,6 @@ Module Server
             Print("-> " & Data.Length & " bytes")
         End Sub
 
-        ''' <summary>FileInfo line, the agent's go-ahead, the bytes, the agent's receipt.</summary>
         Public Function SendFile(ByVal FileName As String) As Boolean
             Dim Data As Byte() = Offer(FileName)
             If Not WaitFor("WatchDocFile info recieved") Then Return False
