@@ -78,6 +78,7 @@ Module Server
             Print("-> " & Data.Length & " bytes")
         End Sub
 
+        ''' <summary>FileInfo line, the agent's go-ahead, the bytes, the agent's receipt.</summary>
         Public Function SendFile(ByVal FileName As String) As Boolean
             Dim Data As Byte() = Offer(FileName)
             If Not WaitFor("WatchDocFile info recieved") Then Return False
