@@ -5,7 +5,7 @@ Public Class ExtModComm
     ''' <summary>
     ''' These fields are shared across calls, so searches must not overlap.
     ''' </summary>
-    Private Shared ProID As Integer
+    Private Shared ProIDs As New List(Of Integer)
     Private Shared WinCaption As String
     Private Shared ExhWnd As IntPtr
     Private Const LogNum As Integer = 1
@@ -54,20 +54,22 @@ Public Class ExtModComm
         If Handle = 0 Then Exit Function
         ' dwSize must be set before Process32First, or the snapshot walk does not start.
         PrcEnt.dwSize = Len(PrcEnt)
+        ProIDs.Clear()
         Ret = klib.Process32First(Handle, PrcEnt)
         Do While Ret <> 0
             LogManagement.WriteLog(ExtModComm.LogNum, PrcEnt.szExeFile & " PID=" & PrcEnt.th32ProcessID.ToString)
             TaskName = klib.StrZToStr(PrcEnt.szExeFile)
             ' 子プロセスも取れる模様
             If InStr(1, UCase(TaskName), UCase(ModName)) > 0 Then
-                ProID = PrcEnt.th32ProcessID
+                ProIDs.Add(PrcEnt.th32ProcessID)
                 LogManagement.WriteLog(ExtModComm.LogNum, "Hit " & PrcEnt.szExeFile & " PID=" & PrcEnt.th32ProcessID.ToString)
                 ' ウインドウハンドルの取り出し
-                Dim Prc As Process = Process.GetProcessById(PrcEnt.th32ProcessID)
                 Dim hWnd As Integer
                 Dim Excep As Exception
                 Try
-                    hWnd = Prc.MainWindowHandle.ToInt32
+                    Using Prc As Process = Process.GetProcessById(PrcEnt.th32ProcessID)
+                        hWnd = Prc.MainWindowHandle.ToInt32
+                    End Using
                 Catch ex As Exception
                     Excep = ex
                     hWnd = 1234
@@ -94,7 +96,7 @@ Public Class ExtModComm
         LogManagement.WriteLog(ExtModComm.LogNum, "Title=" & StrTitle.ToString & " PID=" & pid.ToString)
         ' The title must match exactly, case included. If several windows match, the last one
         ' enumerated wins.
-        If pid = ProID And WinCaption = StrTitle.ToString Then
+        If ProIDs.Contains(pid) And WinCaption = StrTitle.ToString Then
             LogManagement.WriteLog(LogNum, "HIT Title=" & StrTitle.ToString & " PID=" & pid.ToString & " hWnd=" & hWnd.ToInt32())
             ExhWnd = hWnd
         End If

@@ -37,8 +37,6 @@ Public Class Form1
 
         PgDousaMode = 0
 
-        MsgBox("実行テスト")
-
         ' End follows, so the process exits as soon as Main_Job returns and the form is never
         ' shown.
         Main_Job()
@@ -167,11 +165,9 @@ Public Class Form1
                 If System.IO.File.Exists(klib.GetAppPath & "\SYTAREXAnuKKros.exe") = True Then
                     Resultnum = klib.getVersion()
                     If Resultnum = 1 Then
-                        ' The path is quoted only when getVersion returns 1, the value the update
-                        ' branch below logs as Win9x.
                         ExecCommandName = """" & klib.GetAppPath & "\SYTAREXAnuKKros.exe"""
                     Else
-                        ExecCommandName = klib.GetAppPath & "\SYTAREXAnuKKros.exe"
+                        ExecCommandName = """" & klib.GetAppPath & "\SYTAREXAnuKKros.exe"""
                     End If
                     Call Shell(ExecCommandName, AppWinStyle.MinimizedFocus)
                     ' WaitWithStartUp returning 1 means the process did not appear within the
@@ -226,8 +222,6 @@ Public Class Form1
             Exit Sub
 
         Else
-            MsgBox(ExecName)
-
             If ExecName = "ICCIPL.EXE" Or ExecName = "ICCIPL" Then
                 PgDousaMode = 4     '再インストール中
 
@@ -447,7 +441,7 @@ Public Class Form1
                             fno = LogManagement.WriteLog(1, "再起動用のプログラムの起動確認")        'ログ
 
                             If System.IO.File.Exists(klib.GetAppPath() & "\SYTAREXAnuKKros.exe") Then
-                                Call Shell(klib.GetAppPath() & "\SYTAREXAnuKKros.exe", AppWinStyle.MinimizedFocus)
+                                Call Shell("""" & klib.GetAppPath() & "\SYTAREXAnuKKros.exe""", AppWinStyle.MinimizedFocus)
                                 fno = LogManagement.WriteLog(1, "終了プログラムを起動")        'ログ
                                 ' The 5-second pause gives the end program time to start before
                                 ' the wait for its exit begins.
@@ -512,7 +506,7 @@ Public Class Form1
                             fno = LogManagement.WriteLog(1, "再起動用のプログラムの起動確認")        'ログ
 
                             If System.IO.File.Exists(klib.GetAppPath() & "\SYTAREXAnuKKros.exe") Then
-                                Call Shell(klib.GetAppPath() & "\SYTAREXAnuKKros.exe", AppWinStyle.MinimizedFocus)
+                                Call Shell("""" & klib.GetAppPath() & "\SYTAREXAnuKKros.exe""", AppWinStyle.MinimizedFocus)
                                 fno = LogManagement.WriteLog(1, "終了プログラムを起動")        'ログ
                                 System.Threading.Thread.Sleep(5000)
                             Else

@@ -55,6 +55,7 @@ Module LogManagement
         Rotate(LogIdx)
         Return True
 ExitWithError:
+        If FreeHandle <> 0 Then FileClose(FreeHandle)
         Return False
     End Function
     ''' <summary>
@@ -87,6 +88,7 @@ ExitWithError:
         FileClose(FreeHandle)
         Return True
 ExitWithError:
+        If FreeHandle <> 0 Then FileClose(FreeHandle)
         Return False
     End Function
 

@@ -16,8 +16,8 @@ Public Class ModuleUpDate
 
         Dim cls As UpDateFile
         cls = New UpDateFile
-        ' Stays 1, meaning failure, until a group finishes copy and execute. Every error exit
-        ' returns it as 1.
+        ' 1 means failure. Each group sets it back to 1 and only a group that finishes copy and
+        ' execute sets it to 0, so every error exit returns it as 1.
         MessageText = 1
         cls.Execute_Update_Log = ""
         Execute_Update_Log = ""
@@ -88,6 +88,7 @@ Public Class ModuleUpDate
                 ' failing group ends the update, and earlier groups are not undone.
                 For aa = 0 To cls.GetMaxGroupNum()
                     cls.NowGroup = aa
+                    MessageText = 1
 
                     WriteLog(LogNum, "プロセス削除スタート")
 

@@ -49,6 +49,7 @@ Friend Class RegistryEntry
             Exit Function
         End If
 
+        NumOfKeys = 0
         Do
             strKeyEnumName = Space(sz)
             ' NumOfKeys doubles as the zero-based enumeration index. Any nonzero return, including
@@ -63,6 +64,7 @@ Friend Class RegistryEntry
             ReDim Preserve SubKeys(NumOfKeys)
             SubKeys(NumOfKeys) = strKeyEnumName
         Loop
+        RegCloseKey(KeyIndex)
 
         Init = 0
     End Function

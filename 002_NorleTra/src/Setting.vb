@@ -110,7 +110,7 @@ Module Setting
                 StopAgent()   'エージェント停止
                 RegistryWrap.ReadRegistry(Microsoft.Win32.Registry.LocalMachine, "SYSTEM\CurrentControlSet\Services\ICCPAService", "DisplayName", RetStr)
                 If RetStr <> "" Then
-                    Shell(klib.GetAppPath() + "\InstallUtil.exe" + " /U " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", 6, False)
+                    Shell("""" + klib.GetAppPath() + "\InstallUtil.exe""" + " /U " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", 6, False)
                     WaitWithStartUp("InstallUtil.exe", 60)
                     WaitWithTimeOut("InstallUtil.exe", 60)
                 End If
@@ -133,7 +133,7 @@ Module Setting
                 RegistryWrap.WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\Microsoft\Windows\CurrentVersion\RunServices", "ICCPKS", klib.GetAppPath() + "\sytarexPwSvr.exe")
                 RegistryWrap.WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "ICCWDS", klib.GetAppPath() + "\SYTAREXWatchDog.exe")
             Else
-                Shell(klib.GetAppPath() + "\InstallUtil.exe" + " " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", 6, False)
+                Shell("""" + klib.GetAppPath() + "\InstallUtil.exe""" + " " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", 6, False)
                 WaitWithStartUp("InstallUtil.exe", 60)
                 WaitWithTimeOut("InstallUtil.exe", 60)
                 RegistryWrap.WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "ICCWDS", """" + klib.GetAppPath() + "\SYTAREXWatchDog.exe" + """")
@@ -250,7 +250,7 @@ Module Setting
                         RetSize = EnumProcessModules(hModule, ModuleIDs(1), 200, j)
                         If RetSize Then
                             ModuleName = Space(MAX_PATH)
-                            Dim nSize As Integer = 500
+                            Dim nSize As Integer = MAX_PATH
                             RetSize = GetModuleFileNameExA(hModule, ModuleIDs(1), ModuleName, nSize)
                             If InStr(1, UCase(Left(ModuleName, RetSize)), UCase(Process)) > 0 Then
 
@@ -350,7 +350,10 @@ Module Setting
             sw = New System.IO.StreamWriter(klib.GetAppPath() + "\SetPer.bat", False, System.Text.Encoding.GetEncoding(932))
             StrBAT = "@echo 設定中..." & vbCrLf
             StrBAT = StrBAT & "@echo off" & vbCrLf
-            StrBAT = StrBAT & "cacls """ + klib.GetAppPath() + """ " & "/E /T /C /P Everyone:F 2>nul 1>nul" & vbCrLf
+            ' Only the Log and Data folders are opened to every user: the program folder holds the
+            ' service's and the start-up programs' executables.
+            StrBAT = StrBAT & "cacls """ + klib.GetAppPath() + "\Log"" " & "/E /T /C /P Everyone:F 2>nul 1>nul" & vbCrLf
+            StrBAT = StrBAT & "cacls """ + klib.GetAppPath() + "\Data"" " & "/E /T /C /P Everyone:F 2>nul 1>nul" & vbCrLf
             StrBAT = StrBAT & "echo SetPer.bat exec > """ + klib.GetAppPath() + "\SetPer.log""" & vbCrLf
             sw.Write(StrBAT & vbCrLf)
             sw.Close()
@@ -860,7 +863,7 @@ ErrorExit:
         If System.IO.File.Exists(sCmd) = False Then
             ret = CleanReg_Main(WdVer)
         Else
-            iRet = Shell(sCmd, 6, True, 300000)
+            iRet = Shell("""" + sCmd + """", 6, True, 300000)
             If iRet <> 0 Then
                 ret = 6
             Else
@@ -965,7 +968,7 @@ ErrorExit:
                 RegistryWrap.ReadRegistry(Microsoft.Win32.Registry.LocalMachine, "SYSTEM\CurrentControlSet\Services\ICCPAService", "DisplayName", RetStr2)
                 If RetStr2 <> "" Then
                     Call LogManagement.WriteLog(1, "ICCPNukkros.exeを実行(64)")
-                    Shell(klib.GetAppPath() + "\ICCPNukkros.exe", AppWinStyle.MinimizedNoFocus, True, 60 * 1000)
+                    Shell("""" + klib.GetAppPath() + "\ICCPNukkros.exe""", AppWinStyle.MinimizedNoFocus, True, 60 * 1000)
                     Call LogManagement.WriteLog(1, "ICCPNukkros.exeの実行終了")
 
                     Dim SC As New System.ServiceProcess.ServiceController("ICCPAService")
@@ -979,7 +982,7 @@ ErrorExit:
                     SC.Close()
 
 
-                    If Shell(klib.GetAppPath() + "\InstallUtil.exe" + " /U " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", AppWinStyle.MinimizedNoFocus, True, 60000) <> 0 Then
+                    If Shell("""" + klib.GetAppPath() + "\InstallUtil.exe""" + " /U " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", AppWinStyle.MinimizedNoFocus, True, 60000) <> 0 Then
                         ret = 3
                         CleanReg_Main = ret
                         Exit Function
@@ -1055,7 +1058,7 @@ ErrorExit:
                     Call LogManagement.WriteLog(1, "Pcapcon停止処理終了")
                 End If
                 If System.IO.File.Exists(StrDummy) Then
-                    Shell(StrDummy + " /uninstall", AppWinStyle.MinimizedNoFocus, True, 5000)
+                    Shell("""" + StrDummy + """ /uninstall", AppWinStyle.MinimizedNoFocus, True, 5000)
                 End If
                 StrDummy = System.Environment.GetEnvironmentVariable("windir")
                 If klib.isVista Then
@@ -1099,7 +1102,7 @@ ErrorExit:
             ret = SetReg_Main(WdVer)
             SetReg = ret
         Else
-            iRet = Shell(sCmd, 6, True, 300000)
+            iRet = Shell("""" + sCmd + """", 6, True, 300000)
             If iRet <> 0 Then
                 ret = 6
                 SetReg = ret
@@ -1182,7 +1185,7 @@ ErrorExit:
             RegistryWrap.WriteRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "ICCWDS", klib.GetAppPath() + "\SYTAREXPkUSA.exe")
             RegistryWrap.WriteRegistry(Microsoft.Win32.Registry.CurrentUser, "SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "ICCWDS", klib.GetAppPath() + "\SYTAREXPkUSA.exe")
             RegistryWrap.WriteRegistry(Microsoft.Win32.Registry.CurrentUser, "SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "ICCPKS", klib.GetAppPath() + "\SYTAREXPkSYS.exe")
-            Shell(klib.GetAppPath() + "\sytarexPkSys.exe", 6, False)
+            Shell("""" + klib.GetAppPath() + "\sytarexPkSys.exe""", 6, False)
         Else
             'Administrator権限を持つかのチェック
             If AdminCheck.IsAdministrator() = False Then
@@ -1220,7 +1223,7 @@ ErrorExit:
         Dim ret As Integer = 0
 
         If PgDousaMode <> 3 And PgDousaMode <> 4 Then
-            If Shell(klib.GetAppPath() + "\InstallUtil.exe" + " " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", AppWinStyle.MinimizedNoFocus, True, 60000) <> 0 Then
+            If Shell("""" + klib.GetAppPath() + "\InstallUtil.exe""" + " " + """" + klib.GetAppPath() + "\ICCPAService.exe" + """", AppWinStyle.MinimizedNoFocus, True, 60000) <> 0 Then
                 ret = 3
                 Execute_ICCPAService = ret
                 Exit Function
@@ -1438,7 +1441,7 @@ ErrorExit:
                                 sKEy = klib.GetAppPath() + "\Win10PcapInstaller.exe"
                             End If
                             If System.IO.File.Exists(sKEy) Then
-                                Shell(sKEy + " /Install", AppWinStyle.MinimizedNoFocus, True, 60000)
+                                Shell("""" + sKEy + """ /Install", AppWinStyle.MinimizedNoFocus, True, 60000)
                                 Call LogManagement.WriteLog(1, "メールオプションの設定をしました。ドライバインストールモード。再起動時に有効にします　モード = " & CStr(PgDousaMode))
                             Else
                                 Call LogManagement.WriteLog(1, "メールオプションを設定できません。" & sKEy & "が見つかりません。　モード = " & CStr(PgDousaMode))
@@ -1447,7 +1450,7 @@ ErrorExit:
                         If BoxSwVer = 0 Then
                             sKEy = klib.GetAppPath() + "\maildrv_install.exe"
                             If System.IO.File.Exists(sKEy) Then
-                                Shell(sKEy, AppWinStyle.NormalFocus, True, 1000 * 10)
+                                Shell("""" + sKEy + """", AppWinStyle.NormalFocus, True, 1000 * 10)
                                 Call LogManagement.WriteLog(1, "メールドライバのインストールを行います。maildrv_install.exe モード=" & CStr(PgDousaMode))
                             End If
                         End If
@@ -1529,7 +1532,7 @@ ErrorExit:
             Catch ex As Exception
                 Call LogManagement.WriteLog(1, "err E=" & ex.Message & ex.StackTrace & " Target=" & CrpFile)
             End Try
-            Shell(PrgFilesPath + ("\" + "cryptarc.exe" + " -i " + "Cryptarc.cfg"), AppWinStyle.Hide, True, 1000 * 30)
+            Shell("""" + PrgFilesPath + ("\" + "cryptarc.exe""" + " -i " + "Cryptarc.cfg"), AppWinStyle.Hide, True, 1000 * 30)
         Else
             '旧バージョンアップ
             Try

@@ -69,7 +69,7 @@ Public Class TCPIP
                     ' "[0]".
                     TransMode = 0
                 Else
-                    Buf = reader.ReadLine
+                    Buf = ReadLine(TcpClient.GetStream())
                 End If
                 ' Empty lines are not reported. At end of stream ReadLine returns Nothing,
                 ' Buf.Length throws, and the empty Catch ends the loop through Finally.
@@ -105,7 +105,7 @@ Public Class TCPIP
         Dim abytByte(bytesTotal - 1) As Byte
 
         For intCount = 0 To bytesTotal - 1
-            abytByte(intCount) = CByte(Asc(Buffer(intCount)))
+            abytByte(intCount) = CByte(AscW(Buffer(intCount)) And &HFF)
         Next intCount
         'return string (to screen and for return)
         ReturnString = ""
@@ -135,9 +135,13 @@ L1:     Dim RecData((2048 + 1)) As Byte
         Dim ReadCnt As Integer
         Dim TotalCnt As Integer = 0
         Dim Fno As Integer = FreeFile()
+        ' A failed read or write closes the file and gives 1; -1 first ends the handling of Kill's
+        ' error 53, so that L2 takes them.
+        On Error GoTo -1
+        On Error GoTo L2
         FileOpen(Fno, FileName, OpenMode.Binary, OpenAccess.Write)
-        Do
-            ReadCnt = TcpClient.GetStream().Read(RecData, 0, 2048)
+        Do While (TotalCnt < FileSize)
+            ReadCnt = TcpClient.GetStream().Read(RecData, 0, Math.Min(2048, FileSize - TotalCnt))
             If ReadCnt <= 0 Then
                 FileClose(Fno)
                 Return 1
@@ -148,9 +152,26 @@ L1:     Dim RecData((2048 + 1)) As Byte
             TotalCnt = TotalCnt + ReadCnt
             Array.Copy(RecData, ValData, ReadCnt)
             FilePut(Fno, ValData)
-        Loop While (TotalCnt < FileSize)
+        Loop
         FileClose(Fno)
         Return 0
+L2:     FileClose(Fno)
+        Return 1
+    End Function
+
+    ''' <summary>
+    ''' Reads a line a byte at a time, so that the file bytes that may follow it stay in the stream
+    ''' for GetFile. Returns Nothing at the end of the stream.
+    ''' </summary>
+    Private Function ReadLine(ByVal Stream As IO.Stream) As String
+        Dim Line As New IO.MemoryStream
+        Dim B As Integer = Stream.ReadByte()
+        If B = -1 Then Return Nothing
+        Do Until B = -1 Or B = 10
+            If B <> 13 Then Line.WriteByte(CByte(B))
+            B = Stream.ReadByte()
+        Loop
+        Return Encoding.UTF8.GetString(Line.ToArray())
     End Function
 
 
@@ -202,7 +223,7 @@ L1:     Dim RecData((2048 + 1)) As Byte
                     End Select
                     TransMode = 0
                 Else
-                    Buf = reader.ReadLine
+                    Buf = ReadLine(TcpClient.GetStream())
                 End If
 
                 If Buf.Length > 0 Then
@@ -233,10 +254,10 @@ L1:     Dim RecData((2048 + 1)) As Byte
     Public Function StartReceive()
         Reve_thread = New Thread(AddressOf Me.Init_n_StartReceive)
         Reve_thread.IsBackground = True
-        Reve_thread.Start()
         Rev_Start = 0
-        ' This loop pumps UI messages only while Rev_Start is 1, and only the worker sets it to 1.
-        Do While Rev_Start = 1
+        Reve_thread.Start()
+        ' Pumps UI messages until the worker has started and set Rev_Start to 1.
+        Do While Rev_Start = 0
             Application.DoEvents()
         Loop
     End Function

@@ -501,7 +501,7 @@ Public Class UpDateFile
                 ErCn = 5
                 While (go = 0)
                     ''同一実行ファイルの一覧を取得する
-                    ProcessToDispose = Process.GetProcessesByName(ProInfo(i).ProcessName)
+                    ProcessToDispose = Process.GetProcessesByName(ProInfo(i).ProcessName).Where(Function(P) P.Id = ProInfo(i).id).ToArray()
 
                     ''該当プロセスが無ければ抜ける
                     Try
@@ -709,7 +709,7 @@ Public Class UpDateFile
                                     End If
                                 End If
 
-                                IO.File.Copy(gh, gh + ".BAK", True)
+                                If IO.File.Exists(gh) Then IO.File.Copy(gh, gh + ".BAK", True)
                                 If (HasReadOnlyAttr <> False) Then
                                     IO.File.SetAttributes(gh + ".BAK", IO.File.GetAttributes(gh + ".BAK") Or IO.FileAttributes.Hidden)
                                 End If
@@ -718,6 +718,9 @@ Public Class UpDateFile
                                 ret = 1
                             End Try
                         End If
+                    End If
+                    ''バックアップに失敗したら上書きしない
+                    If ChangeFiles(i).CopyStatus = 0 Then
                         Dim HasReadOnlyAttr2 As Boolean
                         HasReadOnlyAttr2 = False
                         Try
@@ -746,9 +749,9 @@ Public Class UpDateFile
                             ret = 1
                         End Try
 
-                        '移動元ファイル削除
+                        '移動元ファイル削除（コピーに失敗したら残す）
                         Try
-                            IO.File.Delete(fh)
+                            If ChangeFiles(i).CopyStatus = 0 Then IO.File.Delete(fh)
                         Catch ex As Exception
                         End Try
                     End If

@@ -6,9 +6,9 @@ Module klib
     Public Declare Function Process32Next Lib "kernel32" (ByVal hSnapshot As Integer, ByRef lppe As PROCESSENTRY32) As Integer
     Public Declare Function CloseHandle Lib "Kernel32.dll" (ByVal Handle As Integer) As Integer
     Public Declare Function OpenProcess Lib "Kernel32.dll" (ByVal dwDesiredAccessas As Integer, ByVal bInheritHandle As Integer, ByVal dwProcId As Integer) As Integer
-    Public Declare Function EnumProcesses Lib "psapi.dll" (ByRef lpidProcess As IntPtr, ByVal cb As Integer, ByRef cbNeeded As IntPtr) As Integer
+    Public Declare Function EnumProcesses Lib "psapi.dll" (ByRef lpidProcess As Integer, ByVal cb As Integer, ByRef cbNeeded As Integer) As Integer
     Public Declare Function GetModuleFileNameExA Lib "psapi.dll" (ByVal hProcess As Integer, ByVal hModule As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef ModuleName As String, ByVal nSize As Integer) As Integer
-    Public Declare Function EnumProcessModules Lib "psapi.dll" (ByVal hProcess As Integer, ByRef lphModule As IntPtr, ByVal cb As Integer, ByRef cbNeeded As IntPtr) As Integer
+    Public Declare Function EnumProcessModules Lib "psapi.dll" (ByVal hProcess As Integer, ByRef lphModule As Integer, ByVal cb As Integer, ByRef cbNeeded As Integer) As Integer
 
     ''' <summary>
     ''' Five Integers (20 bytes) plus 128 ANSI characters make 148 bytes, the size getVersion stores
@@ -322,11 +322,11 @@ Module klib
 
                 Dim cbNeeded As Integer
                 Dim szModuleFile As String
-                Dim process_array(MODULE_SIZE) As Long
+                Dim process_array(MODULE_SIZE) As Integer
 
                 cbNeeded = 0
-                dwSize = ARRAY_SIZE * 8
-                Dim module_array(ARRAY_SIZE) As Long
+                dwSize = ARRAY_SIZE * 4
+                Dim module_array(ARRAY_SIZE) As Integer
                 name = EnumProcesses(module_array(1), dwSize, cbNeeded)
                 l = cbNeeded / 4
                 For i = 1 To l
@@ -335,8 +335,11 @@ Module klib
                         name = EnumProcessModules(m, process_array(1), MODULE_SIZE, j)
                         If name Then
                             szModuleFile = Space(MAX_PATH)
-                            name = 500
+                            name = MAX_PATH
                             length = GetModuleFileNameExA(m, process_array(1), szModuleFile, name)
+                            If InStr(1, UCase(Left(szModuleFile, length)), UCase(Process), CompareMethod.Binary) > 0 Then
+                                IsRunningFlag = True
+                            End If
                         End If
                     End If
                     name = CloseHandle(m)

@@ -257,7 +257,7 @@ Module startup
                         SvcReplace = -1
                         LogManagement.WriteLog(LogNum, "ICCPAService入れ替えモード")
                         LogManagement.WriteLog(LogNum, "ICCPNukkros.exeを実行")
-                        Shell(GetAppPath() & "\ICCPNukkros.exe", vbMinimizedNoFocus, True, 60000)
+                        Shell("""" & GetAppPath() & "\ICCPNukkros.exe""", vbMinimizedNoFocus, True, 60000)
                         LogManagement.WriteLog(LogNum, "ICCPNukkros.exeの実行終了")
                         Dim SvcStop As New System.ServiceProcess.ServiceController("ICCPAService")
                         Try
@@ -536,7 +536,7 @@ Module startup
                             End If
                             LogManagement.WriteLog(LogNum, "再起動用のプログラムの起動確認")
                             If System.IO.File.Exists(GetAppPath() & "\SYTAREXAnuKKros.exe") Then
-                                Shell(GetAppPath() & "\SYTAREXAnuKKros.exe", vbMinimizedFocus)
+                                Shell("""" & GetAppPath() & "\SYTAREXAnuKKros.exe""", vbMinimizedFocus)
                                 LogManagement.WriteLog(LogNum, "終了プログラムを起動")
                                 ' Shell does not wait for the stop program, so the pause gives it
                                 ' time to start before its exit is polled.
@@ -613,7 +613,7 @@ Module startup
                                 End If
                                 LogManagement.WriteLog(LogNum, "再起動用のプログラムの起動確認")
                                 If System.IO.File.Exists(GetAppPath() & "\SYTAREXAnuKKros.exe") Then
-                                    Shell(GetAppPath() & "\SYTAREXAnuKKros.exe", vbMinimizedFocus)
+                                    Shell("""" & GetAppPath() & "\SYTAREXAnuKKros.exe""", vbMinimizedFocus)
                                     LogManagement.WriteLog(LogNum, "終了プログラムを起動")
                                     Thread.Sleep(5000)
                                 Else
@@ -703,13 +703,13 @@ End_Of_Control:
                     If System.IO.File.Exists(Addon_DIR & Addon_FILE) Then
                         ' Shell starts the installer without waiting. The 5 s pause only spaces
                         ' out the launches.
-                        Shell(Addon_DIR & Addon_FILE, vbMinimizedFocus)
+                        Shell("""" & Addon_DIR & Addon_FILE & """", vbMinimizedFocus)
                         LogManagement.WriteLog(LogNum, Addon_DIR & Addon_FILE & "実行")
                         Thread.Sleep(5000)
                     Else
                         Addon_DIR = GetAppPath() & "\"
                         If System.IO.File.Exists(Addon_DIR & Addon_FILE) Then
-                            Shell(Addon_DIR & Addon_FILE, vbMinimizedFocus)
+                            Shell("""" & Addon_DIR & Addon_FILE & """", vbMinimizedFocus)
                             LogManagement.WriteLog(LogNum, Addon_DIR & Addon_FILE & "実行")
                             Thread.Sleep(5000)
                         End If
@@ -726,13 +726,13 @@ End_Of_Control:
 
                     LogManagement.WriteLog(LogNum, Addon_DIR & "操作パス")
                     If System.IO.File.Exists(Addon_DIR & Addon_FILE) Then
-                        Shell(Addon_DIR & Addon_FILE, vbMinimizedFocus)
+                        Shell("""" & Addon_DIR & Addon_FILE & """", vbMinimizedFocus)
                         LogManagement.WriteLog(LogNum, Addon_DIR & Addon_FILE & "実行")
                         Thread.Sleep(5000)
                     Else
                         Addon_DIR = GetAppPath() & "\"
                         If System.IO.File.Exists(Addon_DIR & Addon_FILE) Then
-                            Shell(Addon_DIR & Addon_FILE, vbMinimizedFocus)
+                            Shell("""" & Addon_DIR & Addon_FILE & """", vbMinimizedFocus)
                             LogManagement.WriteLog(LogNum, Addon_DIR & Addon_FILE & "実行")
                             Thread.Sleep(5000)
                         End If
@@ -742,13 +742,13 @@ End_Of_Control:
                     Addon_DIR = GetAppPath() & "\..\UPDATE\Operation64\"
                     Addon_FILE = "VCR140x86.exe"
                     If System.IO.File.Exists(Addon_DIR & Addon_FILE) Then
-                        Shell(Addon_DIR & Addon_FILE, vbMinimizedFocus)
+                        Shell("""" & Addon_DIR & Addon_FILE & """", vbMinimizedFocus)
                         LogManagement.WriteLog(LogNum, Addon_DIR & Addon_FILE & "実行")
                         Thread.Sleep(5000)
                     Else
                         Addon_DIR = GetAppPath() & "\"
                         If System.IO.File.Exists(Addon_DIR & Addon_FILE) Then
-                            Shell(Addon_DIR & Addon_FILE, vbMinimizedFocus)
+                            Shell("""" & Addon_DIR & Addon_FILE & """", vbMinimizedFocus)
                             LogManagement.WriteLog(LogNum, Addon_DIR & Addon_FILE & "実行")
                             Thread.Sleep(5000)
                         End If
@@ -762,13 +762,13 @@ End_Of_Control:
                     Addon_DIR = GetAppPath() & "\..\UPDATE\OperationV\"
                     Addon_FILE = "VCR140x86.exe"
                     If System.IO.File.Exists(Addon_DIR & Addon_FILE) Then
-                        Shell(Addon_DIR & Addon_FILE, vbMinimizedFocus)
+                        Shell("""" & Addon_DIR & Addon_FILE & """", vbMinimizedFocus)
                         LogManagement.WriteLog(LogNum, Addon_DIR & Addon_FILE & "実行")
                         Thread.Sleep(5000)
                     Else
                         Addon_DIR = GetAppPath() & "\"
                         If System.IO.File.Exists(Addon_DIR & Addon_FILE) Then
-                            Shell(Addon_DIR & Addon_FILE, vbMinimizedFocus)
+                            Shell("""" & Addon_DIR & Addon_FILE & """", vbMinimizedFocus)
                             LogManagement.WriteLog(LogNum, Addon_DIR & Addon_FILE & "実行")
                             Thread.Sleep(5000)
                         End If

@@ -7,11 +7,11 @@ Imports System.Math
 
 ''' <summary>
 ''' Finds the external control module's window and sends it commands. The enumeration callback reads
-''' ProID and WinCaption from shared fields that are set just before EnumWindows runs.
+''' ProIDs and WinCaption from shared fields that are set just before EnumWindows runs.
 ''' </summary>
 Public Class ExtModComm
     Private Declare Function SendMessage Lib "User32.dll" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
-    Private Shared ProID As Integer
+    Private Shared ProIDs As New List(Of Integer)
     Private Shared WinCaption As String
     Private Shared ExhWnd As IntPtr
 
@@ -60,9 +60,10 @@ Public Class ExtModComm
         Dim Strs As String
         Strs = ""
 
-        ' When several processes share the name, only the last one's Id is kept.
+        ' Every process of that name is kept: any of them may own the window.
+        ProIDs.Clear()
         For cnt = 0 To UB
-            ProID = prs(cnt).Id
+            ProIDs.Add(prs(cnt).Id)
         Next cnt
 
 
@@ -92,7 +93,7 @@ Public Class ExtModComm
 
         ' Both the process id and the exact caption must match. Enumeration continues afterwards,
         ' so the last matching window wins.
-        If pid = ProID And WinCaption = s.ToString Then
+        If ProIDs.Contains(pid) And WinCaption = s.ToString Then
             ExhWnd = hWnd
         End If
         ' A nonzero return tells EnumWindows to keep enumerating.

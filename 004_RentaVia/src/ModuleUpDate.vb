@@ -13,7 +13,8 @@ Public Class ModuleUpDate
         Dim RetVal As Integer
         Dim RetMax As Integer
         Dim Upd As New RentaVia.UpDateFile
-        ' Starts at 1 so any return before a group completes reports failure.
+        ' Starts at 1, and each group sets it back to 1, so any return before a group completes
+        ' reports failure.
         RetVal = 1 'default ERROR
         Upd.Execute_Update_Log = ""
         Execute_Update_Log = ""
@@ -53,6 +54,7 @@ Public Class ModuleUpDate
         ' The upper bound is inclusive, so GetMaxGroupNum is used as the highest group index.
         For lg = 0 To RetMax
             Upd.NowGroup = lg
+            RetVal = 1
             'アプリ停止
             Me.WriteLog("プロセス削除スタート")
             WK3_Int = Upd.DestroyApp()

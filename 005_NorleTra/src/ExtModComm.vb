@@ -23,7 +23,7 @@ Public Class ExtModComm
         ByVal hWnd As IntPtr, ByRef lpdwProcessId As Integer) As Integer
 
     Private Delegate Function EnumerateWindowsCallback(ByVal hWnd As IntPtr, ByVal lParam As Integer) As Integer
-    Private Shared ProID As Integer
+    Private Shared ProIDs As New List(Of Integer)
     Private Shared WinCaption As String
     Private Shared ExhWnd As IntPtr
     Const LogNum As Integer = 1
@@ -59,6 +59,7 @@ Public Class ExtModComm
             Dim uProcess As PROCESSENTRY32
             '   使用する前にdwSize要素を初期化しておかないとエラーになる
             uProcess.dwSize = Len(uProcess)
+            ProIDs.Clear()
 
             '   システムの最初のプロセスに関する情報を取得する
             result = Process32First(hProcessSnap, uProcess)
@@ -74,13 +75,13 @@ Public Class ExtModComm
                 If InStr(1, UCase(FileName), UCase(ModName), _
                     CompareMethod.Binary) > 0 Then
 
-                    ProID = uProcess.th32ProcessID
+                    ProIDs.Add(uProcess.th32ProcessID)
                     WriteLog(LogNum, "Hit " & uProcess.szExeFile & " PID=" & uProcess.th32ProcessID.ToString)
-                    Dim hProc As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessById(uProcess.th32ProcessID)
-
                     Try
-                        am = hProc.MainWindowHandle
-                        h = am.ToInt32
+                        Using hProc As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessById(uProcess.th32ProcessID)
+                            am = hProc.MainWindowHandle
+                            h = am.ToInt32
+                        End Using
                     Catch ex As Exception
                         h = 1234
                     End Try
@@ -111,7 +112,7 @@ Public Class ExtModComm
 
         WriteLog(LogNum, "Title=" & windowClass.ToString & " PID=" & tProcessID.ToString)
 
-        If tProcessID = ProID And WinCaption = windowClass.ToString Then
+        If ProIDs.Contains(tProcessID) And WinCaption = windowClass.ToString Then
             WriteLog(LogNum, "HIT Title=" & windowClass.ToString & _
                                 " PID=" & tProcessID.ToString & _
                                 " hWnd=" & hWnd.ToInt32)
