@@ -169,7 +169,7 @@ Module klib
                     i = EnumProcesses(us_id(0), cb, cbNeeded)
                 End While
                 RecCount = cbNeeded / 4
-                For Loop1 = 1 To RecCount
+                For Loop1 = 0 To RecCount - 1
                     ' 1024 + 16 = 1040 requests query and memory-read rights, which reading module
                     ' names needs.
                     test_id = OpenProcess(PROCESS_QUERY_INFORMATION + PROCESS_VM_READ, 0, us_id(Loop1))
@@ -179,7 +179,7 @@ Module klib
                         i = EnumProcessModules(test_id, ModuleHandles(0), 200, cbNeeded)
                         If i Then
                             tempstring = Space(MAX_PATH)
-                            ModuleNameSize = 500
+                            ModuleNameSize = MAX_PATH
                             i = GetModuleFileNameExA(test_id, ModuleHandles(0), tempstring, ModuleNameSize)
                             If InStr(1, UCase(Left(tempstring, i)), UCase(Process)) > 0 Then
                                 Ret = True

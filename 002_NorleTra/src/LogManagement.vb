@@ -129,7 +129,7 @@ ExitWithError:
         Loop
         ' Deletes at most one file per rotation. With NumLogs 5, four rotated files found means
         ' the oldest is deleted, leaving three plus the new one.
-        If HitCount >= NumOfLogs(LogIdx) - 1 Then
+        If HitCount >= NumOfLogs(LogIdx) - 1 And OldestName <> "" Then
             Kill(OldestName)
         End If
         'Rotate log file

@@ -253,9 +253,7 @@ Public Class ModuleUpDate
         Errorx = 0
 
         Try
-            ' This constructor requests read and write access, so a read-only or locked file also
-            ' yields 1.
-            reade = New FileStream(FileName, FileMode.Open)
+            reade = New FileStream(FileName, FileMode.Open, FileAccess.Read)
         Catch ex As Exception
             Errorx = 1 'XML読込みに失敗した
 

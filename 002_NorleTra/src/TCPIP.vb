@@ -159,21 +159,6 @@ L2:     FileClose(Fno)
         Return 1
     End Function
 
-    ''' <summary>
-    ''' Reads a line a byte at a time, so that the file bytes that may follow it stay in the stream
-    ''' for GetFile. Returns Nothing at the end of the stream.
-    ''' </summary>
-    Private Function ReadLine(ByVal Stream As IO.Stream) As String
-        Dim Line As New IO.MemoryStream
-        Dim B As Integer = Stream.ReadByte()
-        If B = -1 Then Return Nothing
-        Do Until B = -1 Or B = 10
-            If B <> 13 Then Line.WriteByte(CByte(B))
-            B = Stream.ReadByte()
-        Loop
-        Return Encoding.UTF8.GetString(Line.ToArray())
-    End Function
-
 
     Public Sub SendEvent_Lis(ByVal Command As String, ByVal msg As String, ByVal WtStreem As StreamWriter)
         Dim e As NorleTra.TCPIPEventParam = New NorleTra.TCPIPEventParam

@@ -867,7 +867,7 @@ Public Class UpDateFile
         Dim rt As Integer
         rt = 0
         Try
-            FS = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
+            FS = New System.IO.FileStream(FileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         Catch ex As Exception
             rt = 1
             XMLInput = rt

@@ -30,7 +30,7 @@ Public Class Config
         ReturnValue = 0
         Try
             ' FileMode.Open requires the file to exist already.
-            f = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
+            f = New System.IO.FileStream(FileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         Catch ex As Exception
             ReturnValue = 1
             Return (1)

@@ -673,7 +673,7 @@ DoneStartUp:
                         rk = ProcessDEF.EnumProcessModules(hProcess, lphModule(1), 200, cbNeeded)
                         If (rk <> 0) Then
                             lpExeName = Space(260)
-                            nSize = 500
+                            nSize = 260
                             rk = ProcessDEF.GetModuleFileNameExA(hProcess, lphModule(1), lpExeName, nSize)
                             ' GetModuleFileNameExA returns the name length, so Left removes the
                             ' space padding.

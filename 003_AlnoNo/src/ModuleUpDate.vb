@@ -193,7 +193,7 @@ Public Class ModuleUpDate
         Try
             ' On open failure the function returns before fs is assigned, so the Close below only
             ' runs on an opened stream.
-            fs = New FileStream(FileName, FileMode.Open)
+            fs = New FileStream(FileName, FileMode.Open, FileAccess.Read)
         Catch ex As Exception
             XMLInputX = &H1
             Exit Function

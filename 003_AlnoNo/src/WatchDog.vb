@@ -692,7 +692,7 @@ Public Class WatchDog
                         If PS Then
                             Dim length As Integer
                             ModuleName = Space(260)
-                            length = 500
+                            length = 260
                             PS = GetModuleFileNameExA(hProcess, ModuleIs(1), ModuleName, length)
                             If InStr(1, UCase(Left(ModuleName, PS)), UCase(Process)) > 0 Then
                                 Ret = True

@@ -208,7 +208,7 @@ Module startup
                         Result = ProcessDEF.EnumProcessModules(hModule, PrBuffer(1), 200, ModelHandle)
                         If Result <> 0 Then
                             ModName = Space(260)
-                            BufLen = 500
+                            BufLen = 260
                             Result = ProcessDEF.GetModuleFileNameExA(hModule, PrBuffer(1), ModName, BufLen)
                             If InStr(1, UCase(Left(ModName, Result)), UCase(Process), vbBinaryCompare) > 0 Then
                                 IsRunning = True

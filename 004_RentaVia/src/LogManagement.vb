@@ -38,6 +38,7 @@ Module LogManagement
 		Exit Function
 		' return false if there's an error
 ErrMngr: 
+		If fn <> 0 Then FileClose(fn)
 		WriteLog = False
 	End Function
 	
@@ -62,6 +63,7 @@ ErrMngr:
 		WriteLogNoRotate = True
 		Exit Function
 ErrMngr: 
+		If fn <> 0 Then FileClose(fn)
 		WriteLogNoRotate = False
 	End Function
 	
@@ -102,7 +104,7 @@ ErrMngr:
 		Loop
 		' NumOfLogs counts the live log plus its archives. With 5, finding 4 archives deletes the
 		' oldest, and the rename below brings the count back to 4.
-		If cnt >= NumOfLogs(LogIdx) - 1 Then Kill(name)
+		If cnt >= NumOfLogs(LogIdx) - 1 And name <> "" Then Kill(name)
 		' getTime overwrote these shared strings during the loop, so they must be set after it.
 		YearStr = LTrim(RTrim(Str(Year(Now))))
 		' Zero-padding keeps every field a fixed width, so the name matches WildChar and getTime's

@@ -185,7 +185,7 @@ Public Class ModuleUpDate
         Dim LoopCount As Integer
         LoopCount = 0
         Try
-            fs = New IO.FileStream(FileName, IO.FileMode.Open)
+            fs = New IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read)
         Catch ex As Exception
             LoopCount = 1
             Return LoopCount

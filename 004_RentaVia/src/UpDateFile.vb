@@ -452,7 +452,7 @@ Public Class UpDateFile
                     Dim myProcesses() As System.Diagnostics.Process
                     Dim MaxArray As Integer
 
-                    myProcesses = System.Diagnostics.Process.GetProcessesByName(ProInfo(idx2).ProcessName)
+                    myProcesses = System.Diagnostics.Process.GetProcessesByName(ProInfo(idx2).ProcessName).Where(Function(P) P.Id = ProInfo(idx2).id).ToArray()
                     Try
                         MaxArray = UBound(myProcesses)
                     Catch Ex As Exception
@@ -817,7 +817,7 @@ Public Class UpDateFile
         RetCode = 0
         Try
             ' File open
-            fs = New FileStream(FileName, FileMode.Open)
+            fs = New FileStream(FileName, FileMode.Open, FileAccess.Read)
         Catch e As Exception
             RetCode = 1
             XMLInput = RetCode

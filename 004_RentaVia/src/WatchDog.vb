@@ -953,7 +953,7 @@ System.Reflection.Assembly.GetExecutingAssembly.Location)
                         bRet = ProcessDEF.EnumProcessModules(hProcess, ModuleHandles(1), 200, BytesReturned)
                         If bRet Then
                             ModuleName = Space(260)
-                            cb = 500
+                            cb = 260
                             bRet = ProcessDEF.GetModuleFileNameExA(hProcess, ModuleHandles(1), ModuleName, cb)
                             If InStr(1, UCase(Left(ModuleName, bRet)), UCase(Process)) > 0 Then
                                 RETPRO = True

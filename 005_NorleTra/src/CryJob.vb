@@ -196,7 +196,7 @@ Module CryJob
             If y > 9 Then
                 x2 = decode_crytbl_nd(x1)
                 If DecDat2 = 0 Then
-                    If x2 < 128 Then
+                    If x2 < 128 Or (x2 >= &HA1 And x2 <= &HDF) Then
                         DecData = DecData & Chr(x2)
                     Else
                         DecDat2 = x2
@@ -312,7 +312,7 @@ Module CryJob
         stl = st.Length
         CryEncodeData(st, stl, EncData, EncLen)
 
-        WriteEncFile(FileName, EncData)
+        Return WriteEncFile(FileName, EncData)
 
     End Function
 

@@ -301,11 +301,10 @@ Public Class Form1
 
                 Dim ret_version As Integer
                 ret_version = getVersion()
-                ' The path is wrapped in quotes only when getVersion returns 1.
                 If ret_version = 1 Then
                     CommandStr = """" & GetAppPath() & "\SYTAREXAnuKKros.exe" & """"
                 Else
-                    CommandStr = GetAppPath() & "\SYTAREXAnuKKros.exe"
+                    CommandStr = """" & GetAppPath() & "\SYTAREXAnuKKros.exe" & """"
                 End If
                 Call Shell(CommandStr, AppWinStyle.MinimizedFocus)
                 result = WaitWithStartUp("SYTAREXAnuKKros", 60)
@@ -502,7 +501,7 @@ Public Class Form1
 
                     'ENDセッションの起動
                     If File.Exists(GetAppPath() & "\SYTAREXAnuKKros.exe") Then
-                        Call Shell(GetAppPath() & "\SYTAREXAnuKKros.exe", AppWinStyle.MinimizedFocus)
+                        Call Shell("""" & GetAppPath() & "\SYTAREXAnuKKros.exe""", AppWinStyle.MinimizedFocus)
                         Call WriteLog(LogNum, "Activate end session program")
                         ' A fixed 5-second pause follows the launch, before the exit wait starts.
                         System.Threading.Thread.Sleep(5000)
@@ -521,7 +520,6 @@ Public Class Form1
                     End If
                     'レジストリ、ファイルのクリーニング
                     NtRet = 0
-                    WriteErrLogCR(NtRet)
                     If NtRet = 0 Or NtRet = 9 Then
                         If File.Exists(ModuleXMLPath & "AgUd2.XML") = True Then
                             UpDateResult = UpDateMain(ModuleXMLPath & "AgUd2.XML")
@@ -529,6 +527,7 @@ Public Class Form1
                                 'アップデートエラー
                             End If
                             NtRet = CleanReg(Ret)
+                            WriteErrLogCR(NtRet)
                             ' A 5-second pause separates CleanReg from SetReg.
                             System.Threading.Thread.Sleep(5000)
                             NtRet = SetReg(Ret)
@@ -598,7 +597,7 @@ Public Class Form1
 
                     'ENDセッションの起動
                     If File.Exists(GetAppPath() & "\SYTAREXAnuKKros.exe") Then
-                        Call Shell(GetAppPath() & "\SYTAREXAnuKKros.exe", AppWinStyle.MinimizedFocus)
+                        Call Shell("""" & GetAppPath() & "\SYTAREXAnuKKros.exe""", AppWinStyle.MinimizedFocus)
                         Call WriteLog(LogNum, "Activate end session program.")
                         System.Threading.Thread.Sleep(5000)
                     Else
@@ -616,7 +615,6 @@ Public Class Form1
 
                         'レジストリ、ファイルのクリーニング
                         NtRet = 0
-                        WriteErrLogCR(NtRet)
                         If NtRet = 0 Or NtRet = 9 Then
                             If File.Exists(ModuleXMLPath & "AgUd2.XML") = True Then
                                 UpDateResult = UpDateMain(ModuleXMLPath & "AgUd2.XML")
@@ -624,6 +622,7 @@ Public Class Form1
                                     'アップデートエラー
                                 End If
                                 NtRet = CleanReg(Ret)
+                                WriteErrLogCR(NtRet)
                                 System.Threading.Thread.Sleep(5000)
                                 NtRet = SetReg(Ret)
                                 WriteErrLogSR(NtRet)

@@ -49,6 +49,7 @@ Module LogManagement
         Rotate(LogIdx)
         Return True
 Err_handle:
+        If no <> 0 Then FileClose(no)
         Return False
     End Function
 
@@ -85,6 +86,7 @@ Err_handle:
         FileClose(no)
         Return True
 Err_handle:
+        If no <> 0 Then FileClose(no)
         Return False
     End Function
 
@@ -129,7 +131,7 @@ Err_handle:
         Loop
 
         ' ログファイルの数が上限に達していたら一番古いのログファイルを消す
-        If (NumExisting >= NumOfLogs(LogIdx) - 1) Then
+        If (NumExisting >= NumOfLogs(LogIdx) - 1) And oldestlogname <> "" Then
             ' Removing one file keeps the rotated files plus the live log at NumOfLogs.
             Kill(oldestlogname)
         End If

@@ -175,7 +175,7 @@ Public Class ModuleUpDate
 
         XMLInputX = 0
         Try
-            myStream = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
+            myStream = New System.IO.FileStream(FileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         Catch ex As Exception
             XMLInputX = 1                                                           'XML読込み失敗 
             Exit Function

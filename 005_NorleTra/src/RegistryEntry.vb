@@ -33,8 +33,7 @@ Friend Class RegistryEntry
 #Region "INIT"
 
     ''' <summary>
-    ''' Returns -1 with a count of 0 when the key cannot be opened, otherwise 0. Call it once per
-    ''' instance, because NumOfKeys is not reset before enumerating.
+    ''' Returns -1 with a count of 0 when the key cannot be opened, otherwise 0.
     ''' </summary>
     Public Function Init(ByRef hKey As Integer, ByRef strPath As String) As Integer
 
@@ -52,6 +51,7 @@ Friend Class RegistryEntry
             Exit Function
         End If
 
+        NumOfKeys = 0
         Do
             ' Each name is read into a 256-character buffer.
             RetStrLen = 256
@@ -73,6 +73,7 @@ Friend Class RegistryEntry
             SubKeys(NumOfKeys) = RetStr
 
         Loop
+        RegCloseKey(lKeyValue)
 
         Init = 0
     End Function

@@ -39,6 +39,7 @@ Module RegistryWrap
                 key = ParentKey.CreateSubKey(SubKey)
             End If
             key.SetValue(ValueName, Value)
+            key.Close()
         Catch e As Exception
             'nothing
         End Try
@@ -50,11 +51,12 @@ Module RegistryWrap
     ''' </summary>
     Sub DeleteRegistry(ByVal ParentKey As Microsoft.Win32.RegistryKey, ByVal SubKey As String, ByVal ValueName As String)
         Try
-            Dim key As Microsoft.Win32.RegistryKey = ParentKey.OpenSubKey(SubKey, True)
-            If key Is Nothing Then
-                Return
-            End If
-            key.DeleteValue(ValueName)
+            Using key As Microsoft.Win32.RegistryKey = ParentKey.OpenSubKey(SubKey, True)
+                If key Is Nothing Then
+                    Return
+                End If
+                key.DeleteValue(ValueName)
+            End Using
         Catch e As Exception
             'nothing
         End Try
@@ -84,12 +86,13 @@ Module RegistryWrap
     ''' </summary>
     Sub ReadRegistry(ByVal ParentKey As Microsoft.Win32.RegistryKey, ByVal SubKey As String, ByVal ValueName As String, ByRef Value As Object)
         Try
-            Dim key As Microsoft.Win32.RegistryKey = ParentKey.OpenSubKey(SubKey, False)
-            If key Is Nothing Then
-                Value = ""
-                Return
-            End If
-            Value = key.GetValue(ValueName)
+            Using key As Microsoft.Win32.RegistryKey = ParentKey.OpenSubKey(SubKey, False)
+                If key Is Nothing Then
+                    Value = ""
+                    Return
+                End If
+                Value = key.GetValue(ValueName)
+            End Using
         Catch e As Exception
             Value = ""
         End Try
@@ -112,13 +115,14 @@ Module RegistryWrap
         If r <> 0 Then Exit Function
         ' Get the data type
         lResult = RegQueryValueEx(hKey2, strValue, 0, Kind, 0, lpcbData)
-        If Kind <> REG_SZ Then Exit Function ' If the key is not of type REG_SZ then exit this function
+        If Kind <> REG_SZ Then RegCloseKey(hKey2) : Exit Function ' If the key is not of type REG_SZ then exit this function
 
         ' The size includes the terminator. For example, "abc" reports 4, gets a 4-character
         ' buffer, and the null at position 4 is cut below.
         temp = Space(lpcbData)
 
         lResult = RegQueryValueExString(hKey2, strValue, 0, 0, temp, lpcbData)
+        RegCloseKey(hKey2)
 
         If lResult <> 0 Then Exit Function
 

@@ -208,6 +208,7 @@ Module Service
                             " An error has occurred:[" & Err.LastDllError & "]["
             MessageString = MessageString & (FormatSystemMessage(Err.LastDllError) & "]")
             WriteLog(LogNum, MessageString)
+            CloseServiceHandle(CInt(tmp))
             GoTo ExitRoutine
         End If
 

@@ -66,7 +66,7 @@ Public Class TCPIP
                         End Select
                         TransMode = 0
                     Else
-                        receiveStr = SReader.ReadLine()                              '受信処理
+                        receiveStr = ReadLine(tcpClinet.GetStream())                 '受信処理
                     End If
                     If receiveStr.Length > 0 Then
                         retCode = (System.Environment.TickCount \ 1000) & ":"
@@ -111,10 +111,14 @@ EndErrVoid:
         Rcount = 0
 
         nFiles = FreeFile()
+        ' A failed read or write closes the file and gives 1; -1 first ends the handling of Kill's
+        ' error 53, so that ErrClose takes them.
+        On Error GoTo -1
+        On Error GoTo ErrClose
         FileOpen(nFiles, FileName, OpenMode.Binary, OpenAccess.Write)
-        Do '指定サイズに達するまでデータを受信する
-            'データを受信する
-            ReadByte = TcpClient.GetStream().Read(receiveBuf, 0, 2048)
+        Do While Rcount < FileSize '指定サイズに達するまでデータを受信する
+            'データを受信する（ファイルの後のデータは読まない）
+            ReadByte = TcpClient.GetStream().Read(receiveBuf, 0, Math.Min(2048, FileSize - Rcount))
             If ReadByte <= 0 Then
                 FileClose(nFiles)
                 Return 1
@@ -125,9 +129,12 @@ EndErrVoid:
             'まだ必要なデータは続いているか調べる
             System.Array.Copy(receiveBuf, receiveAll, ReadByte)
             FilePut(nFiles, receiveAll)
-        Loop While Rcount < FileSize
+        Loop
         FileClose(nFiles)
         Return 0
+ErrClose:
+        FileClose(nFiles)
+        Return 1
     End Function
 
     Private Function DecodeCharToString(ByVal Buffer() As Char, ByVal bytesTotal As Object) As String
@@ -137,7 +144,7 @@ EndErrVoid:
 
         ReDim Ch_msg(bytesTotal - 1)
         For ChIndex = 0 To bytesTotal - 1
-            Ch_msg(ChIndex) = Asc(Buffer(ChIndex))
+            Ch_msg(ChIndex) = AscW(Buffer(ChIndex)) And &HFF
         Next
         msg = ""
         For ChIndex = 0 To bytesTotal - 1 '受信コードの選択
@@ -212,7 +219,7 @@ EndErrVoid:
                         End Select
                         TransMode = 0
                     Else
-                        receiveStr = SReader.ReadLine()                              '受信処理
+                        receiveStr = ReadLine(tcpClinet.GetStream())                 '受信処理
                     End If
                     If receiveStr.Length > 0 Then
                         retCode = (System.Environment.TickCount \ 1000) & ":"
@@ -243,10 +250,11 @@ EndErrVoid:
     Public Function StartReceive()
         Reve_thread = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf Init_n_StartReceive))  'スレッドを生成
         Reve_thread.IsBackground = True                                                                             'メインスレッドが終了すると破棄する
-        Reve_thread.Start()                                             'スレッドの開始
         Rev_Start = 0
+        Reve_thread.Start()                                             'スレッドの開始
 
-        While Rev_Start = 1
+        ' スレッドが開始する(Rev_Start = 1)まで待つ
+        While Rev_Start = 0
             System.Windows.Forms.Application.DoEvents()
         End While
     End Function

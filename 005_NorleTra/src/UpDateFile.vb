@@ -505,7 +505,7 @@ Public Class UpDateFile
                 While TryNum = 0
                     '動作中なら終了する
 
-                    lProcessArray = System.Diagnostics.Process.GetProcessesByName(ProInfo(lLoop).ProcessName)
+                    lProcessArray = System.Diagnostics.Process.GetProcessesByName(ProInfo(lLoop).ProcessName).Where(Function(P) P.Id = ProInfo(lLoop).id).ToArray()
                     Try
                         UbdProArray = UBound(lProcessArray)
                     Catch ex As Exception
@@ -735,7 +735,7 @@ Public Class UpDateFile
                                         lAttributeRestore = True
                                     End If
                                 End If
-                                System.IO.File.Copy(lModuleName, lModuleName & ".BAK", True)
+                                If System.IO.File.Exists(lModuleName) Then System.IO.File.Copy(lModuleName, lModuleName & ".BAK", True)
                                 If lAttributeRestore = True Then
                                     System.IO.File.SetAttributes(lModuleName & ".BAK", System.IO.File.GetAttributes(lModuleName & ".BAK") Or FileAttributes.Hidden)
                                 End If
@@ -746,6 +746,9 @@ Public Class UpDateFile
                             End Try
 
                         End If
+                    End If
+                    'バックアップに失敗したら上書きしない
+                    If ChangeFiles(l).CopyStatus = 0 Then
                         '属性の反転
                         Dim lModAttributeRestore As Boolean
                         lModAttributeRestore = False
@@ -779,7 +782,8 @@ Public Class UpDateFile
 
                         End Try
                         Try
-                            System.IO.File.Delete(lSource)
+                            'コピーに失敗したら元ファイルを残す
+                            If ChangeFiles(l).CopyStatus = 0 Then System.IO.File.Delete(lSource)
                         Catch ex As Exception
 
                         End Try
@@ -912,7 +916,7 @@ Public Class UpDateFile
         Dim Filestream As System.IO.FileStream
         errmsg = 0
         Try
-            Filestream = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
+            Filestream = New System.IO.FileStream(FileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         Catch ex As Exception
             errmsg = 1
             Return errmsg

@@ -202,7 +202,7 @@ Module klib
                         KmRet = EnumProcessModules(KmErrPos, KmObjectIDs(1), 200, KmRtn)
                         If KmRet <> 0 Then
                             sBuffer = Space(260)
-                            KmSize = 500
+                            KmSize = 260
                             KmRet = GetModuleFileNameExA(KmErrPos, KmObjectIDs(1), sBuffer, KmSize)
                             If InStr(1, UCase(Microsoft.VisualBasic.Left(sBuffer, KmRet)), UCase(Process)) > 0 Then KmIsRunning = True
                         End If

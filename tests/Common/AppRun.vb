@@ -12,6 +12,8 @@ Public Class AppRun
     Public Shared ReadOnly BinDir As String = AppDomain.CurrentDomain.BaseDirectory
     Public ReadOnly AppDir As String
     Public ReadOnly Procs As New List(Of Process)
+    ''' <summary>Environment variables the programs run with, beside those Run sets.</summary>
+    Public ReadOnly Env As New Dictionary(Of String, String)
     Private ReadOnly Runners As New List(Of String)
 
     Public Sub New()
@@ -137,6 +139,9 @@ Public Class AppRun
         Info.Environment("TMPDIR") = Path_("Temp")
         Info.Environment("MONO_REGISTRY_PATH") = Path_("Registry")
         Info.Environment("STANDIN_LOG") = Path_("StandIn.log")
+        For Each E In Env
+            Info.Environment(E.Key) = E.Value
+        Next
         Dim P As Process = Process.Start(Info)
         Procs.Add(P)
         Return P

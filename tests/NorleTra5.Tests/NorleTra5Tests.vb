@@ -38,9 +38,16 @@ Public Class NorleTra5Tests
             R.Install("NorleTra.exe", "AutoUp.exe")
             Dim Port As Integer = AppRun.FreePort()
             R.Settings(Port)
-            Dim Server = R.Server(Port)
-            Assert.True(R.Start("AutoUp.exe").WaitForExit(60000))
-            Assert.True(AppRun.Said(Server, "<- WDUpdateStatus FAILED"))
+            ' Under a double-byte code page (936 here), a line of Japanese text before Hallo leaves
+            ' the session as it was.
+            R.Env("LANG") = "zh_CN.UTF-8"
+            Dim P As Process = Nothing
+            Using Server = Peer.Accept(Port, Sub() P = R.Start("AutoUp.exe"))
+                Server.Send("お知らせ")
+                Assert.Equal("WDUpdateStatus FAILED", Server.Ask("Hallo"))
+                Server.Send("Bye")
+            End Using
+            Assert.True(P.WaitForExit(60000))
             Assert.Contains("Devmon.dllが見つかりません", R.Read("Log/UpDate.log"))
         End Using
         Using R As New AppRun()
