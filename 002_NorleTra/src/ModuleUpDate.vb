@@ -115,6 +115,19 @@ Public Class ModuleUpDate
                     End If
                     '出来なかったら中止
 
+                    'アップデートフォルダの場所を特定
+                    If cls.FoundPathIndex <> 0 Then
+                        rc = "[" & aa & "]該当モジュールを" & cls.FoundPathIndex + 1 & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
+                        For lp = 0 To cls.FoundPathIndex
+
+                            rc = rc & "[" & lp & "]" & cls.FoundPath(lp) & vbCrLf
+                        Next
+                        cls.WriteLog_EU(rc)
+                        Execute_Update_Log = cls.Execute_Update_Log
+                        Execute_UpDate = MessageText
+                        Exit Function
+                    End If
+
                     WriteLog(LogNum, "ファイル削除スタート")
 
                     '出来たら古いモジュールを削除
@@ -133,19 +146,6 @@ Public Class ModuleUpDate
                             End Select
                         Next
                         cls.WriteLog_EU(rc)
-                    End If
-
-                    'アップデートフォルダの場所を特定
-                    If cls.FoundPathIndex <> 0 Then
-                        rc = "[" & aa & "]該当モジュールを" & cls.FoundPathIndex + 1 & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
-                        For lp = 0 To cls.FoundPathIndex
-
-                            rc = rc & "[" & lp & "]" & cls.FoundPath(lp) & vbCrLf
-                        Next
-                        cls.WriteLog_EU(rc)
-                        Execute_Update_Log = cls.Execute_Update_Log
-                        Execute_UpDate = MessageText
-                        Exit Function
                     End If
                     'パスパラメータを展開
                     cls.ExpandPathParams()

@@ -20,8 +20,8 @@ Module AdminCheck
             '   Get the Windows Principal to check if the current account is an Administrator
             Dim AdminPrin As System.Security.Principal.WindowsPrincipal = New System.Security.Principal.WindowsPrincipal(AdminIdent)
             ' IsInRole checks the current process token, so a non-elevated administrator process
-            ' under UAC gets False.
-            Return AdminPrin.IsInRole("builtin\administrators")
+            ' under UAC gets False. The role goes by its SID, whatever the group's local name.
+            Return AdminPrin.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator)
         End If
 
         Return IsAdmin

@@ -18,9 +18,9 @@ Module CPUInfo
     Private Structure SYSTEM_INFO
         Dim dwOemID As Integer
         Dim dwPageSize As Integer
-        Dim lpMinimumApplicationAddress As Integer
-        Dim lpMaximumApplicationAddress As Integer
-        Dim dwActiveProcessorMask As Integer
+        Dim lpMinimumApplicationAddress As IntPtr
+        Dim lpMaximumApplicationAddress As IntPtr
+        Dim dwActiveProcessorMask As IntPtr
         Dim dwNumberOfProcessors As Integer
         Dim dwProcessorType As Integer
         Dim dwAllocationGranularity As Integer
@@ -62,7 +62,7 @@ Module CPUInfo
         Dim SpeedStr As String
 
         ' 先從 Registry 取得 CPU 速度 (HKEY_LOCAL_MACHINE)
-        Speed = RegistryWrap.getdword(&H80000002, "HARDWARE\DESCRIPTION\System\CentralProcessor\0", "~MfHz")
+        Speed = RegistryWrap.getdword(&H80000002, "HARDWARE\DESCRIPTION\System\CentralProcessor\0", "~MHz")
         ' A zero from the registry read means no usable value, so the speed is measured
         ' instead. Only processor 0 is consulted.
         If Speed = 0 Then

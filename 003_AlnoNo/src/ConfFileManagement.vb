@@ -18,7 +18,7 @@ Module ConfFileManagement
 	' connection default timeout, in seconds
 	Private Const ConnectionTimeOutDefault As Short = 300
 	
-	' default timeout between two sends, in seconds
+	' default timeout between two sends, in minutes
 	Private Const SendCountDownDefault As Short = 10
 	
 	'remote computer host address
@@ -109,7 +109,7 @@ Module ConfFileManagement
 		End If
 		
 		If Not SendCountDownFound Then
-			Output.SendCountDown = SendCountDownDefault
+			Output.SendCountDown = SendCountDownDefault * 60
 		End If
 		
 		If Not RemoteHostFound Then
@@ -136,7 +136,7 @@ Module ConfFileManagement
 conf_not_exist: 
 		WriteLog(LogIdx, "オプション　ファイル　を　あける　事が　できません　：" & Err.Description)
 		Output.ConnectionTimeOut = ConnectionTimeOutDefault
-		Output.SendCountDown = SendCountDownDefault
+		Output.SendCountDown = SendCountDownDefault * 60
 		Output.RemoteHost = RemoteHostDefault
 		Output.RemotePort = RemotePortDefault
 		Output.LogMaxSize = LogMaxSizeDefault
@@ -149,6 +149,7 @@ input_conf_error:
 		' overflow leaves its field unset: SendInterval=600 gives 36000, too big for a Short, so
 		' SendCountDown stays 0.
 		WriteLog(LogIdx, "オプション　ファイル　を　読む　事が　できません　：" & Err.Description)
+		FileClose(FreeNo)
 		
 		' check for empty values
 		If Not ConnectionTimeOutFound Then
@@ -156,7 +157,7 @@ input_conf_error:
 		End If
 		
 		If Not SendCountDownFound Then
-			Output.SendCountDown = SendCountDownDefault
+			Output.SendCountDown = SendCountDownDefault * 60
 		End If
 		
 		If Not RemoteHostFound Then
@@ -264,8 +265,6 @@ input_conf_error:
 					WriteLog(LogIdx, "Warning: Using default value: " & Str(RemotePortDefault))
 					cfg.RemotePort = RemotePortDefault
 				Else
-					' RemotePort is a Short, so a port above 32767 raises an overflow that ends
-					' parsing through the caller's handler.
 					cfg.RemotePort = Val(strOptValue)
 				End If
 				
@@ -279,8 +278,7 @@ input_conf_error:
 				' SendCountDown
 			Case "SENDINTERVAL"
 				' The file gives minutes and the field holds seconds: SendInterval=5 stores 300. A
-				' rejected value stores 600, while an absent option gets SendCountDownDefault from
-				' the caller. Any value above 546 overflows the Short.
+				' rejected or absent value stores 600. Any value above 546 overflows the Short.
 				SendCountDownFound = True
 				If Not IsNumeric(strOptValue) Then
 					WriteLog(LogIdx, "Error: Invalid value for the option " & strOptName & " Must be a number")
@@ -433,6 +431,7 @@ conf_not_exist:
 input_conf_error: 
 		' if file present with invalid options
 		WriteLog(LogIdx, "オプション　ファイル　を　読む　事が　できません　：" & Err.Description)
+		FileClose(FreeNo)
 		
 		' check for empty values
 		If Not ActivateLogFound Then

@@ -98,6 +98,7 @@ ErrorOpenFile:
 ErrorReadFile:
 
         WriteLog(LogIdx, "オプション　ファイル　を　読む　事が　できません　：" & Err.Description)
+        FileClose(handle)
 
         If Not ActivateLogFound Then AConf.ActivateLog = True
         If Not LogMaxSizeFound Then AConf.LogMaxSize = LogMaxSizeDefault
@@ -236,9 +237,7 @@ ErrorReadFile:
                     WriteLog(LogIdx, "Warning: Using default value: " & Str(RemotePortDefault))
                     cfg.RemotePort = RemotePortDefault
                 Else
-                    ' CShort caps the port at 32767, and larger values overflow as with
-                    ' MaxLogFiles.
-                    cfg.RemotePort = CShort(Val(RightSide))
+                    cfg.RemotePort = CInt(Val(RightSide))
                 End If
 
             ElseIf UpCaseLeftSide = "REMOTEHOST" Then

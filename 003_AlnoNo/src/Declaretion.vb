@@ -52,11 +52,6 @@ Module Declaretion
         Dim kMega = System.Math.Round(num / Mega, dec)
         Dim Kbyte = System.Math.Round(num / 1024, dec)
 
-        If kTera Mod 2 <> 0 Then kTera += 1
-        If kMega Mod 2 <> 0 Then kMega += 1
-        If Kbyte Mod 2 <> 0 Then Kbyte += 1
-
-
         If num >= Tera Then
             ' Str adds a leading space before non-negative numbers, so the trims remove it.
             ValueTXT = LTrim(RTrim(Str(kTera))) & " TB"

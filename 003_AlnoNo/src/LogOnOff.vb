@@ -187,8 +187,9 @@ Public Class LogOnOff
         Result = 1
         i = 60
         ' smTCPConnect is shared with other modules so only one of them talks to the server at a
-        ' time. This waits about 61 seconds, polling once a second, for it to drop to 0.
-        While startup.smTCPConnect <> 0
+        ' time. This waits about 61 seconds, polling once a second, for it to drop to 0, and
+        ' claims it in the same step.
+        While System.Threading.Interlocked.CompareExchange(startup.smTCPConnect, 1, 0) <> 0
             System.Windows.Forms.Application.DoEvents()
             System.Threading.Thread.Sleep(1000)        'Wait 1 second
             i -= 1
@@ -279,7 +280,7 @@ Public Class LogOnOff
 
         ReDim StrBuffer(bytesTotal - 1)
         For i = 0 To bytesTotal - 1
-            StrBuffer(i) = Asc(Buffer(i))
+            StrBuffer(i) = AscW(Buffer(i)) And &HFF
         Next
 
         ' The 100-character limit applies only in message-exchange mode.
@@ -414,8 +415,9 @@ Public Class LogOnOff
         ' the other steps for that tick.
         If ProgramStarted = True Then 'the program have just been loaded, send the startup info immidiatly
             LogManagement.WriteLog(LogNum, "Send StartUp Info")
-            StartConnection()
+            ' Cleared first: later ticks run while this one waits inside StartConnection.
             ProgramStarted = False
+            StartConnection()
             Exit Sub
         End If
 
@@ -472,7 +474,7 @@ Public Class LogOnOff
             If IsRunning("sytarexPwSvr") = False Then
             End If
             If IsRunning("ICCPMon") = False Then
-                Call Shell(VB6.GetPath() & "\ICCPMon.exe " & VB6.GetPath(), AppWinStyle.MinimizedFocus)
+                Call Shell("""" & VB6.GetPath() & "\ICCPMon.exe"" """ & VB6.GetPath() & """", AppWinStyle.MinimizedFocus)
             End If
         End If
 
@@ -485,7 +487,7 @@ Public Class LogOnOff
                 If (ICCWD_ReStartLaunch = 0) Then
                     ICCWD_ReStartLaunch = 1
                     Try
-                        Call Shell(klib.GetAppPath() & "\VeldeFen.exe", AppWinStyle.MinimizedFocus)
+                        Call Shell("""" & klib.GetAppPath() & "\VeldeFen.exe""", AppWinStyle.MinimizedFocus)
                     Catch ex As Exception
                         LogManagement.WriteLog(LogNum, "SYTAREXWatchDog再起動プログラムを起動出来ませんでした")
                     End Try

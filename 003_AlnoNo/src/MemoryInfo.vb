@@ -1,17 +1,16 @@
 Imports System.Runtime.InteropServices
 Module MemoryInfo
-    Public Declare Sub GlobalMemoryStatus Lib "kernel32" (ByRef lpBuffer As MEMORYSTATUS)
+    Public Declare Function GlobalMemoryStatusEx Lib "kernel32" (ByRef lpBuffer As MEMORYSTATUS) As Integer
     Private Const Tera As Double = 1024 ^ 4
     Private Const Giga As Integer = 1024 ^ 3
     Private Const Mega As Integer = 1024 ^ 2
     Public Function GetPhysMem() As Decimal
         Dim Mem_Status As MEMORYSTATUS
-        ' The length must be set before the call. Eight Integers make 32 bytes.
+        ' The length must be set before the call. Two Integers and seven 64-bit sizes make 64
+        ' bytes; the sizes are not capped at 4 GiB, whatever the process's bitness.
         Mem_Status.dwLength = Len(Mem_Status)
-        Call GlobalMemoryStatus(Mem_Status)
-        ' The total is read as a signed Integer, so 2 GiB or more shows as negative. Adding 2^32
-        ' restores it, so -2147483648 becomes 2147483648.
-        If Mem_Status.dwTotalPhys >= 0 Then GetPhysMem = Mem_Status.dwTotalPhys Else GetPhysMem = CDec(Mem_Status.dwTotalPhys) + CDec(2 ^ 32)
+        Call GlobalMemoryStatusEx(Mem_Status)
+        GetPhysMem = Mem_Status.dwTotalPhys
     End Function
     Public Function StrGetMem() As String
         Dim AmountOfMemoryFromAPI As Decimal
@@ -33,13 +32,15 @@ Module MemoryInfo
         '        Not in use or a reservation
         '    Number of unreserved and uncommitted memory bytes available
         '        in the process's address space
+        '    Number of unreserved and uncommitted bytes in the extended part of the address space
 
         Dim dwMemoryLoad As Integer
-        Dim dwTotalPhys As Integer
-        Dim dwAvailPhys As Integer
-        Dim dwTotalPageFile As Integer
-        Dim dwAvailPageFile As Integer
-        Dim dwTotalVirtual As Integer
-        Dim dwAvailVirtual As Integer
+        Dim dwTotalPhys As ULong
+        Dim dwAvailPhys As ULong
+        Dim dwTotalPageFile As ULong
+        Dim dwAvailPageFile As ULong
+        Dim dwTotalVirtual As ULong
+        Dim dwAvailVirtual As ULong
+        Dim dwAvailExtendedVirtual As ULong
     End Structure
 End Module

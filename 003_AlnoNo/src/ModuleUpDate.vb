@@ -79,6 +79,19 @@ Public Class ModuleUpDate
             Exit Function
         End If
 
+        ' An index above 0 means the module was found in more than one folder, so the target is
+        ' ambiguous. For example, index 1 is logged as "2つ". This check runs before the delete step,
+        ' so nothing is deleted for an update that stops here.
+        If UpDateFileAp.FoundPathIndex <> 0 Then
+            ResString = "該当モジュールを" & (UpDateFileAp.FoundPathIndex + 1) & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
+            For Result = 0 To UpDateFileAp.FoundPathIndex
+                ResString = ResString & "[" & Result & "]" & UpDateFileAp.FoundPath(Result) & vbCrLf
+            Next
+            Call UpDateFileAp.WriteLog_EU(ResString)
+            Execute_Update_Log = UpDateFileAp.Execute_Update_Log
+            Exit Function
+        End If
+
         Call WriteLog("ファイル削除スタート")
         Result = UpDateFileAp.DeleteUpDateFiles()
         ' Delete failures are only logged. The update still goes on to the copy step.
@@ -93,19 +106,6 @@ Public Class ModuleUpDate
                 End Select
             Next
             Call UpDateFileAp.WriteLog_EU(ResString)
-        End If
-
-        ' An index above 0 means the module was found in more than one folder, so the target is
-        ' ambiguous. For example, index 1 is logged as "2つ". This check runs after the delete step
-        ' has already been attempted.
-        If UpDateFileAp.FoundPathIndex <> 0 Then
-            ResString = "該当モジュールを" & (UpDateFileAp.FoundPathIndex + 1) & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
-            For Result = 0 To UpDateFileAp.FoundPathIndex
-                ResString = ResString & "[" & Result & "]" & UpDateFileAp.FoundPath(Result) & vbCrLf
-            Next
-            Call UpDateFileAp.WriteLog_EU(ResString)
-            Execute_Update_Log = UpDateFileAp.Execute_Update_Log
-            Exit Function
         End If
 
         ' Paths are expanded and processes stopped a second time just before copying. The second

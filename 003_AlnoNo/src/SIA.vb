@@ -117,7 +117,8 @@ Public Class SIA
         WriteLog(LogNum, "Info loaded")
 
         List2.Items.Add("All data sended")
-        StartConnection()
+        ' Without a connection there is no exchange, and the spool files stay for the next run.
+        If tcpClient.Connected Then StartConnection()
     End Sub
 #End Region
 
@@ -129,8 +130,9 @@ Public Class SIA
         Dim Sem_cntr As Integer
         Sem_cntr = 60
         ' The shared flag is polled once per second. Sem_cntr runs from 60 down past 0, so the
-        ' wait gives up after about 61 seconds and returns 0 without connecting.
-        Do While smTCPConnect <> 0
+        ' wait gives up after about 61 seconds and returns 0 without connecting. The flag is
+        ' claimed in the same step that finds it free.
+        Do While Interlocked.CompareExchange(smTCPConnect, 1, 0) <> 0
             Application.DoEvents()
             Thread.Sleep(1000)
             Sem_cntr = Sem_cntr - 1
@@ -164,6 +166,8 @@ Public Class SIA
     Private Sub StartConnection()
 
         WriteLog(LogNum, "Communication Start")
+        ' The connection time-out runs while the server is being talked to.
+        Timer1.Enabled = True
         Try
             Dim reader As StreamReader = New StreamReader(tcpClient.GetStream())
             ' The reader uses the StreamReader default (UTF-8), while replies go out in the system
@@ -192,6 +196,8 @@ Public Class SIA
 
         Catch ex As Exception
             WriteLog(LogNum, Options.RemoteHost & ":" & Options.RemotePort & "通信中のエラーです")
+            ' Nothing was acknowledged, so the spool files are kept.
+            GeneralError = True
             CloseConnection()
         End Try
         tcpClient.Close()
@@ -238,6 +244,8 @@ Public Class SIA
             WriteLog(LogNum, "Connection Timed Out")
             GeneralError = True
             CloseConnection()
+            ' Closing the client ends the read that waits for the server.
+            tcpClient.Close()
         End If
     End Sub
 
@@ -261,7 +269,7 @@ Public Class SIA
         Dim b(bytesTotal - 1) As Byte
         Dim t As Short
         For t = 0 To bytesTotal - 1
-            b(t) = Asc(Buffer(t))
+            b(t) = AscW(Buffer(t)) And &HFF
         Next
 
         Dim message As String

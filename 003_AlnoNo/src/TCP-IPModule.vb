@@ -102,7 +102,7 @@ Public Class TCPIP
 
                 Else
                     'テキスト処理エリア
-                    Dt = Reader1.ReadLine() '1行分受信
+                    Dt = ReadLine(TcpClient.GetStream()) '1行分受信
                 End If
 
                 If Dt.Length > 0 Then
@@ -146,7 +146,7 @@ Public Class TCPIP
         Dim ResultStr As String
 
         For Cnt = 0 To (bytesTotal - 1)
-            TestBuf(Cnt) = Asc(Buffer(Cnt))
+            TestBuf(Cnt) = AscW(Buffer(Cnt)) And &HFF
         Next
 
         ResultStr = ""
@@ -164,7 +164,7 @@ Public Class TCPIP
 
     ''' <summary>
     ''' Deletes any existing file first. Error 53 (file not found) is tolerated, and any other
-    ''' delete error returns 1. Returns 1 if the stream ends early, leaving a partial file.
+    ''' delete error returns 1. Returns 1 if the stream ends early or fails, leaving a partial file.
     ''' </summary>
     Private Function GetFile(ByVal TcpClient As TcpClient, ByVal FileName As String, ByVal FileSize As Integer) As Integer
         Dim DLBuf() As Byte
@@ -185,6 +185,10 @@ DOWNLOAD:
         'オープン
         DlBufIdx = FreeFile()
         WSTotalSize = 0
+        ' A failed read or write closes the file and gives 1; -1 first ends the handling of Kill's
+        ' error 53, so that DOWNLOADERR takes them.
+        On Error GoTo -1
+        On Error GoTo DOWNLOADERR
         FileOpen(DlBufIdx, FileName, OpenMode.Binary, OpenAccess.Write)
 
         Do While WSTotalSize < FileSize
@@ -206,7 +210,10 @@ DOWNLOAD:
 
         FileClose(DlBufIdx)
         GetFile = 0
-
+        Exit Function
+DOWNLOADERR:
+        FileClose(DlBufIdx)
+        GetFile = &H1
     End Function
 
     'ターゲット:全てのクライアント
@@ -309,7 +316,7 @@ DOWNLOAD:
 
                 Else
                     'テキスト処理エリア
-                    Dt = Reader1.ReadLine() '1行分受信
+                    Dt = ReadLine(TcpClient.GetStream()) '1行分受信
                 End If
 
                 If Dt.Length > 0 Then

@@ -23,7 +23,7 @@ Public Structure Conf
 	Dim ConnectionTimeOut As Short
 	Dim SysInfoTimeOut As Short
 	Dim RemoteHost As String
-	Dim RemotePort As Short
+	Dim RemotePort As Integer
 	Dim SendCountDown As Short
 	Dim AgentLocation As String
 End Structure

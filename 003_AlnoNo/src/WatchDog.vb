@@ -18,6 +18,7 @@ Public Class WatchDog
     Const CF_StatusWindowVisible As Boolean = False
     Private UpDateResult As String        'アップデートの結果 "SUCCESS" or "FAILED"
     Private NowUpDateing As Integer   '0:アップデート中でない 1:アップデート中
+    Private DownLoadMD5 As String     '受信中ファイルのMD5（FileInfoから）
 
     'キープアライブ用タイマー
     Dim Timer1 As System.Timers.Timer
@@ -88,32 +89,37 @@ Public Class WatchDog
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-        WatchDebug(1, "WatchDog")
+        ' A tick that comes while the last one still runs (an update) is skipped.
+        If Not Threading.Monitor.TryEnter(Timer1) Then Exit Sub
+        Try
+            WatchDebug(1, "WatchDog")
 
-        '-------- リスナーの処理 ---------------------------------
-        Select Case ListenerMode
-            Case 0
-            Case 1
-            Case 2     '2: アボート
-                iTcpIpListener.AbortListener()
-                ListenerMode = 0
-            Case 3     '3: 再起動待ち
-                If ExecXMLUpdate = 0 Then
-                    System.Threading.Thread.Sleep(500)
+            '-------- リスナーの処理 ---------------------------------
+            Select Case ListenerMode
+                Case 0
+                Case 1
+                Case 2     '2: アボート
+                    iTcpIpListener.AbortListener()
                     ListenerMode = 0
-                    StartListener()
+                Case 3     '3: 再起動待ち
+                    If ExecXMLUpdate = 0 Then
+                        System.Threading.Thread.Sleep(500)
+                        ListenerMode = 0
+                        StartListener()
+                    End If
+            End Select
+
+            If ExecXMLUpdate = 1 Then         'アップデートXMLの処理
+                If ListenerMode = 1 Then
+                    iTcpIpListener.AbortListener()
                 End If
-        End Select
-
-        If ExecXMLUpdate = 1 Then         'アップデートXMLの処理
-            If ListenerMode = 1 Then
-                iTcpIpListener.AbortListener()
+                ListenerMode = 0
+                System.Threading.Thread.Sleep(500)
+                UpDateMain(ExecXMLName)
             End If
-            ListenerMode = 0
-            System.Threading.Thread.Sleep(500)
-            UpDateMain(ExecXMLName)
-        End If
-
+        Finally
+            Threading.Monitor.Exit(Timer1)
+        End Try
     End Sub
 
 
@@ -269,13 +275,21 @@ Public Class WatchDog
             Else
                 sender.DownLoadFileName = DownLoadPath
                 sender.DownLoadFilesize = FileSize
+                DownLoadMD5 = flInfo.MD5_checksum
                 sender.TransMode = 1
                 SendCommand("WatchDocFile info recieved", NetWrite)
             End If
         End If
 
         If Cmd = "FileRecive" Then              'アップデートファイルの受信
-            SendCommand("WatchDocUpdate recieved", NetWrite)
+            ' A file whose MD5 is not the one FileInfo gave is deleted and, as a failed receive, not
+            ' acknowledged.
+            If DownLoadMD5 <> "" And LCase(DownLoadMD5) <> New UpDateFile().GetMD5File(sender.DownLoadFileName) Then
+                WriteLog(LogNum, "MD5が一致しません " & sender.DownLoadFileName)
+                Kill(sender.DownLoadFileName)
+            Else
+                SendCommand("WatchDocUpdate recieved", NetWrite)
+            End If
         End If
 
         If Cmd = "WatchDocUpdate finished" Then   '全てのセットのWatchDogにアップデートが済んだ

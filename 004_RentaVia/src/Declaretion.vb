@@ -72,16 +72,6 @@ Module Declaretion
         tSize3 = System.Math.Round((num / Mega), dec)
         tSize4 = System.Math.Round((num / 1024), dec)
 
-        If tSize1 Mod 2 <> 0 Then
-            tSize1 += 1
-        End If
-        If tSize3 Mod 2 <> 0 Then
-            tSize3 += 1
-        End If
-        If tSize4 Mod 2 <> 0 Then
-            tSize4 += 1
-        End If
-
         ' Picks the largest unit that num reaches; values below 1024 are shown unscaled as Bytes.
         If num >= Tera Then
             strFile = LTrim(RTrim(Str(tSize1))) & " TB"

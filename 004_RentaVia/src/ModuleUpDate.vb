@@ -70,6 +70,18 @@ Public Class ModuleUpDate
                 Execute_Update_Log = Upd.Execute_Update_Log
                 Return RetVal
             End If
+            ' FoundPathIndex is a last index, so any value other than 0 means the folder is not
+            ' unique. For example, index 1 is reported as 2 folders found.
+            If Upd.FoundPathIndex <> 0 Then
+                '２発見された場合
+                TmpMsg = "[" & lg & "]該当モジュールを" & (Upd.FoundPathIndex + 1) & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
+                For lg2 = 0 To Upd.FoundPathIndex
+                    TmpMsg &= "[" & lg2 & "]" & Upd.FoundPath(lg2) & vbCrLf
+                Next
+                Upd.WriteLog_EU(TmpMsg)
+                Execute_Update_Log = Upd.Execute_Update_Log
+                Return RetVal
+            End If
             Me.WriteLog("ファイル削除スタート")
             ' Delete failures are only logged; the group goes on to the copy step.
             If Upd.DeleteUpDateFiles() <> 0 Then
@@ -84,18 +96,6 @@ Public Class ModuleUpDate
                     End Select
                 Next
                 Upd.WriteLog_EU(TmpMsg)
-            End If
-            ' FoundPathIndex is a last index, so any value other than 0 means the folder is not
-            ' unique. For example, index 1 is reported as 2 folders found.
-            If Upd.FoundPathIndex <> 0 Then
-                '２発見された場合
-                TmpMsg = "[" & lg & "]該当モジュールを" & (Upd.FoundPathIndex + 1) & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
-                For lg2 = 0 To Upd.FoundPathIndex
-                    TmpMsg &= "[" & lg2 & "]" & Upd.FoundPath(lg2) & vbCrLf
-                Next
-                Upd.WriteLog_EU(TmpMsg)
-                Execute_Update_Log = Upd.Execute_Update_Log
-                Return RetVal
             End If
             Upd.ExpandPathParams()
             Me.WriteLog("プロセス削除２回目スタート")

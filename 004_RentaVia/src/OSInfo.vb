@@ -180,7 +180,8 @@ Friend Class OSInfo
 			' Only NT 5 and later fill the service pack, suite and product fields, so they are
 			' read only in this branch.
 			GetOSVersionEx(InfoEx)
-			Select Case Info.dwMinorVersion
+			' Only NT 5 has the names below; a later major version is not known here.
+			Select Case If(Info.dwMajorVersion = 5, Info.dwMinorVersion, -1)
 				Case 0
 					m_OS = ostype.Win2000
 				Case 1
@@ -250,6 +251,8 @@ Friend Class OSInfo
 						m_OS = ostype.WinNT3
 					ElseIf m_Major = 3 And m_Minor = 1 Then
 						m_OS = ostype.WinNT31
+					ElseIf m_Major = 3 And (m_Minor = 50 Or m_Minor = 51) Then
+						m_OS = ostype.WinNT35
 					ElseIf m_Major = 4 Then 
 						m_OS = ostype.WinNT4
 					End If

@@ -72,7 +72,7 @@ Public Class TCPIP
                     TransMode = 0
                 Else
                     'mode00.受信モード：通常テキスト受信モード
-                    rdString = stmReader.ReadLine
+                    rdString = ReadLine(bTcpClient.GetStream())
                 End If
                 ' At end of stream ReadLine returns Nothing, so Length throws and the Catch ends
                 ' the session.
@@ -112,7 +112,7 @@ Public Class TCPIP
         Dim Arr1(bytesTotal - 1) As Byte
         Dim Index As Short, IBuffer As String
         For Index = 0 To bytesTotal - 1
-            Arr1(Index) = Asc(Buffer(Index))
+            Arr1(Index) = AscW(Buffer(Index)) And &HFF
         Next Index
         IBuffer = ""
         For Index = 0 To bytesTotal - 1
@@ -150,10 +150,14 @@ GetFile_Err:
 GetFile_End:
         TotalByte = 0
         FileNumber = FreeFile()
+        ' A failed read or write closes the file and gives 1; -1 first ends the handling of Kill's
+        ' error 53, so that GetFile_Close takes them.
+        On Error GoTo -1
+        On Error GoTo GetFile_Close
         FileOpen(FileNumber, FileName, OpenMode.Binary, OpenAccess.Write)
-        Do
-            '受信データは2048Byteごと
-            bytes = TcpClient.GetStream.Read(RcvData, 0, 2048)
+        Do While TotalByte < FileSize
+            '受信データは2048Byteごと（ファイルの後のデータは読まない）
+            bytes = TcpClient.GetStream.Read(RcvData, 0, Math.Min(2048, FileSize - TotalByte))
             ' If the peer closes before FileSize is reached, the partial file stays on disk and 1
             ' is returned.
             If bytes <= 0 Then
@@ -166,9 +170,12 @@ GetFile_End:
             TotalByte = TotalByte + bytes
             Array.Copy(RcvData, SndData, bytes)
             FilePut(FileNumber, SndData)
-        Loop While TotalByte < FileSize
+        Loop
         FileClose(FileNumber)
         Return 0
+GetFile_Close:
+        FileClose(FileNumber)
+        Return 1
     End Function
 
     Public Event Listener(ByVal sender As Object, ByVal e As TCPIPEventParam)
@@ -244,7 +251,7 @@ GetFile_End:
                     TransMode = 0
                 Else
                     'mode00.受信モード：通常テキスト受信モード
-                    rdString = stmReader.ReadLine
+                    rdString = ReadLine(lTcpClient.GetStream())
                 End If
                 If rdString.Length > 0 Then
                     sdString = (Environment.TickCount \ 1000) & ":"

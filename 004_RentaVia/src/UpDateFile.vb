@@ -656,7 +656,7 @@ Public Class UpDateFile
                                         FindHidden = True
                                     End If
                                 End If
-                                File.Copy(CopyDest, CopyDest & ".BAK", True)
+                                If File.Exists(CopyDest) Then File.Copy(CopyDest, CopyDest & ".BAK", True)
                                 If FindHidden Then
                                     File.SetAttributes(CopyDest & ".BAK", File.GetAttributes(CopyDest & ".BAK") Or IO.FileAttributes.Hidden)
                                 End If
@@ -665,6 +665,9 @@ Public Class UpDateFile
                                 RetCopy = 1
                             End Try
                         End If
+                    End If
+                    ' A failed backup leaves the file as it was.
+                    If ChangeFiles(idx).CopyStatus = 0 Then
                         Try
                             Dim FindHidden As Boolean
 

@@ -33,6 +33,7 @@ Public Class WatchDog
 
     Dim UpDateResult As String ''SUCCESS FAILED
     Dim NowUpDateing As Integer  ''1=UpDate中
+    Dim DownLoadMD5 As String ''受信中ファイルのMD5（FileInfoから）
 
 
     Dim Timer1 As System.Timers.Timer
@@ -324,6 +325,7 @@ Public Class WatchDog
             If IsInsideFolder(DestPath, DestPath & "\" & FName) Then
                 sender.DownLoadFileName = DestPath & "\" & FName
                 sender.DownLoadFilesize = DataLenght
+                DownLoadMD5 = Info.MD5_checksum
                 sender.TransMode = 1
                 SendCommand("WatchDocFile info recieved", Fp)
             Else
@@ -334,7 +336,14 @@ Public Class WatchDog
 
         ''Recieve 開始要求
         If CmdLine = "FileRecive" Then
-            SendCommand("WatchDocUpdate recieved", Fp)
+            ' A file whose MD5 is not the one FileInfo gave is deleted and, as a failed receive, not
+            ' acknowledged.
+            If DownLoadMD5 <> "" And LCase(DownLoadMD5) <> New UpDateFile().GetMD5File(sender.DownLoadFileName) Then
+                WriteLog(4, "MD5が一致しません " & sender.DownLoadFileName)
+                Kill(sender.DownLoadFileName)
+            Else
+                SendCommand("WatchDocUpdate recieved", Fp)
+            End If
         End If
 
 

@@ -12,8 +12,7 @@ Module AdminCheck
             Dim wp As WindowsPrincipal = New WindowsPrincipal(wi)
 
             'Windows 管理者かをチェック
-            Return wp.IsInRole( _
-                    "builtin\administrators")
+            Return wp.IsInRole(WindowsBuiltInRole.Administrator)
         End If
 
         Return ret

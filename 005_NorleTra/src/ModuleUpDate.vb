@@ -78,6 +78,17 @@ Public Class ModuleUpDate
                 Return 1
             End If
 
+            '対象フォルダ確定
+            If cls.FoundPathIndex <> 0 Then
+                RetCode = "[" & GroupNo & "]該当モジュールを" & cls.FoundPathIndex + 1 & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
+                For i = 0 To cls.FoundPathIndex
+                    RetCode = RetCode & "[" & i & "]" & cls.FoundPath(i) & vbCrLf
+                Next i
+                cls.WriteLog_EU(RetCode)
+                Execute_Update_Log = cls.Execute_Update_Log
+                Return 1
+            End If
+
             'ファイル削除
             LogManagement.WriteLog(LogNum, "ファイル削除スタート")
             UpdateStateXML = cls.DeleteUpDateFiles()
@@ -91,17 +102,6 @@ Public Class ModuleUpDate
                     End If
                 Next i
                 cls.WriteLog_EU(RetCode)
-            End If
-
-            '対象フォルダ確定
-            If cls.FoundPathIndex <> 0 Then
-                RetCode = "[" & GroupNo & "]該当モジュールを" & cls.FoundPathIndex + 1 & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
-                For i = 0 To cls.FoundPathIndex
-                    RetCode = RetCode & "[" & i & "]" & cls.FoundPath(i) & vbCrLf
-                Next i
-                cls.WriteLog_EU(RetCode)
-                Execute_Update_Log = cls.Execute_Update_Log
-                Return 1
             End If
             cls.ExpandPathParams()
 

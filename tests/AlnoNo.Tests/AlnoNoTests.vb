@@ -78,13 +78,20 @@ Public Class AlnoNoTests
             File.WriteAllText(Path.Combine(Files, "f.txt"), "new f")
             Call New UpdateXml().Add(Files, "f.txt", "COPY").Save(Path.Combine(Files, "AgUd.xml"), "AlnoNo.exe")
             Dim Server = R.Server(Port)
+            ' Under a double-byte code page (936 here), a line of Japanese text leaves the session as it was.
+            R.Env("LANG") = "zh_CN.UTF-8"
             R.Start("AlnoNo.exe")
             Using Manager = Peer.Connect(Port + 1)
+                Manager.Send("お知らせ")
                 Assert.Equal("ALive", Manager.Ask("PING"))
                 Assert.Equal("WatchDocUpdate", Manager.Ask("HALLO"))
                 Assert.Equal("WatchDocUpdate", Manager.Ask("MC_AUTOUPDATE"))
                 Assert.Equal("ACK_DNTREQSEND", Manager.Ask("DNTREQSEND"))
                 Assert.Equal("AutoUpdate", Manager.Ask("ExecuteUpdate"))
+                ' A file whose bytes do not match the MD5 of its FileInfo line is dropped unanswered.
+                Manager.Offer(Path.Combine(Files, "f.txt"), UpdateXml.MD5Of({0}))
+                Assert.True(AppRun.WaitFor(Function() R.Read("Log\WatchDog.log").Contains("MD5"), 10))
+                Assert.False(File.Exists(R.Path_("Temp\f.txt")))
                 Manager.Offer(Path.Combine(Files, "f.txt"))
                 Manager.Offer(Path.Combine(Files, "AgUd.xml"))
                 Assert.Equal("new f", R.Read("Temp\f.txt"))
@@ -93,6 +100,24 @@ Public Class AlnoNoTests
             Assert.True(AppRun.WaitFor(Function() AppRun.Said(Server, "<- WDUpdateStatus SUCCESS"), 30))
             Assert.Equal("new f", R.Read("f.txt"))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub SettingsTakePortsPastAShortAndTheSendIntervalDefaultsToTenMinutes()
+        File.WriteAllText(Path.Combine(AppRun.BinDir, "LogOnOffMonitor.conf"), "RemotePort=40000" & vbCrLf)
+        File.WriteAllText(Path.Combine(AppRun.BinDir, "SIA.conf"), "RemotePort=40001" & vbCrLf & "SendInterval=5" & vbCrLf)
+        Dim Monitor = AlnoNo.ConfFileManagement.GetConf(1)
+        Assert.Equal(40000, Monitor.RemotePort)
+        Assert.Equal(600, Monitor.SendCountDown)
+        Dim Sia = AlnoNo.ConfManagement.GetConf_SIAM(1)
+        Assert.Equal(40001, Sia.RemotePort)
+        Assert.Equal(5, Sia.SendCountDown)
+    End Sub
+
+    <Fact>
+    Public Sub SizesKeepTheirRoundedValue()
+        Assert.Equal("3 MB", AlnoNo.Declaretion.HFormat(3 * 1048576, 1))
+        Assert.Equal("1.5 KB", AlnoNo.Declaretion.HFormat(1536, 1))
     End Sub
 
     <Fact>

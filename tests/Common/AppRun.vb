@@ -109,10 +109,10 @@ Public Class AppRun
 
     Private Shared ReadOnly Ports As New Random()
 
-    ''' <summary>A free port below 32768 (the agents keep some ports in a Short), with the next one free too.</summary>
+    ''' <summary>A free port above 32767 (past the range of a Short), with the next one free too.</summary>
     Public Shared Function FreePort() As Integer
         Do
-            Dim Port As Integer = Ports.Next(20000, 32000)
+            Dim Port As Integer = Ports.Next(61000, 65000)
             Dim L1 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port)
             Dim L2 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port + 1)
             Try

@@ -53,12 +53,15 @@ Public Class Peer
         Return Reader.ReadLine()
     End Function
 
-    ''' <summary>Offers a file through the FileInfo handshake and sends it.</summary>
-    Public Sub Offer(FileName As String)
+    ''' <summary>
+    ''' Offers a file through the FileInfo handshake and sends it; with an MD5 other than the file's
+    ''' own, no answer is awaited.
+    ''' </summary>
+    Public Sub Offer(FileName As String, Optional MD5 As String = Nothing)
         Dim Data As Byte() = File.ReadAllBytes(FileName)
-        Xunit.Assert.Equal("WatchDocFile info recieved", Ask("FileInfo:FileName=" & Path.GetFileName(FileName) & ";FileLength=" & Data.Length & ";MD5=" & UpdateXml.MD5Of(Data) & ";"))
+        Xunit.Assert.Equal("WatchDocFile info recieved", Ask("FileInfo:FileName=" & Path.GetFileName(FileName) & ";FileLength=" & Data.Length & ";MD5=" & If(MD5, UpdateXml.MD5Of(Data)) & ";"))
         Client.GetStream().Write(Data, 0, Data.Length)
-        Xunit.Assert.Equal("WatchDocUpdate recieved", Reader.ReadLine())
+        If MD5 Is Nothing Then Xunit.Assert.Equal("WatchDocUpdate recieved", Reader.ReadLine())
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -5,11 +5,11 @@ Public Class UpdateXml
     Private ReadOnly Entries As New Text.StringBuilder
 
     ''' <summary>An entry for a file of Folder; MD5 "" takes the file's own, "-" leaves it empty.</summary>
-    Public Function Add(Folder As String, Name As String, Command As String, Optional MD5 As String = "", Optional Execute As Integer = 0) As UpdateXml
+    Public Function Add(Folder As String, Name As String, Command As String, Optional MD5 As String = "", Optional Execute As Integer = 0, Optional Group As Integer = 0) As UpdateXml
         If MD5 = "" AndAlso File.Exists(Path.Combine(Folder, Name)) Then
             MD5 = MD5Of(File.ReadAllBytes(Path.Combine(Folder, Name)))
         End If
-        Entries.Append("<typFileStat><Group>0</Group><ModuleName>" & Name & "</ModuleName><ModulePath>%FOUNDPATH%</ModulePath>" &
+        Entries.Append("<typFileStat><Group>" & Group & "</Group><ModuleName>" & Name & "</ModuleName><ModulePath>%FOUNDPATH%</ModulePath>" &
                        "<SourcePath/><MD5>" & If(MD5 = "-", "", MD5) & "</MD5><Execute>" & Execute & "</Execute><Command>" & Command &
                        "</Command><CommandLine/><OriginalFilePath/></typFileStat>")
         Return Me

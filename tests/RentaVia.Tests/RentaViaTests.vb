@@ -21,7 +21,8 @@ Public Class RentaViaTests
         Using R = NewInstall(Port, Files)
             File.WriteAllText(Path.Combine(Files, "f.txt"), "new f")
             File.WriteAllText(Path.Combine(Files, "g.txt"), "new g")
-            Call New UpdateXml().Add(Files, "f.txt", "COPY").Add(Files, "g.txt", "COPY").Save(Path.Combine(Files, "AgUd832.xml"), Exe)
+            ' A backup copy of a file the agent does not have yet just copies it.
+            Call New UpdateXml().Add(Files, "f.txt", "COPY").Add(Files, "g.txt", "COPYBAK").Save(Path.Combine(Files, "AgUd832.xml"), Exe)
             Dim Server = R.Server(Port, Files)
             ' Short-lived processes come and go while the update lists the running ones.
             R.Run("sh", "-c ""while :; do /bin/true; done""")
@@ -41,10 +42,13 @@ Public Class RentaViaTests
         Dim Port As Integer, Files As String = Nothing
         Using R = NewInstall(Port, Files)
             File.WriteAllText(Path.Combine(Files, "f.txt"), "new f")
-            Call New UpdateXml().Add(Files, "f.txt", "COPY", "0123456789abcdef0123456789abcdef").Save(Path.Combine(Files, "AgUd832.xml"), Exe)
+            File.WriteAllText(Path.Combine(Files, "g.txt"), "new g")
+            ' The first group goes through; the second one's failure fails the update.
+            Call New UpdateXml().Add(Files, "g.txt", "COPY").Add(Files, "f.txt", "COPY", "0123456789abcdef0123456789abcdef", Group:=1).Save(Path.Combine(Files, "AgUd832.xml"), Exe)
             Dim Server = R.Server(Port, Files)
             Assert.True(R.Start(Exe).WaitForExit(60000))
             Assert.True(AppRun.Said(Server, "<- WDUpdateStatus FAILED"))
+            Assert.Equal("new g", R.Read("g.txt"))
             Assert.False(File.Exists(R.Path_("f.txt")))
             Assert.False(File.Exists(R.Path_("NowUD.flg")))
         End Using
@@ -69,7 +73,10 @@ Public Class RentaViaTests
     Public Sub AnswersTheServersCommands()
         Dim Port As Integer, Files As String = Nothing
         Using R = NewInstall(Port, Files)
+            ' Under a double-byte code page (936 here), a line of Japanese text leaves the session as it was.
+            R.Env("LANG") = "zh_CN.UTF-8"
             Using Manager = Peer.Accept(Port, Sub() R.Start(Exe))
+                Manager.Send("お知らせ")
                 Assert.Equal("WatchDocUpdate", Manager.Ask("Hallo"))
                 Assert.Equal("ALive", Manager.Ask("PING"))
                 Assert.Equal("WatchDocUpdate", Manager.Ask("MC_AUTOUPDATE"))
@@ -78,6 +85,11 @@ Public Class RentaViaTests
                 ' A file named outside %TEMP% is refused: no go-ahead comes before PING's answer.
                 Manager.Send("FileInfo:FileName=../evil.txt;FileLength=3;MD5=;")
                 Assert.Equal("ALive", Manager.Ask("PING"))
+                ' Nor does a file whose bytes do not match its MD5 get one after it arrives.
+                File.WriteAllText(Path.Combine(Files, "x.txt"), "x")
+                Manager.Offer(Path.Combine(Files, "x.txt"), UpdateXml.MD5Of({0}))
+                Assert.Equal("ALive", Manager.Ask("PING"))
+                Assert.False(File.Exists(R.Path_("Temp\x.txt")))
                 Manager.Send("DNTDataInfo:" & Peer.Drives)
                 ' DevCtl is then told through user32, which ends the session here.
                 Assert.True(AppRun.WaitFor(Function() R.Read("DvcStatus.txt").Contains("</User>"), 20))
