@@ -641,7 +641,7 @@ Public Class WatchDog
                     MakeMySelfUpdateXML(Com.MySelfUpdatePath, Com.MySelfUpdateName)
 
 
-                    Shell(GetAppPath() & "\myselfupdate.exe """ & GetAppPath() & "\myselfupdate.xml""", AppWinStyle.MinimizedFocus)
+                    Shell("""" & GetAppPath() & "\myselfupdate.exe"" """ & GetAppPath() & "\myselfupdate.xml""", AppWinStyle.MinimizedFocus)
                     ListenerMode = 0
                     RetVal = 2
                 End If
