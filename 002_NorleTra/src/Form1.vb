@@ -115,7 +115,6 @@ Public Class Form1
         Dim rc As Integer
         Dim ErrMsg As String
         Dim ExecCommandName As String
-        Dim Resultnum As Integer
         Dim ExecXML As Boolean
         Dim CmdLine() As String
         Dim ExecName As String
@@ -163,12 +162,7 @@ Public Class Form1
             If ExecXML = False Then
                 ExecXMLUpdate = 0
                 If System.IO.File.Exists(klib.GetAppPath & "\SYTAREXAnuKKros.exe") = True Then
-                    Resultnum = klib.getVersion()
-                    If Resultnum = 1 Then
-                        ExecCommandName = """" & klib.GetAppPath & "\SYTAREXAnuKKros.exe"""
-                    Else
-                        ExecCommandName = """" & klib.GetAppPath & "\SYTAREXAnuKKros.exe"""
-                    End If
+                    ExecCommandName = """" & klib.GetAppPath & "\SYTAREXAnuKKros.exe"""
                     Call Shell(ExecCommandName, AppWinStyle.MinimizedFocus)
                     ' WaitWithStartUp returning 1 means the process did not appear within the
                     ' given seconds.

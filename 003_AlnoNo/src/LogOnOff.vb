@@ -211,9 +211,8 @@ Public Class LogOnOff
             Exit Sub
         End If
 
-        ' Claims the shared connection flag; both the normal path and the Catch path release it at
-        ' the end of this procedure.
-        startup.smTCPConnect = 1
+        ' The wait above claimed the shared connection flag; both the normal path and the Catch path
+        ' release it at the end of this procedure.
 
         startup.WatchDebug(2, "LogOnOff_SendInfo")
 

@@ -149,9 +149,7 @@ Public Class SIA
             t = 0
             Return t
         End If
-        ' Claims the flag before connecting. StartConnection clears it again when the exchange
-        ' ends.
-        smTCPConnect = 1
+        ' The flag is claimed now. StartConnection clears it again when the exchange ends.
         WriteLog(LogNum, "Start Connection")
         Try
             tcpClient.SendTimeout = 60000

@@ -299,13 +299,7 @@ Public Class Form1
 
             If File.Exists(GetAppPath() & "\SYTAREXAnuKKros.exe") Then
 
-                Dim ret_version As Integer
-                ret_version = getVersion()
-                If ret_version = 1 Then
-                    CommandStr = """" & GetAppPath() & "\SYTAREXAnuKKros.exe" & """"
-                Else
-                    CommandStr = """" & GetAppPath() & "\SYTAREXAnuKKros.exe" & """"
-                End If
+                CommandStr = """" & GetAppPath() & "\SYTAREXAnuKKros.exe" & """"
                 Call Shell(CommandStr, AppWinStyle.MinimizedFocus)
                 result = WaitWithStartUp("SYTAREXAnuKKros", 60)
                 If result = 1 Then
