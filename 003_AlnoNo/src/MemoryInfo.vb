@@ -7,8 +7,9 @@ Module MemoryInfo
     Public Function GetPhysMem() As Decimal
         Dim Mem_Status As MEMORYSTATUS
         ' The length must be set before the call. Two Integers and seven 64-bit sizes make 64
-        ' bytes; the sizes are not capped at 4 GiB, whatever the process's bitness.
-        Mem_Status.dwLength = Len(Mem_Status)
+        ' bytes; the sizes are not capped at 4 GiB, whatever the process's bitness. Len refuses
+        ' a structure with 64-bit fields, so the marshalled size is taken.
+        Mem_Status.dwLength = Marshal.SizeOf(Mem_Status)
         Call GlobalMemoryStatusEx(Mem_Status)
         GetPhysMem = Mem_Status.dwTotalPhys
     End Function

@@ -121,6 +121,12 @@ Public Class AlnoNoTests
     End Sub
 
     <Fact>
+    Public Sub TheMemoryStatusIsMeasuredBeforeKernel32IsAsked()
+        ' SIA's total memory: the structure's length is set, then kernel32 is asked, which these machines lack.
+        Assert.Throws(Of DllNotFoundException)(Function() AlnoNo.MemoryInfo.StrGetMem())
+    End Sub
+
+    <Fact>
     Public Sub AnUpdateWithoutItsXmlIsReportedAsFailed()
         Dim Port As Integer
         Using R = NewInstall(Port)
