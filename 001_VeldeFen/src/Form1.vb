@@ -110,11 +110,9 @@ Partial Public Class Form1
 	''' </summary>
 	Private Function CheckWDVer(ByVal SPath As String) As Integer
 		Dim Ret As Integer
-		Dim Rtn As Boolean
 		Dim Fo As FileVersionInfo
 		Ret = 0
-		Rtn = System.IO.File.Exists(SPath)
-		If Rtn = True Then
+		If System.IO.File.Exists(SPath) Then
 			Fo = FileVersionInfo.GetVersionInfo(SPath)
 			Ret = Fo.FilePrivatePart
 		End If
@@ -255,8 +253,7 @@ Partial Public Class Form1
             ' PkUSA is forced only if PkSys is running. The update flag is deleted so a later run
             ' does not wait on it. No marker or driver check follows.
             If TimeOut < 0 Then
-                EngPath = "SYTAREXPkSys"
-                If klib.IsRunning(EngPath) = True Then
+                If klib.IsRunning("SYTAREXPkSys") = True Then
                     Call LogManagement.WriteLog(LogNum, "SYTAREXPkUSA-Launch 強制起動")
                     Try
                         Shell("""" + klib.GetAppPath + "\NpLaunch.exe"" """ + klib.GetAppPath + "\SYTAREXPkUSA.exe""", AppWinStyle.NormalFocus)
@@ -285,13 +282,11 @@ Partial Public Class Form1
 	''' </summary>
 	Private Sub Main_Job_DelCrypt()
 		Dim Ret As Integer = 0
-		Dim TString As String
         While Ret = 0
             Ret = ExtModComm.SendCommandExtMod(&H69, 0)
 			TimeOut = TimeOut - 1
 			If TimeOut < 0 Then
-				TString = "SYTAREXPkUSA-Launch-DelCrypt タイムアウト"
-				Call LogManagement.WriteLog(LogNum, TString)
+				Call LogManagement.WriteLog(LogNum, "SYTAREXPkUSA-Launch-DelCrypt タイムアウト")
 				Application.Exit()
 				End
 			End If

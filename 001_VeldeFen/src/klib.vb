@@ -53,15 +53,12 @@ Module klib
 	''' Returns dwPlatformId: 1 for the Windows 9x family, 2 for NT.
 	''' </summary>
 	Public Function getVersion() As Integer
-        Dim ver As Integer
-        Dim typ As Short
 		Dim vi As OSVERSIONINFO
 		' The A call takes an ANSI string, so the size is 5 × 4 + 128 = 148 bytes.
 		vi.dwOSVersionInfoSize = 148
 		vi.szCSDVersion = Space(128)
-		typ = GetVersionExA(vi)
-		ver = vi.dwPlatformId
-		getVersion = ver
+		GetVersionExA(vi)
+		getVersion = vi.dwPlatformId
     End Function
 
     Function GetAppPath() As String
@@ -121,9 +118,9 @@ Module klib
         ' next one.
         On Error Resume Next
         Dim cb As Integer
-        Dim test_id, i, cbNeeded As Integer
+        Dim hProcess, i, cbNeeded As Integer
         Dim OSVersion As Integer
-        Dim tempstring As String
+        Dim ModuleName As String
         Dim ModuleHandles(200) As Integer
         Dim ModuleNameSize As Integer
         Dim TempStr As String
@@ -131,7 +128,7 @@ Module klib
         Dim RecCount As Integer
         Dim Loop1 As Integer
         Dim pe32 As PROCESSENTRY32
-        Dim us_id() As Integer
+        Dim ProcessIds() As Integer
 
         Ret = False
 
@@ -141,19 +138,19 @@ Module klib
             ' Platform 1 walks a Toolhelp snapshot and 2 takes the psapi path. Any other value
             ' returns False.
             Case 1
-                Dim pMi As Integer
-                pMi = CreateToolhelp32Snapshot(2, 0)
-                If (pMi = 0) Then Exit Function
+                Dim hSnapshot As Integer
+                hSnapshot = CreateToolhelp32Snapshot(TH32CS_SNAPPROCESS, 0)
+                If (hSnapshot = 0) Then Exit Function
                 pe32.dwSize = Len(pe32)
-                cbNeeded = Process32First(pMi, pe32)
+                cbNeeded = Process32First(hSnapshot, pe32)
                 Do While cbNeeded <> 0
                     TempStr = StrZToStr(pe32.szExeFile)
                     If InStr(1, UCase(TempStr), UCase(Process)) > 0 Then
                         Ret = True
                     End If
-                    cbNeeded = Process32Next(pMi, pe32)
+                    cbNeeded = Process32Next(hSnapshot, pe32)
                 Loop
-                CloseHandle(pMi)
+                CloseHandle(hSnapshot)
                 IsRunning_old = Ret
                 Exit Function
 
@@ -165,28 +162,28 @@ Module klib
                 ' 70 processes need 280 bytes, so cb grows 16, 32, … 256, 512.
                 While cb <= cbNeeded
                     cb = cb * 2
-                    ReDim us_id(cb / 4)
-                    i = EnumProcesses(us_id(0), cb, cbNeeded)
+                    ReDim ProcessIds(cb / 4)
+                    i = EnumProcesses(ProcessIds(0), cb, cbNeeded)
                 End While
                 RecCount = cbNeeded / 4
                 For Loop1 = 0 To RecCount - 1
                     ' 1024 + 16 = 1040 requests query and memory-read rights, which reading module
                     ' names needs.
-                    test_id = OpenProcess(PROCESS_QUERY_INFORMATION + PROCESS_VM_READ, 0, us_id(Loop1))
-                    If test_id <> 0 Then
+                    hProcess = OpenProcess(PROCESS_QUERY_INFORMATION + PROCESS_VM_READ, 0, ProcessIds(Loop1))
+                    If hProcess <> 0 Then
                         ' Only the first module handle, the process's own executable, has its path
                         ' compared.
-                        i = EnumProcessModules(test_id, ModuleHandles(0), 200, cbNeeded)
+                        i = EnumProcessModules(hProcess, ModuleHandles(0), 200, cbNeeded)
                         If i Then
-                            tempstring = Space(MAX_PATH)
+                            ModuleName = Space(MAX_PATH)
                             ModuleNameSize = MAX_PATH
-                            i = GetModuleFileNameExA(test_id, ModuleHandles(0), tempstring, ModuleNameSize)
-                            If InStr(1, UCase(Left(tempstring, i)), UCase(Process)) > 0 Then
+                            i = GetModuleFileNameExA(hProcess, ModuleHandles(0), ModuleName, ModuleNameSize)
+                            If InStr(1, UCase(Left(ModuleName, i)), UCase(Process)) > 0 Then
                                 Ret = True
                             End If
                         End If
                     End If
-                    i = CloseHandle(test_id)
+                    i = CloseHandle(hProcess)
                 Next Loop1
                 IsRunning_old = Ret
                 Exit Function

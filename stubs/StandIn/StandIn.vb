@@ -4,14 +4,14 @@
 ' and its arguments, to StandIn.log beside it (or to the file that STANDIN_LOG names), and exits 0.
 Module StandIn
     Sub Main()
-        Dim Me_ As String = System.Reflection.Assembly.GetExecutingAssembly().Location
+        Dim ExePath As String = System.Reflection.Assembly.GetExecutingAssembly().Location
         Dim Args As String() = Environment.GetCommandLineArgs()
-        Dim Line As String = System.IO.Path.GetFileName(Me_)
+        Dim Line As String = System.IO.Path.GetFileName(ExePath)
         For i As Integer = 1 To Args.Length - 1
             Line = Line & " " & Args(i)
         Next
         Dim LogFile As String = Environment.GetEnvironmentVariable("STANDIN_LOG")
-        If String.IsNullOrEmpty(LogFile) Then LogFile = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Me_), "StandIn.log")
+        If String.IsNullOrEmpty(LogFile) Then LogFile = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(ExePath), "StandIn.log")
         System.IO.File.AppendAllText(LogFile, Line & vbLf)
     End Sub
 End Module
