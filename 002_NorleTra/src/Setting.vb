@@ -39,24 +39,15 @@ Module Setting
     End Structure
 
     Public Sub frmSetup_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
-        Dim TPATH, BackPath, strFile, WindowsBits, Param As String
+        Dim WindowsBits, Param As String
 
-        Dim ret As Integer
-        Dim ind As Integer
-        Dim fs As Object
         Dim WindowsDir As String
-        Dim hSC As Integer
         Dim IsInst As Object
         Dim IsUnInst As Boolean
         Dim MyFullPath As String, MyName As String
-        Dim startflag, unregflag, outflag As Boolean
         Dim cnt As Integer
-        Dim starttimefirst As Boolean
-        Dim StartTime As Date
 
-        Dim XX As Boolean
 
-        Dim theFont As System.Drawing.Font
 
 
         MyFullPath = System.Environment.GetCommandLineArgs()(0)
@@ -324,9 +315,8 @@ Module Setting
     End Function
 
     Public Sub SetPermission()
-        Dim i As Object, MyPath As String, StrBAT As String
+        Dim i As Object, StrBAT As String
         Dim sw As System.IO.StreamWriter
-        Dim ret As Integer
         Dim RetVersion As Integer
 
         StrBAT = """" + klib.GetAppPath() + "\SetACL.exe"" -on """ + klib.GetAppPath() + """ -ot file -actn ace -ace ""n:Everyone;p:full""  -actn clear -clr ""dacl,sacl"" -actn rstchldrn -rst ""dacl,sacl"" "
@@ -683,7 +673,7 @@ ErrorExit:
     End Function
 
     Public Function SetShortCut(ByVal ModName As String, ByVal ModPath As String, ByVal WorkPath As String, ByVal Param As String, ByVal Comment As String) As Integer
-        Dim LogName, OEMName, str1, str2, str3 As String
+        Dim LogName, OEMName, str1, str2 As String
         Dim ret As Integer
 
         OEMName = GetOEMString(1)
@@ -849,11 +839,8 @@ ErrorExit:
     End Function
     Public Function CleanReg(ByVal WdVer As Integer) As Integer
         Dim ret As Integer
-        Dim sKey, StrDummy As String
         Dim sCmd As String
-        Dim os, dir, dir2 As String
         Dim iRet As Integer
-        Dim txtOut As String
 
         Call LogManagement.WriteLog(LogNum, "設定消去を行います モード=" & CStr(PgDousaMode))
         Call InitStatus()
@@ -876,11 +863,7 @@ ErrorExit:
     Public Function CleanReg_Main(ByVal WDVer As Integer) As Integer
         Dim ret As Integer
         Dim RetStr2 As String
-        Dim sKey, StrDummy As String
-        Dim sCmd As String
-        Dim os, dir, dir2 As String
-        Dim iRet As Integer
-        Dim txtOut As String
+        Dim StrDummy As String
         Dim OEMName As String
 
         Call LogManagement.WriteLog(LogNum, "設定消去を行います モード=" & CStr(PgDousaMode))
@@ -1084,13 +1067,10 @@ ErrorExit:
 
     Public Function SetReg(ByVal WdVer As Integer) As Integer
         Dim ret As Integer
-        Dim sCode, sDataName, sData, StrDummy As String
+        Dim StrDummy As String
         Dim sCmd As String
-        Dim os, dir, dir2 As String
         Dim PC_OSVer As Integer
         Dim iRet As Integer
-        Dim txtOut As String
-        Dim z As Integer
 
         Call LogManagement.WriteLog(LogNum, "設定を行います モード=" & CStr(PgDousaMode))
         ret = 0
@@ -1131,12 +1111,7 @@ ErrorExit:
     End Function
     Public Function SetReg_Main(ByVal WdVer As Integer) As Integer
         Dim ret As Integer
-        Dim sCode, sDataName, sData, StrDummy As String
-        Dim sCmd As String
-        Dim os, dir, dir2 As String
-        Dim PC_OSVer As Integer
-        Dim iRet As Integer
-        Dim txtOut As String
+        Dim StrDummy As String
         Dim OEMName As String
 
         Call InitStatus()
@@ -1299,8 +1274,6 @@ ErrorExit:
     End Function
 
     Public Function SOXBOX_DispNameChg() As Integer
-        Dim RetStr As String
-        Dim StrDummy As String
         Dim OEMName As String
         Dim TitleName As String
 
@@ -1398,7 +1371,6 @@ ErrorExit:
     Public Function SetReg2() As Integer
         Dim sKEy, StrDummy As String
 
-        Dim MailOn As Integer
         SetReg2 = 0
         If OPCloudUpdate = 0 Then
             If OPFMail <> 0 Then
@@ -1470,11 +1442,10 @@ ErrorExit:
     End Function
 
     Public Function UpdateCryptOption() As Integer
-        Dim dCmp, CrpFile, i, CmpPath, CrpPath As String
+        Dim dCmp, CrpFile As String
         Dim z As Integer
         Dim PrgFilesPath, PrgName, TmpPath, CurPath As String
         Dim StrArr(16) As String
-        Dim ret As Integer
 
         UpdateCryptOption = 0
         PrgFilesPath = ""
