@@ -48,7 +48,7 @@ Public Class Form1
         Dim RegValue As String
         Dim IPath As String
         Dim err As Integer
-        Dim rgwork As String
+        Dim DispName As String
 
         '
         '    アンインストール名を元に戻す
@@ -65,11 +65,11 @@ Public Class Form1
         ' versions that are not installed are left alone. Write failures are ignored.
         IPath = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\パソコン警備隊 -Ver2.1"
         Try
-            ReadRegistry(Microsoft.Win32.Registry.LocalMachine, IPath, "DisplayName", rgwork)
+            ReadRegistry(Microsoft.Win32.Registry.LocalMachine, IPath, "DisplayName", DispName)
         Catch e As Exception
             err = 1
         End Try
-        If err = 0 And rgwork <> "" Then
+        If err = 0 And DispName <> "" Then
             Try
                 WriteRegistry(Microsoft.Win32.Registry.LocalMachine, IPath, "DisplayName", RegValue)
             Catch e As Exception
@@ -82,11 +82,11 @@ Public Class Form1
         err = 0
         IPath = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\パソコン警備隊 -Ver2.2"
         Try
-            ReadRegistry(Microsoft.Win32.Registry.LocalMachine, IPath, "DisplayName", rgwork)
+            ReadRegistry(Microsoft.Win32.Registry.LocalMachine, IPath, "DisplayName", DispName)
         Catch e As Exception
             err = 1
         End Try
-        If err = 0 And rgwork <> "" Then
+        If err = 0 And DispName <> "" Then
             Try
                 WriteRegistry(Microsoft.Win32.Registry.LocalMachine, IPath, "DisplayName", RegValue)
             Catch e As Exception
@@ -534,15 +534,15 @@ Public Class Form1
     '  キーのMACアドレスだけを取り出す
     '
     Private Function GetKeyMacAddr() As String
-        Dim dgs As Byte()
+        Dim KeyValue As Byte()
 
-        Dim xxx As Integer
-        Dim idx3, idx2, mode As Integer
-        Dim dgs2, dgs3 As Byte()
-        Dim WStr, WStr2, WStr3 As String
+        Dim KeyLen As Integer
+        Dim RestIdx, MacIdx, mode As Integer
+        Dim MacBytes, RestBytes As Byte()
+        Dim Ch, MacText, Address As String
 
         Try
-            ReadRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\SYTAREX", "DigitalID", dgs)
+            ReadRegistry(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\SYTAREX", "DigitalID", KeyValue)
         Catch
             ' A missing value, a failed read or a value shorter than 50 bytes gives an empty
             ' string, and the caller then leaves the MAC part out.
@@ -550,52 +550,52 @@ Public Class Form1
         End Try
 
         Try
-            ' If ReadRegistry never filled dgs, it is still Nothing and GetLength throws; that
+            ' If ReadRegistry never filled KeyValue, it is still Nothing and GetLength throws; that
             ' case also returns an empty string.
-            xxx = dgs.GetLength(0)
+            KeyLen = KeyValue.GetLength(0)
         Catch
             Return ""
         End Try
 
-        idx2 = 0
-        idx3 = 0
+        MacIdx = 0
+        RestIdx = 0
         mode = 0
-        xxx = dgs.GetLength(0)
-        If xxx >= 50 Then
-            dgs2 = Array.CreateInstance(GetType(Byte), xxx)
-            dgs3 = Array.CreateInstance(GetType(Byte), xxx)
+        KeyLen = KeyValue.GetLength(0)
+        If KeyLen >= 50 Then
+            MacBytes = Array.CreateInstance(GetType(Byte), KeyLen)
+            RestBytes = Array.CreateInstance(GetType(Byte), KeyLen)
             ' DigitalID must be at least 50 bytes. Mode 1 is chosen when bytes 2 and 5 hold "V"
             ' and "M"; otherwise mode 0.
-            If dgs.GetValue(2) = Asc("V") And dgs.GetValue(5) = Asc("M") Then
+            If KeyValue.GetValue(2) = Asc("V") And KeyValue.GetValue(5) = Asc("M") Then
                 mode = 1
             End If
 
             Select Case mode
                 Case 0
-                    For xxx2 As Integer = 0 To xxx - 1
-                        ' Mode 0 moves every third byte into dgs2 (indices 2, 5, ..., 35, 12
-                        ' bytes) and all other bytes into dgs3. dgs2 keeps the full length of dgs,
-                        ' so its unused tail stays zero.
-                        If (((xxx2 + 1) Mod 3) = 0) And (xxx2 < 38) Then
-                            dgs2.SetValue(dgs.GetValue(xxx2), idx2)
-                            idx2 = idx2 + 1
+                    For k As Integer = 0 To KeyLen - 1
+                        ' Mode 0 moves every third byte into MacBytes (indices 2, 5, ..., 35,
+                        ' 12 bytes) and all other bytes into RestBytes. MacBytes keeps the full
+                        ' length of KeyValue, so its unused tail stays zero.
+                        If (((k + 1) Mod 3) = 0) And (k < 38) Then
+                            MacBytes.SetValue(KeyValue.GetValue(k), MacIdx)
+                            MacIdx = MacIdx + 1
 
                         Else
-                            dgs3.SetValue(dgs.GetValue(xxx2), idx3)
-                            idx3 = idx3 + 1
+                            RestBytes.SetValue(KeyValue.GetValue(k), RestIdx)
+                            RestIdx = RestIdx + 1
                         End If
                     Next
                 Case 1
-                    For xxx2 As Integer = 0 To xxx - 1
+                    For k As Integer = 0 To KeyLen - 1
                         ' Mode 1 takes indices 2, 5, ..., 50, which is 17 bytes, the same count
                         ' read back below.
-                        If (((xxx2 + 1) Mod 3) = 0) And (xxx2 < 51) Then
-                            dgs2.SetValue(dgs.GetValue(xxx2), idx2)
-                            idx2 = idx2 + 1
+                        If (((k + 1) Mod 3) = 0) And (k < 51) Then
+                            MacBytes.SetValue(KeyValue.GetValue(k), MacIdx)
+                            MacIdx = MacIdx + 1
 
                         Else
-                            dgs3.SetValue(dgs.GetValue(xxx2), idx3)
-                            idx3 = idx3 + 1
+                            RestBytes.SetValue(KeyValue.GetValue(k), RestIdx)
+                            RestIdx = RestIdx + 1
                         End If
                     Next
                 Case Else
@@ -606,31 +606,31 @@ Public Class Form1
         End If
 
         ' Code page 932 decodes the picked bytes, and the zero tail becomes NUL characters.
-        WStr2 = System.Text.Encoding.GetEncoding(932).GetString(dgs2)
+        MacText = System.Text.Encoding.GetEncoding(932).GetString(MacBytes)
 
-        WStr3 = ""
+        Address = ""
         'MACアドレス作成
         If mode = 0 Then
             ' Mode 0 skips NUL characters and puts a dash before each odd position from 3 on, so
             ' "AABBCCDDEEFF" becomes "AA-BB-CC-DD-EE-FF".
-            xxx = Len(WStr2) - 1
+            KeyLen = Len(MacText) - 1
 
-            For xxx2 As Integer = 1 To xxx
-                WStr = Mid(WStr2, xxx2, 1)
-                If Asc(WStr) <> 0 Then
-                    If xxx2 >= 3 And ((xxx2 + 1) Mod 2) = 0 Then
-                        WStr3 = WStr3 & "-"
+            For k As Integer = 1 To KeyLen
+                Ch = Mid(MacText, k, 1)
+                If Asc(Ch) <> 0 Then
+                    If k >= 3 And ((k + 1) Mod 2) = 0 Then
+                        Address = Address & "-"
                     End If
-                    WStr3 = WStr3 & WStr
+                    Address = Address & Ch
                 End If
             Next
         Else
             ' Mode 1 copies the first 17 characters as they are, with no dashes added.
-            For xxx2 As Integer = 1 To 17
-                WStr3 = WStr3 & Mid(WStr2, xxx2, 1)
+            For k As Integer = 1 To 17
+                Address = Address & Mid(MacText, k, 1)
             Next
         End If
-        Return WStr3
+        Return Address
     End Function
 
     'レジストリ関連のエラー出力

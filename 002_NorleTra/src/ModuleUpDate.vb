@@ -12,45 +12,43 @@ Public Class ModuleUpDate
     Public Function Execute_UpDate(ByVal FileName As String, ByVal OpOption As String) As Integer
 
         Dim ret As Integer
-        Dim rc As String, lp As Integer, MessageText As Integer
+        Dim rc As String, lp As Integer, RetVal As Integer
 
         Dim cls As UpDateFile
         cls = New UpDateFile
         ' 1 means failure. Each group sets it back to 1 and only a group that finishes copy and
         ' execute sets it to 0, so every error exit returns it as 1.
-        MessageText = 1
+        RetVal = 1
         cls.Execute_Update_Log = ""
         Execute_Update_Log = ""
 
-        Dim Em_Retry As Integer = 5
-        Dim em_break As Integer
-        Dim exg As System.Exception
-        Dim emTx As String
+        Dim LoadRetry As Integer = 5
+        Dim LoadFlag As Integer
         ' Only an exception thrown out of XMLInputX causes a retry. Return codes 1 and 2 leave the
         ' loop at once.
         Do
             Try
                 ret = XMLInputX(cls, FileName)
-                em_break = 1
-            Catch exg
-                em_break = 0
+                LoadFlag = 1
+            Catch ex As Exception
+                LoadFlag = 0
             End Try
-            If em_break = 0 Then
-                WriteLog(LogNum, "アップデート設定ファイルの読込みに失敗しました。Retry=" & Em_Retry.ToString)
+            If LoadFlag = 0 Then
+                WriteLog(LogNum, "アップデート設定ファイルの読込みに失敗しました。Retry=" & LoadRetry.ToString)
                 GC.Collect()
             End If
             ' Counts down on every pass, whether the read succeeded or not. Values 5 through 0
             ' allow at most six attempts.
-            Em_Retry -= 1
+            LoadRetry -= 1
 
             ' After the sixth failure ret is forced to 0, so processing goes on with cls as it was
             ' constructed.
-            If Em_Retry < 0 Then
+            If LoadRetry < 0 Then
                 ret = 0
-                em_break = 1
+                LoadFlag = 1
                 WriteLog(LogNum, "アップデート設定ファイルの読込みに失敗しました。処理を続行します")
             End If
-        Loop While (em_break = 0)
+        Loop While (LoadFlag = 0)
 
 
         Select Case ret
@@ -59,11 +57,11 @@ Public Class ModuleUpDate
                 ' Callers read Execute_Update_Log from this object, so every exit copies the log
                 ' out of cls first.
                 Execute_Update_Log = cls.Execute_Update_Log
-                Execute_UpDate = MessageText
+                Execute_UpDate = RetVal
             Case 2
                 cls.WriteLog_EU("XML複合化に失敗しました。XMLの内容を確認して下さい:" & FileName)
                 Execute_Update_Log = cls.Execute_Update_Log
-                Execute_UpDate = MessageText
+                Execute_UpDate = RetVal
             Case 0
 
                 WriteLog(LogNum, "XML読み取り成功")
@@ -83,12 +81,12 @@ Public Class ModuleUpDate
                 'パスパラメータを展開
                 cls.ExpandPathParams()
 
-                Dim aa As Integer
+                Dim GroupNo As Integer
                 ' Groups run in ascending order, and GetMaxGroupNum itself is included. The first
                 ' failing group ends the update, and earlier groups are not undone.
-                For aa = 0 To cls.GetMaxGroupNum()
-                    cls.NowGroup = aa
-                    MessageText = 1
+                For GroupNo = 0 To cls.GetMaxGroupNum()
+                    cls.NowGroup = GroupNo
+                    RetVal = 1
 
                     WriteLog(LogNum, "プロセス削除スタート")
 
@@ -98,7 +96,7 @@ Public Class ModuleUpDate
                     ret = cls.DestroyApp()
                     If ret <> 0 Then
 
-                        rc = "[" & aa & "]終了出来ないプロセスが" & cls.ActiveProcess & "つあります" & vbCrLf
+                        rc = "[" & GroupNo & "]終了出来ないプロセスが" & cls.ActiveProcess & "つあります" & vbCrLf
 
 
                         ' ChangeFilesIndex is the last valid index, so the bound is inclusive.
@@ -110,21 +108,21 @@ Public Class ModuleUpDate
 
                         cls.WriteLog_EU(rc)
                         Execute_Update_Log = cls.Execute_Update_Log
-                        Execute_UpDate = MessageText
+                        Execute_UpDate = RetVal
                         Exit Function
                     End If
                     '出来なかったら中止
 
                     'アップデートフォルダの場所を特定
                     If cls.FoundPathIndex <> 0 Then
-                        rc = "[" & aa & "]該当モジュールを" & cls.FoundPathIndex + 1 & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
+                        rc = "[" & GroupNo & "]該当モジュールを" & cls.FoundPathIndex + 1 & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
                         For lp = 0 To cls.FoundPathIndex
 
                             rc = rc & "[" & lp & "]" & cls.FoundPath(lp) & vbCrLf
                         Next
                         cls.WriteLog_EU(rc)
                         Execute_Update_Log = cls.Execute_Update_Log
-                        Execute_UpDate = MessageText
+                        Execute_UpDate = RetVal
                         Exit Function
                     End If
 
@@ -136,7 +134,7 @@ Public Class ModuleUpDate
                     ' folder and copy.
                     If ret <> 0 Then
 
-                        rc = "[" & aa & "]削除出来ないファイル、フォルダがあります" & vbCrLf
+                        rc = "[" & GroupNo & "]削除出来ないファイル、フォルダがあります" & vbCrLf
                         For lp = 0 To cls.ChangeFilesIndex
                             Select Case cls.ChangeFiles(lp).CopyStatus
                                 Case UpDateFile.CopyStatusEnum.StatusFileDeleteError
@@ -181,10 +179,10 @@ Public Class ModuleUpDate
                                 rc = rc & vbCrLf
                             End If
                         Next
-                        cls.WriteLog_EU("[" & aa & "]コピーが失敗しました" & vbCrLf & rc)
+                        cls.WriteLog_EU("[" & GroupNo & "]コピーが失敗しました" & vbCrLf & rc)
 
                         Execute_Update_Log = cls.Execute_Update_Log
-                        Execute_UpDate = MessageText
+                        Execute_UpDate = RetVal
                         Exit Function
                     End If
                     WriteLog(LogNum, "ファイル実行スタート")
@@ -199,14 +197,14 @@ Public Class ModuleUpDate
                             End If
                         Next
 
-                        cls.WriteLog_EU("[" & aa & "]ファイルの実行が失敗しました" & vbCrLf & rc)
+                        cls.WriteLog_EU("[" & GroupNo & "]ファイルの実行が失敗しました" & vbCrLf & rc)
 
                         Execute_Update_Log = cls.Execute_Update_Log
-                        Execute_UpDate = MessageText
+                        Execute_UpDate = RetVal
                         Exit Function
                     End If
 
-                    MessageText = 0
+                    RetVal = 0
                     ' These are copied after every group, so the caller sees the values from the
                     ' last group that completed. Both start empty.
                     MySelfUpdatePath = cls.MySelfUpdatePath
@@ -215,11 +213,11 @@ Public Class ModuleUpDate
 
                 Next
                 Execute_Update_Log = cls.Execute_Update_Log
-                Execute_UpDate = MessageText
+                Execute_UpDate = RetVal
             Case Else
                 cls.WriteLog_EU("XML読込みに失敗しました。:" & FileName)
                 Execute_Update_Log = cls.Execute_Update_Log
-                Execute_UpDate = MessageText
+                Execute_UpDate = RetVal
         End Select
     End Function
 
@@ -229,10 +227,10 @@ Public Class ModuleUpDate
     ''' </summary>
     Public Function XMLOutPutX(ByVal cls As UpDateFile, ByVal FileName As String)
 
-        Dim dst As New XmlSerializer(GetType(UpDateFile))
+        Dim serializer As New XmlSerializer(GetType(UpDateFile))
         Dim fs As New FileStream(FileName, FileMode.Create)
 
-        dst.Serialize(fs, cls)
+        serializer.Serialize(fs, cls)
 
         fs.Close()
 
@@ -247,32 +245,32 @@ Public Class ModuleUpDate
     Public Function XMLInputX(ByRef cls As UpDateFile, ByVal FileName As String) As Integer
 
 
-        Dim dst As New XmlSerializer(GetType(UpDateFile))
-        Dim Errorx As New Integer
-        Dim reade As FileStream
-        Errorx = 0
+        Dim serializer As New XmlSerializer(GetType(UpDateFile))
+        Dim ErrCode As Integer
+        Dim fs As FileStream
+        ErrCode = 0
 
         Try
-            reade = New FileStream(FileName, FileMode.Open, FileAccess.Read)
+            fs = New FileStream(FileName, FileMode.Open, FileAccess.Read)
         Catch ex As Exception
-            Errorx = 1 'XML読込みに失敗した
+            ErrCode = 1 'XML読込みに失敗した
 
-            XMLInputX = Errorx
+            XMLInputX = ErrCode
             Exit Function
         End Try
 
 
         Try
-            cls = dst.Deserialize(reade)
+            cls = serializer.Deserialize(fs)
         Catch ex As Exception
-            Errorx = 2 'XML複合化に失敗した
+            ErrCode = 2 'XML複合化に失敗した
         End Try
 
         ' Runs after both success and deserialization failure, so the stream is closed on either
         ' path.
-        reade.Close()
+        fs.Close()
 
-        XMLInputX = Errorx
+        XMLInputX = ErrCode
 
     End Function
 

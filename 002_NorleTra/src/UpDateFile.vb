@@ -636,8 +636,8 @@ Public Class UpDateFile
         Dim ub As Integer
         ub = ChangeFilesIndex
         Dim fn As String
-        Dim fh As String
-        Dim gh As String
+        Dim SrcFile As String
+        Dim DstFile As String
         Dim Cmd As String
         Dim CopyType As Integer
 
@@ -662,15 +662,15 @@ Public Class UpDateFile
                     ChangeFiles(i).SourcePath = AdjustPath(ChangeFiles(i).SourcePath)
                     ChangeFiles(i).ModulePath = AdjustPath(ChangeFiles(i).ModulePath)
 
-                    fh = BPath + ChangeFiles(i).SourcePath + ChangeFiles(i).ModuleName
-                    gh = ChangeFiles(i).ModulePath + ChangeFiles(i).ModuleName
-                    fn = fn + fh + "->" + gh + vbCrLf
-                    If CheckFileExist("", fh) = 0 Then
+                    SrcFile = BPath + ChangeFiles(i).SourcePath + ChangeFiles(i).ModuleName
+                    DstFile = ChangeFiles(i).ModulePath + ChangeFiles(i).ModuleName
+                    fn = fn + SrcFile + "->" + DstFile + vbCrLf
+                    If CheckFileExist("", SrcFile) = 0 Then
                         ChangeFiles(i).CopyStatus = 1
                         ret = 1
                     Else
                         If ChangeFiles(i).MD5 <> "" Then
-                            If ChangeFiles(i).MD5 <> GetMD5File(fh) Then
+                            If ChangeFiles(i).MD5 <> GetMD5File(SrcFile) Then
                                 ChangeFiles(i).CopyStatus = 2
                                 ret = 1
                             End If
@@ -697,21 +697,21 @@ Public Class UpDateFile
                             Try
                                 Dim HasReadOnlyAttr As Boolean
                                 HasReadOnlyAttr = False
-                                If IO.File.Exists(gh + ".BAK") Then
+                                If IO.File.Exists(DstFile + ".BAK") Then
                                     '' Readonly属性ファイルの場合解除する
-                                    If (IO.File.GetAttributes(gh + ".BAK") And IO.FileAttributes.ReadOnly) = IO.FileAttributes.ReadOnly Then
-                                        IO.File.SetAttributes(gh + ".BAK", IO.File.GetAttributes(gh + ".BAK") Xor IO.FileAttributes.ReadOnly)
+                                    If (IO.File.GetAttributes(DstFile + ".BAK") And IO.FileAttributes.ReadOnly) = IO.FileAttributes.ReadOnly Then
+                                        IO.File.SetAttributes(DstFile + ".BAK", IO.File.GetAttributes(DstFile + ".BAK") Xor IO.FileAttributes.ReadOnly)
                                     End If
                                     '' Hidden属性ファイルの場合解除する
-                                    If (IO.File.GetAttributes(gh + ".BAK") And IO.FileAttributes.Hidden) = IO.FileAttributes.Hidden Then
-                                        IO.File.SetAttributes(gh + ".BAK", IO.File.GetAttributes(gh + ".BAK") Xor IO.FileAttributes.Hidden)
+                                    If (IO.File.GetAttributes(DstFile + ".BAK") And IO.FileAttributes.Hidden) = IO.FileAttributes.Hidden Then
+                                        IO.File.SetAttributes(DstFile + ".BAK", IO.File.GetAttributes(DstFile + ".BAK") Xor IO.FileAttributes.Hidden)
                                         HasReadOnlyAttr = True
                                     End If
                                 End If
 
-                                If IO.File.Exists(gh) Then IO.File.Copy(gh, gh + ".BAK", True)
+                                If IO.File.Exists(DstFile) Then IO.File.Copy(DstFile, DstFile + ".BAK", True)
                                 If (HasReadOnlyAttr <> False) Then
-                                    IO.File.SetAttributes(gh + ".BAK", IO.File.GetAttributes(gh + ".BAK") Or IO.FileAttributes.Hidden)
+                                    IO.File.SetAttributes(DstFile + ".BAK", IO.File.GetAttributes(DstFile + ".BAK") Or IO.FileAttributes.Hidden)
                                 End If
                             Catch ex As Exception
                                 ChangeFiles(i).CopyStatus = 4   ''BACKUP失敗
@@ -724,14 +724,14 @@ Public Class UpDateFile
                         Dim HasReadOnlyAttr2 As Boolean
                         HasReadOnlyAttr2 = False
                         Try
-                            If IO.File.Exists(gh) Then
+                            If IO.File.Exists(DstFile) Then
                                 '' Readonly属性ファイルの場合解除する
-                                If (IO.File.GetAttributes(gh) And IO.FileAttributes.ReadOnly) = IO.FileAttributes.ReadOnly Then
-                                    IO.File.SetAttributes(gh, IO.File.GetAttributes(gh) Xor IO.FileAttributes.ReadOnly)
+                                If (IO.File.GetAttributes(DstFile) And IO.FileAttributes.ReadOnly) = IO.FileAttributes.ReadOnly Then
+                                    IO.File.SetAttributes(DstFile, IO.File.GetAttributes(DstFile) Xor IO.FileAttributes.ReadOnly)
                                 End If
                                 '' Hidden属性ファイルの場合解除する
-                                If (IO.File.GetAttributes(gh) And IO.FileAttributes.Hidden) = IO.FileAttributes.Hidden Then
-                                    IO.File.SetAttributes(gh, IO.File.GetAttributes(gh) Xor IO.FileAttributes.Hidden)
+                                If (IO.File.GetAttributes(DstFile) And IO.FileAttributes.Hidden) = IO.FileAttributes.Hidden Then
+                                    IO.File.SetAttributes(DstFile, IO.File.GetAttributes(DstFile) Xor IO.FileAttributes.Hidden)
                                     HasReadOnlyAttr2 = True
                                 End If
                             End If
@@ -740,9 +740,9 @@ Public Class UpDateFile
                             ret = 1
                         End Try
                         Try
-                            IO.File.Copy(fh, gh, True)
+                            IO.File.Copy(SrcFile, DstFile, True)
                             If (HasReadOnlyAttr2 <> False) Then
-                                IO.File.SetAttributes(gh, IO.File.GetAttributes(gh) Or IO.FileAttributes.Hidden)
+                                IO.File.SetAttributes(DstFile, IO.File.GetAttributes(DstFile) Or IO.FileAttributes.Hidden)
                             End If
                         Catch ex As Exception
                             ChangeFiles(i).CopyStatus = 4   ''BACKUP失敗
@@ -751,7 +751,7 @@ Public Class UpDateFile
 
                         '移動元ファイル削除（コピーに失敗したら残す）
                         Try
-                            If ChangeFiles(i).CopyStatus = 0 Then IO.File.Delete(fh)
+                            If ChangeFiles(i).CopyStatus = 0 Then IO.File.Delete(SrcFile)
                         Catch ex As Exception
                         End Try
                     End If

@@ -60,9 +60,7 @@ Module klib
     ''' throw.
     ''' </summary>
     Function StrZToStr(ByRef s As String) As String
-        Dim Tmp As String
-        Tmp = Left(s, Len(s) - 1)
-        StrZToStr = Tmp
+        StrZToStr = Left(s, Len(s) - 1)
     End Function
 
 
@@ -72,12 +70,11 @@ Module klib
     ''' </summary>
     Function getVersion() As Integer
         Dim osinfo As OSVERSIONINFO
-        Dim i As Short
 
         ' 148 must match the ANSI structure layout or GetVersionExA fails.
         osinfo.dwOSVersionInfoSize = 148
         osinfo.szCSDVersion = Space(128)
-        i = GetVersionExA(osinfo)
+        GetVersionExA(osinfo)
         getVersion = osinfo.dwPlatformId
     End Function
 
@@ -86,11 +83,10 @@ Module klib
     ''' </summary>
     Function getVersion_Ex(ByRef OsExt As Integer) As Integer
         Dim osinfo As OSVERSIONINFO
-        Dim i As Short
 
         osinfo.dwOSVersionInfoSize = 148
         osinfo.szCSDVersion = Space(128)
-        i = GetVersionExA(osinfo)
+        GetVersionExA(osinfo)
         getVersion_Ex = osinfo.dwPlatformId
         OsExt = osinfo.dwMajorVersion
     End Function
@@ -133,10 +129,9 @@ Module klib
 
     Public Function isWinXPUpper() As Integer
         Dim osinfo As OSVERSIONINFO
-        Dim retvalue As Short
         osinfo.dwOSVersionInfoSize = 148
         osinfo.szCSDVersion = Space(128)
-        retvalue = GetVersionExA(osinfo)
+        GetVersionExA(osinfo)
         isWinXPUpper = 0
         If osinfo.dwMajorVersion >= 5 Then
             isWinXPUpper = 1
@@ -257,19 +252,19 @@ Module klib
     '   Return process is running
     Function IsRunning(ByRef Process As String) As Boolean
         Dim p As System.Diagnostics.Process
-        Dim NOKRunning As Boolean = False
+        Dim IsRunningFlag As Boolean = False
         For Each p In System.Diagnostics.Process.GetProcesses()
 
             Try
                 ' Both sides are upper-cased first, so the Binary compare is effectively
                 ' case-insensitive.
                 If InStr(1, UCase(p.ProcessName), UCase(Process), CompareMethod.Binary) > 0 Then
-                    NOKRunning = True
+                    IsRunningFlag = True
                 End If
             Catch ex As Exception
             End Try
         Next p
-        Return NOKRunning
+        Return IsRunningFlag
     End Function
 
     Function IsRunning_old(ByRef Process As String) As Boolean
@@ -312,37 +307,33 @@ Module klib
             Case 2
                 Const ARRAY_SIZE As Integer = 256
                 Const MODULE_SIZE As Integer = 200
-                Const PROCESS_QUERY_INFORMATION As Short = 1024
-                Const PROCESS_VM_READ As Short = 16
 
-                Dim i, j, m, dwSize As Integer
-                Dim l As Integer
+                Dim i, j, hProcess, dwSize As Integer
+                Dim ProcessCount As Integer
                 Dim length As Integer
-                Dim name As Integer
 
                 Dim cbNeeded As Integer
                 Dim szModuleFile As String
-                Dim process_array(MODULE_SIZE) As Integer
+                Dim ModuleHandles(MODULE_SIZE) As Integer
 
                 cbNeeded = 0
                 dwSize = ARRAY_SIZE * 4
-                Dim module_array(ARRAY_SIZE) As Integer
-                name = EnumProcesses(module_array(1), dwSize, cbNeeded)
-                l = cbNeeded / 4
-                For i = 1 To l
-                    m = OpenProcess(PROCESS_QUERY_INFORMATION + PROCESS_VM_READ, 0, module_array(i))
-                    If m Then
-                        name = EnumProcessModules(m, process_array(1), MODULE_SIZE, j)
-                        If name Then
+                Dim ProcessIds(ARRAY_SIZE) As Integer
+                r = EnumProcesses(ProcessIds(1), dwSize, cbNeeded)
+                ProcessCount = cbNeeded / 4
+                For i = 1 To ProcessCount
+                    hProcess = OpenProcess(PROCESS_QUERY_INFORMATION + PROCESS_VM_READ, 0, ProcessIds(i))
+                    If hProcess Then
+                        r = EnumProcessModules(hProcess, ModuleHandles(1), MODULE_SIZE, j)
+                        If r Then
                             szModuleFile = Space(MAX_PATH)
-                            name = MAX_PATH
-                            length = GetModuleFileNameExA(m, process_array(1), szModuleFile, name)
+                            length = GetModuleFileNameExA(hProcess, ModuleHandles(1), szModuleFile, MAX_PATH)
                             If InStr(1, UCase(Left(szModuleFile, length)), UCase(Process), CompareMethod.Binary) > 0 Then
                                 IsRunningFlag = True
                             End If
                         End If
                     End If
-                    name = CloseHandle(m)
+                    r = CloseHandle(hProcess)
                 Next
         End Select
         Return IsRunningFlag

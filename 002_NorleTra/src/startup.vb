@@ -44,37 +44,37 @@ Module startup
     ''' </summary>
     Private Sub Rename_UninstallName()
         Dim err As Integer
-        Dim Msg As String
+        Dim UninstallKey As String
         Dim adname As String
-        Dim os4name As String
+        Dim AgentName As String
 
-        os4name = "パソコン警備隊 エージェント"
+        AgentName = "パソコン警備隊 エージェント"
 
         ' アンインストール名の変更１
         err = 0
-        Msg = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\パソコン警備隊 -Ver2.1"
+        UninstallKey = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\パソコン警備隊 -Ver2.1"
         Try
-            RegistryWrap.ReadRegistry(Registry.LocalMachine, Msg, "DisplayName", adname)
+            RegistryWrap.ReadRegistry(Registry.LocalMachine, UninstallKey, "DisplayName", adname)
         Catch excpt As Exception
             err = 1
         End Try
         If err = 0 And adname <> "" Then
             Try
-                RegistryWrap.WriteRegistry(Registry.LocalMachine, Msg, "DisplayName", os4name)
+                RegistryWrap.WriteRegistry(Registry.LocalMachine, UninstallKey, "DisplayName", AgentName)
             Catch excpt As Exception
             End Try
         End If
         ' アンインストール名の変更２
         err = 0
-        Msg = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\パソコン警備隊 -Ver2.2"
+        UninstallKey = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\パソコン警備隊 -Ver2.2"
         Try
-            RegistryWrap.ReadRegistry(Registry.LocalMachine, Msg, "DisplayName", adname)
+            RegistryWrap.ReadRegistry(Registry.LocalMachine, UninstallKey, "DisplayName", adname)
         Catch excpt As Exception
             err = 1
         End Try
         If err = 0 And adname <> "" Then
             Try
-                RegistryWrap.WriteRegistry(Registry.LocalMachine, Msg, "DisplayName", os4name)
+                RegistryWrap.WriteRegistry(Registry.LocalMachine, UninstallKey, "DisplayName", AgentName)
             Catch excpt As Exception
             End Try
         End If
@@ -385,12 +385,11 @@ Module startup
                 End If
 
             Else
-                Dim Sysinfo_NG As Integer
+                Dim UpdateSucceeded As Integer
 
-                ' Despite its name, a value of 1 means the update succeeded and SUCCESS is
-                ' reported. Every jump to End_Of_Control before success leaves it at 0, so FAILED
-                ' is sent.
-                Sysinfo_NG = 0
+                ' 1 means the update succeeded and SUCCESS is reported. Every jump to End_Of_Control
+                ' before success leaves it at 0, so FAILED is sent.
+                UpdateSucceeded = 0
                 LogManagement.WriteLog(LogNum, "AutoUpdateモジュール起動")
 
                 Setting.PgDousaMode = 3
@@ -513,7 +512,7 @@ Module startup
 
                                 LogManagement.WriteLog(LogNum, "SYTAREXPkUSA.exeを起動します")
                                 Shell("""" & GetAppPath() & "\SYTAREXPkUSA.exe""", vbMinimizedFocus)
-                                Sysinfo_NG = 1
+                                UpdateSucceeded = 1
                             Else
                                 LogManagement.WriteLog(LogNum, "設定ファイルがありません " & UpdateFolder & "AgUd2.XML")
                             End If
@@ -564,7 +563,7 @@ Module startup
                                 RetCode = Setting.SetReg(Version)
                                 Call WriteErrLogSR(RetCode)
                                 If RetCode = 0 Then
-                                    Sysinfo_NG = 1
+                                    UpdateSucceeded = 1
                                 End If
                             Else
                                 LogManagement.WriteLog(LogNum, "設定ファイルがありません " & UpdateFolder & "AgUd2.XML")
@@ -588,7 +587,7 @@ Module startup
                                     RetCode = Setting.SetReg(Version)
                                     Call WriteErrLogSR(RetCode)
                                     If RetCode = 0 Then
-                                        Sysinfo_NG = 1
+                                        UpdateSucceeded = 1
                                     End If
                                 Else
                                     LogManagement.WriteLog(LogNum, "設定ファイルがありません " & UpdateFolder & "AgUd2.XML")
@@ -632,19 +631,19 @@ Module startup
                             RetCode = Setting.CleanReg(Version)
                             Call WriteErrLogCR(RetCode)
                             ' As in the Win9x branch, 9 is tolerated here. Other nonzero codes
-                            ' skip the update and leave Sysinfo_NG at 0.
+                            ' skip the update and leave UpdateSucceeded at 0.
                             If RetCode = 0 Or RetCode = 9 Then
                                 If System.IO.File.Exists(UpdateFolder & "AgUd2.XML") Then
                                     UpDateMain(UpdateFolder & "AgUd2.XML")
                                     RetCode = Setting.SetReg(Version)
                                     Call WriteErrLogSR(RetCode)
                                     If RetCode = 0 Then
-                                        Sysinfo_NG = 1
+                                        UpdateSucceeded = 1
                                     End If
                                 Else
                                     LogManagement.WriteLog(LogNum, "設定ファイルがありません " & UpdateFolder & "AgUd2.XML")
                                     ' Without AgUd2.XML the registry and services are still
-                                    ' re-registered, but Sysinfo_NG stays 0, so FAILED is
+                                    ' re-registered, but UpdateSucceeded stays 0, so FAILED is
                                     ' reported.
                                     RetCode = Setting.SetReg(Version)
                                     Call WriteErrLogSR(RetCode)
@@ -686,18 +685,18 @@ End_Of_Control:
 
                 Dim Addon_DIR As String
                 Dim Addon_FILE As String
-                Dim OSVERS As String
+                Dim UpperAppPath As String
                 Dim INSTNOW As Integer
 
                 INSTNOW = 0
                 Addon_DIR = GetAppPath() & "\..\UPDATE\OperationV\"
                 Addon_FILE = "VCR140x86.exe"
-                OSVERS = StrConv(GetAppPath(), VbStrConv.Uppercase)
-                LogManagement.WriteLog(LogNum, OSVERS & "カレントフォルダ")
+                UpperAppPath = StrConv(GetAppPath(), VbStrConv.Uppercase)
+                LogManagement.WriteLog(LogNum, UpperAppPath & "カレントフォルダ")
 
                 ' A copy in the platform's UPDATE folder is preferred, with the program folder as
                 ' fallback. INSTNOW stops the OperationV default from also running.
-                If InStr(OSVERS, "OPERATION832") <> 0 Then
+                If InStr(UpperAppPath, "OPERATION832") <> 0 Then
                     Addon_DIR = GetAppPath() & "\..\UPDATE\Operation832\"
                     Addon_FILE = "VCR140x86.exe"
                     If System.IO.File.Exists(Addon_DIR & Addon_FILE) Then
@@ -720,7 +719,7 @@ End_Of_Control:
                 End If
 
 
-                If InStr(OSVERS, "OPERATION64") <> 0 Then
+                If InStr(UpperAppPath, "OPERATION64") <> 0 Then
                     Addon_DIR = GetAppPath() & "\..\UPDATE\Operation64\"
                     Addon_FILE = "VCR140x64.exe"
 
@@ -783,7 +782,7 @@ End_Of_Control:
                     ' MAC part.
                     sMac = ":MAC=" & sMac & ";"
                 End If
-                If Sysinfo_NG = 1 Then
+                If UpdateSucceeded = 1 Then
                     ' The config file is made read-only again only after a successful update.
                     Attr = System.IO.File.GetAttributes(klib.GetAppPath() & "\PkAgent.Cfg")
                     System.IO.File.SetAttributes(klib.GetAppPath() & "\PkAgent.Cfg", Attr Or System.IO.FileAttributes.ReadOnly)
@@ -949,13 +948,11 @@ End_Of_Control:
 
 
     Private Function CheckWDVer(ByVal SPath As String) As Integer
-        Dim ProName As String
         Dim Ver As Integer
         Dim FileVer As System.Diagnostics.FileVersionInfo
 
         Ver = 0
-        ProName = "LogOnOffMonitor"
-        If IsRunning(ProName) Then
+        If IsRunning("LogOnOffMonitor") Then
             Ver = 200
         End If
         If System.IO.File.Exists(SPath) Then
@@ -1226,7 +1223,7 @@ End_Of_Control:
 
         ' SYTAREXDelCrypt.exeに統合
         Dim Version As Integer
-        Dim Str As String
+        Dim LinkPath As String
         Dim Tm As Integer
         Dim StartMenu As String
 
@@ -1268,7 +1265,7 @@ End_Of_Control:
         Loop
 
         Dim WinVer As Integer
-        Dim SVC_ResUlt As Integer
+        Dim SVC_Result As Integer
         '-----------------------
         '       Cの削除
 
@@ -1323,23 +1320,23 @@ End_Of_Control:
 
                     NowPath = DirName & filename
                     Try
-                        Str = NowPath & "\ｽﾀｰﾄ ﾒﾆｭｰ\ﾌﾟﾛｸﾞﾗﾑ\ｽﾀｰﾄｱｯﾌﾟ\自動暗号ｻｰﾋﾞｽ.lnk"
-                        If System.IO.File.Exists(Str) Then
-                            LogManagement.WriteLog(LogNum, "ファイルを削除します:" & Str)
-                            Kill(Str)
+                        LinkPath = NowPath & "\ｽﾀｰﾄ ﾒﾆｭｰ\ﾌﾟﾛｸﾞﾗﾑ\ｽﾀｰﾄｱｯﾌﾟ\自動暗号ｻｰﾋﾞｽ.lnk"
+                        If System.IO.File.Exists(LinkPath) Then
+                            LogManagement.WriteLog(LogNum, "ファイルを削除します:" & LinkPath)
+                            Kill(LinkPath)
                         End If
                     Catch exp As Exception
-                        LogManagement.WriteLog(LogNum, "ファイルを消せません:" & Str)
+                        LogManagement.WriteLog(LogNum, "ファイルを消せません:" & LinkPath)
                     End Try
 
                     Try
-                        Str = NowPath & "\スタート メニュー\プログラム\スタートアップ\自動暗号ｻｰﾋﾞｽ.lnk"
-                        If System.IO.File.Exists(Str) Then
-                            LogManagement.WriteLog(LogNum, "ファイルを削除します:" & Str)
-                            Kill(Str)
+                        LinkPath = NowPath & "\スタート メニュー\プログラム\スタートアップ\自動暗号ｻｰﾋﾞｽ.lnk"
+                        If System.IO.File.Exists(LinkPath) Then
+                            LogManagement.WriteLog(LogNum, "ファイルを削除します:" & LinkPath)
+                            Kill(LinkPath)
                         End If
                     Catch exp As Exception
-                        LogManagement.WriteLog(LogNum, "ファイルを消せません:" & Str)
+                        LogManagement.WriteLog(LogNum, "ファイルを消せません:" & LinkPath)
                     End Try
                     filename = Dir()
                 Loop
@@ -1347,11 +1344,11 @@ End_Of_Control:
         End If
 
         ' The result is always 1, so this path only ever reports SUCCESS.
-        SVC_ResUlt = 1
+        SVC_Result = 1
 
         LogManagement.WriteLog(LogNum, "サーバへの通知処理")
 
-        If SVC_ResUlt = 1 Then
+        If SVC_Result = 1 Then
             UpDateResult = "SUCCESS"
             ServerConnect()
         Else
@@ -1377,14 +1374,14 @@ End_Of_Control:
     Public Function WriteUnInstallDAT() As Boolean
         ' Any failure, including a missing Data folder, returns False and writes no file.
         On Error GoTo Errline
-        Dim mFLong As Integer
+        Dim FNum As Integer
         Dim Msg As String
 
-        mFLong = FreeFile()
-        FileOpen(mFLong, GetAppPath & "\Data\NowUninstall.DAT", OpenMode.Output)
+        FNum = FreeFile()
+        FileOpen(FNum, GetAppPath & "\Data\NowUninstall.DAT", OpenMode.Output)
         Msg = "UnInstall "
-        Print(mFLong, Msg)
-        FileClose(mFLong)
+        Print(FNum, Msg)
+        FileClose(FNum)
 
         Return True
 
