@@ -88,7 +88,6 @@ Module DiskInfo
     Public Sub LoadDisksInfo_old()
         Dim DriveList As String
         Dim drivepath As String
-        Dim Temp As String
 
         TotalNumDrives = 0
         DriveList = GetDriveString()
@@ -102,8 +101,8 @@ Module DiskInfo
     End Sub
 
     Public Sub GetDiskSpace(ByRef RootPath As [String])
-        Dim BToGB, BToMG, Total, FreeS As Object, RAM As Double
-        Dim result, resulte As Integer
+        Dim Total, FreeS As Object, RAM As Double
+        Dim result As Integer
         Dim DrvType As Integer
         Dim NetPath As String
 
@@ -187,9 +186,8 @@ Module DiskInfo
     End Sub
 
     Public Sub GetDiskSpace_Old(ByRef RootPath As [String])
-        Dim BToGB, BToMG, Total, FreeS As Object, RAM As Double
-        Dim result, resulte As Integer
-        Dim DrvType As Integer
+        Dim Total, FreeS As Object, RAM As Double
+        Dim result As Integer
         Dim InternalShareName, UniversalShareName, RemainingPath As String
 
         'Init local integers to unsigned integers
@@ -298,20 +296,12 @@ Module DiskInfo
     ''' from the connection buffer.
     ''' </summary>
     Private Function Check_NetDrv(ByVal DrvLet As String, ByRef NetPath As String) As Integer
-        Dim Res As Integer
-        Dim LengStr As Integer
-        Dim LengC As String
         Const BUFFERSIZE = 512
         Dim DrvName As String
-        Dim Ind As Integer
         Dim ConnResult As Integer
         Dim ConnDrvName As String
-        Dim NetPathL As String
         DrvName = Mid(DrvLet, 1, 1) & ":"
         Check_NetDrv = 0
-        Dim RetVal As Integer
-        Dim ErrorStr As String
-        Dim ErrorMaj As Integer
 
         ConnDrvName = Space$(1024)
         Try
