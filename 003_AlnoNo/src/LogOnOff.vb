@@ -633,8 +633,7 @@ DoneStartUp:
         Select Case OSVersion.getVersion()
 
             Case 1
-                ' Snapshot flag 2 is TH32CS_SNAPPROCESS, which lists processes only.
-                hSnapShot = ProcessDEF.CreateToolhelp32Snapshot(2, 0)
+                hSnapShot = ProcessDEF.CreateToolhelp32Snapshot(ProcessDEF.TH32CS_SNAPPROCESS, 0)
                 If hSnapShot = 0 Then
                     Return result
                 End If
@@ -667,14 +666,14 @@ DoneStartUp:
                 lpCodeB = (lCodeB / 4)
                 For i = 1 To lpCodeB
                     ''->調べたいプロセスが存在すればメモリに呼び出す
-                    hProcess = ProcessDEF.OpenProcess(&H410, 0, rAry(i))    'PROCESS_QUERY_INFORMATION Or PROCESS_VM_READ
+                    hProcess = ProcessDEF.OpenProcess(ProcessDEF.PROCESS_QUERY_INFORMATION Or ProcessDEF.PROCESS_VM_READ, 0, rAry(i))
 
                     If (hProcess <> 0) Then
                         ' Only the first module, the executable itself, is compared.
                         rk = ProcessDEF.EnumProcessModules(hProcess, lphModule(1), 200, cbNeeded)
                         If (rk <> 0) Then
-                            lpExeName = Space(260)
-                            nSize = 260
+                            lpExeName = Space(ProcessDEF.MAX_PATH)
+                            nSize = ProcessDEF.MAX_PATH
                             rk = ProcessDEF.GetModuleFileNameExA(hProcess, lphModule(1), lpExeName, nSize)
                             ' GetModuleFileNameExA returns the name length, so Left removes the
                             ' space padding.

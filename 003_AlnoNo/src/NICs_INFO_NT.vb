@@ -241,15 +241,15 @@ Public Class NICs_INFO_NT
     'from sent string and returns it
     Private Function TrimNull(ByRef str_array() As Byte) As String
         Dim I As Integer
-        Dim dum As String
+        Dim Text As String
         For I = 0 To str_array.Length() - 1
             If str_array(I) <> 0 Then
-                dum = dum & Chr(str_array(I))
+                Text = Text & Chr(str_array(I))
             Else
                 I = str_array.Length()
             End If
         Next I
-        Return (dum)
+        Return (Text)
     End Function
 
     Public Class LibWrapNT

@@ -506,20 +506,20 @@ Err:
     End Sub
 
     Private Function OldOS() As Boolean
-        Dim V1 As String
+        Dim OSName As String
         Dim t As Short
         Dim pos As Short
         Dim s As String
         s = ""
         Dim a As Byte
-        V1 = UCase(LTrim(RTrim(StrGetOSName())))
+        OSName = UCase(LTrim(RTrim(StrGetOSName())))
 
         ' Only A-Z and 0-9 are kept after upper-casing, so "Windows 95" and "Windows Me" become
         ' "WINDOWS95" and "WINDOWSME".
-        For t = 1 To Len(V1)
-            a = Asc(Mid(V1, t, 1))
+        For t = 1 To Len(OSName)
+            a = Asc(Mid(OSName, t, 1))
             If ((a > 64 And a < 91) Or (a > 47 And a < 58)) Then
-                s = s & Mid(V1, t, 1)
+                s = s & Mid(OSName, t, 1)
             End If
         Next
 

@@ -657,58 +657,58 @@ Public Class WatchDog
 
     Private Function IsRunning(ByRef Process As String) As Boolean
         On Error Resume Next
-        Dim i As Integer, TH As Integer, RetVal As Integer
+        Dim i As Integer, hSnapshot As Integer, RetVal As Integer
         Dim Ret As Boolean, ModuleName As String,
             ExeName As String
-        Dim NR As Integer, PID() As Integer, PIDCnt As Integer
-        Dim MS As Integer, ModuleIs(200) As Integer
-        Dim PS As Integer, hProcess As Integer
+        Dim BufSize As Integer, PID() As Integer, PIDCnt As Integer
+        Dim cbNeeded As Integer, ModuleHandles(200) As Integer
+        Dim Result As Integer, hProcess As Integer
 
         Ret = False
 
         Select Case OSVersion.getVersion()
             Case 1
                 Dim PE As PROCESSENTRY32
-                TH = CreateToolhelp32Snapshot(2, 0)
-                If TH = 0 Then
+                hSnapshot = CreateToolhelp32Snapshot(TH32CS_SNAPPROCESS, 0)
+                If hSnapshot = 0 Then
                     'Can't get handle
                     IsRunning = Ret
                     Exit Function
                 End If
 
                 PE.dwSize = Len(PE)
-                RetVal = Process32First(TH, PE)
+                RetVal = Process32First(hSnapshot, PE)
                 Do While RetVal
                     ExeName = StrZToStr(PE.szExeFile)
                     If InStr(1, UCase(ExeName), UCase(Process)) > 0 Then
                         Ret = True
                     End If
-                    RetVal = Process32Next(TH, PE)
+                    RetVal = Process32Next(hSnapshot, PE)
                 Loop
-                RetVal = CloseHandle(TH)
+                RetVal = CloseHandle(hSnapshot)
 
                 IsRunning = Ret
 
             Case 2
-                NR = 8
+                BufSize = 8
                 PIDCnt = 96
-                Do While NR <= PIDCnt
-                    NR = NR * 2
-                    ReDim PID(CInt(NR / 4))
-                    PS = EnumProcesses(PID(1), NR, PIDCnt)
+                Do While BufSize <= PIDCnt
+                    BufSize = BufSize * 2
+                    ReDim PID(CInt(BufSize / 4))
+                    Result = EnumProcesses(PID(1), BufSize, PIDCnt)
                 Loop
                 'Save how many process
                 PIDCnt = CInt(PIDCnt / 4)
                 For i = 1 To PIDCnt
-                    hProcess = OpenProcess(1040, 0, PID(i))
+                    hProcess = OpenProcess(PROCESS_QUERY_INFORMATION Or PROCESS_VM_READ, 0, PID(i))
                     If hProcess Then
-                        PS = EnumProcessModules(hProcess, ModuleIs(1), 200, MS)
-                        If PS Then
+                        Result = EnumProcessModules(hProcess, ModuleHandles(1), 200, cbNeeded)
+                        If Result Then
                             Dim length As Integer
-                            ModuleName = Space(260)
-                            length = 260
-                            PS = GetModuleFileNameExA(hProcess, ModuleIs(1), ModuleName, length)
-                            If InStr(1, UCase(Left(ModuleName, PS)), UCase(Process)) > 0 Then
+                            ModuleName = Space(MAX_PATH)
+                            length = MAX_PATH
+                            Result = GetModuleFileNameExA(hProcess, ModuleHandles(1), ModuleName, length)
+                            If InStr(1, UCase(Left(ModuleName, Result)), UCase(Process)) > 0 Then
                                 Ret = True
                             End If
 

@@ -113,8 +113,7 @@ Module startup
             ' seconds.
             ElapseSec = System.Math.Abs(DateDiff(DateInterval.Second, Now, EndTickCount))
 
-            MsgBuffer = "DevCtl"
-            If IsRunning(MsgBuffer) = False Then
+            If IsRunning("DevCtl") = False Then
                 LoopFlag = True
                 Call WriteLog(LogNum, "DevCtlの終了確認")
             End If
@@ -141,13 +140,13 @@ Module startup
         Dim Result As Integer
         Dim BufSize As Integer
         Dim BufRsvSize As Integer
-        Dim RtBufSize As Integer
-        Dim hwnd As Integer
-        Dim hModule As Integer
-        Dim PrBuffer(200) As Integer
+        Dim ProcessCount As Integer
+        Dim ProcIdx As Integer
+        Dim hProcess As Integer
+        Dim ModuleHandles(200) As Integer
         Dim ModName As String
         Dim BufLen As Integer
-        Dim ModelHandle As Integer
+        Dim cbNeeded As Integer
 
         Dim SnapShot As Integer
         Dim PrStruct As ProcessDEF.PROCESSENTRY32
@@ -162,7 +161,7 @@ Module startup
 
         Select Case OSVersion.getVersion
             Case 1
-                SnapShot = ProcessDEF.CreateToolhelp32Snapshot(&H2, 0) 'TH32CS_SNAPPROCESS
+                SnapShot = ProcessDEF.CreateToolhelp32Snapshot(ProcessDEF.TH32CS_SNAPPROCESS, 0)
                 If SnapShot = 0 Then
                     Exit Function
                 End If
@@ -198,24 +197,24 @@ Module startup
                     ReDim ProcessList(CInt(BufSize / 4))
                     Result = ProcessDEF.EnumProcesses(ProcessList(1), BufSize, BufRsvSize)
                 Loop
-                RtBufSize = CInt(BufRsvSize / 4)
+                ProcessCount = CInt(BufRsvSize / 4)
 
-                For hwnd = 1 To RtBufSize
-                    hModule = ProcessDEF.OpenProcess(&H410, 0, ProcessList(hwnd)) 'PROCESS_QUERY_INFORMATION Or PROCESS_VM_READ
-                    If hModule <> 0 Then
+                For ProcIdx = 1 To ProcessCount
+                    hProcess = ProcessDEF.OpenProcess(ProcessDEF.PROCESS_QUERY_INFORMATION Or ProcessDEF.PROCESS_VM_READ, 0, ProcessList(ProcIdx))
+                    If hProcess <> 0 Then
                         ' The first module handle is the process executable, so the name below is
                         ' its full path.
-                        Result = ProcessDEF.EnumProcessModules(hModule, PrBuffer(1), 200, ModelHandle)
+                        Result = ProcessDEF.EnumProcessModules(hProcess, ModuleHandles(1), 200, cbNeeded)
                         If Result <> 0 Then
-                            ModName = Space(260)
-                            BufLen = 260
-                            Result = ProcessDEF.GetModuleFileNameExA(hModule, PrBuffer(1), ModName, BufLen)
+                            ModName = Space(ProcessDEF.MAX_PATH)
+                            BufLen = ProcessDEF.MAX_PATH
+                            Result = ProcessDEF.GetModuleFileNameExA(hProcess, ModuleHandles(1), ModName, BufLen)
                             If InStr(1, UCase(Left(ModName, Result)), UCase(Process), vbBinaryCompare) > 0 Then
                                 IsRunning = True
                             End If
                         End If
                     End If
-                    Result = ProcessDEF.CloseHandle(hModule)
+                    Result = ProcessDEF.CloseHandle(hProcess)
                 Next
         End Select
     End Function
