@@ -198,7 +198,6 @@ Public Class UpDateFile
     End Function
     Public Function DecodePathParm(ByVal SoStr As String) As String
         Dim SeqStr As String
-        Dim Chstr As String
         Dim DecStr As String
         Dim idx As Integer
         Dim HitSt As Integer
@@ -253,20 +252,18 @@ Public Class UpDateFile
     End Function
     Private Function InstrEx(ByVal soStr As String, ByVal prmStr As String, ByRef HitSt As Integer, ByRef HitEnd As Integer) As Integer
         Dim HitPos As Integer
-        Dim FoundStr As String
         Dim HitLen As Integer = 0
-        Dim UpZaStr As String
-        Dim SubZaStr As String
+        Dim UpperStr As String
         Dim e As Exception
 
         Try
-            UpZaStr = StrConv(soStr, vbUpperCase)
+            UpperStr = StrConv(soStr, vbUpperCase)
         Catch e
-            UpZaStr = ""
+            UpperStr = ""
         End Try
 
 
-        HitPos = InStr(UpZaStr, prmStr)
+        HitPos = InStr(UpperStr, prmStr)
         If HitPos = 0 Then
             Return 0
         End If
@@ -334,8 +331,6 @@ Public Class UpDateFile
     End Function
     Private Function CheckFileExist(ByVal CheckPath As String, ByVal CheckFile As String) As Integer
         Dim RetStr As String
-        Dim StrD As String
-        Dim BitD As System.IO.FileAttributes
 
         CheckFileExist = 0
         CheckPath = AdjustPath(CheckPath)
@@ -366,16 +361,13 @@ Public Class UpDateFile
         CheckChangeFileStatus = Retc
     End Function
     Private Function CheckWriteStatus(ByVal CPath As String) As Integer
-        Dim stb As System.IO.FileAttributes
 
     End Function
     Public Function DestroyApp() As Integer
         Dim Retc As Integer = 0
         Dim idx As Integer
-        Dim idx4 As Integer
         Dim IsExist As Integer
         Dim processlen As Integer
-        Dim strchk As String
         Dim strname As String
         Dim ModuleName As String
         Dim FileName As String
@@ -446,9 +438,9 @@ Public Class UpDateFile
             str1 = StrConv(ModPath, vbUpperCase)
             str2 = StrConv(ProInfo(idx2).FileName, vbUpperCase)
             If str1 = str2 Then
-                Dim thisdic As Integer = 0
-                Dim idx5 As Integer = 5
-                While thisdic = 0
+                Dim EndFlag As Integer = 0
+                Dim TryCount As Integer = 5
+                While EndFlag = 0
                     Dim myProcesses() As System.Diagnostics.Process
                     Dim MaxArray As Integer
 
@@ -457,16 +449,16 @@ Public Class UpDateFile
                         MaxArray = UBound(myProcesses)
                     Catch Ex As Exception
                         MaxArray = -1
-                        thisdic = 1
+                        EndFlag = 1
                         TerminateApp = 0
 
                     End Try
                     If MaxArray = -1 Then
                         TerminateApp = 0
-                        thisdic = -1
+                        EndFlag = -1
                     Else
                         For idx3 = 0 To MaxArray
-                            If idx5 = 3 Then
+                            If TryCount = 3 Then
                                 myProcesses(idx3).Kill()
                             Else
                                 myProcesses(idx3).CloseMainWindow()
@@ -474,10 +466,10 @@ Public Class UpDateFile
                         Next
                         Thread.Sleep(1000)
                     End If
-                    idx5 -= 1
-                    If idx5 = 0 Then
+                    TryCount -= 1
+                    If TryCount = 0 Then
                         TerminateApp = 1
-                        thisdic = -1
+                        EndFlag = -1
                     End If
                 End While
             End If
