@@ -60,31 +60,31 @@ Module Declaretion
 
     REM 浮動小数点とベースの変換問題
     Public Function HFormat(ByRef num As Object, ByRef dec As Short) As String
-        Dim tSize1 As Object
-        Dim tSize2 As Object
-        Dim tSize3 As Object
-        Dim tSize4 As Object
-        Dim strFile As String
+        Dim kTera As Object
+        Dim kGiga As Object
+        Dim kMega As Object
+        Dim Kbyte As Object
+        Dim ValueTXT As String
 
-        tSize1 = System.Math.Round((num / Tera), dec)
+        kTera = System.Math.Round((num / Tera), dec)
         ' Example: num = 1610612736 and dec = 1 give 1.5, shown as "1.5 GB".
-        tSize2 = System.Math.Round((num / Giga), dec)
-        tSize3 = System.Math.Round((num / Mega), dec)
-        tSize4 = System.Math.Round((num / 1024), dec)
+        kGiga = System.Math.Round((num / Giga), dec)
+        kMega = System.Math.Round((num / Mega), dec)
+        Kbyte = System.Math.Round((num / 1024), dec)
 
         ' Picks the largest unit that num reaches; values below 1024 are shown unscaled as Bytes.
         If num >= Tera Then
-            strFile = LTrim(RTrim(Str(tSize1))) & " TB"
+            ValueTXT = LTrim(RTrim(Str(kTera))) & " TB"
         ElseIf num >= Giga And num < Tera Then
-            strFile = LTrim(RTrim(Str(tSize2))) & " GB"
+            ValueTXT = LTrim(RTrim(Str(kGiga))) & " GB"
         ElseIf num >= Mega And num < Giga Then
-            strFile = LTrim(RTrim(Str(tSize3))) & " MB"
+            ValueTXT = LTrim(RTrim(Str(kMega))) & " MB"
         ElseIf num >= 1024 And num < Mega Then
-            strFile = LTrim(RTrim(Str(tSize4))) & " KB"
+            ValueTXT = LTrim(RTrim(Str(Kbyte))) & " KB"
         ElseIf num < 1024 Then
-            strFile = LTrim(RTrim(Str(num))) & " Bytes"
+            ValueTXT = LTrim(RTrim(Str(num))) & " Bytes"
         End If
-        Return strFile
+        Return ValueTXT
 
     End Function
 

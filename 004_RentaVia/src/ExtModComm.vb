@@ -21,18 +21,18 @@ Public Class ExtModComm
     '戻り値:成功ならば０が返る
     '**************************************************************************
     Public Shared Function SendCommandExtMod(ByVal Cmd As Integer, ByVal Param As Integer) As Integer
-        Dim Hund As IntPtr
+        Dim hWnd As IntPtr
 
-        Hund = SearchExternMod("DevCtl", "持ち出し禁止")
+        hWnd = SearchExternMod("DevCtl", "持ち出し禁止")
 
         ' A zero handle means no window matched, so nothing is sent.
-        If Hund.ToInt32 = 0 Then
+        If hWnd.ToInt32 = 0 Then
             Return -1
         End If
 
         ' SendMessage waits until the target window has handled the message. Its result is
         ' ignored, so 0 is returned whenever a window was found.
-        SendMessage(Hund, &H7743, Cmd, Param)
+        SendMessage(hWnd, &H7743, Cmd, Param)
 
         Return 0
 
@@ -101,12 +101,12 @@ Public Class ExtModComm
     End Function
 
     Public Shared Sub EnumWinMain()
-        Dim hA As EnumerateWindowsCallback
+        Dim Callback As EnumerateWindowsCallback
         ' EnumWindows calls back synchronously, so the delegate only has to live for that call.
-        hA = New EnumerateWindowsCallback(AddressOf EnumerateWindows)
+        Callback = New EnumerateWindowsCallback(AddressOf EnumerateWindows)
 
         '対策:EnumWindowsコールバック関数化と`このモジュール名のフルパスpath＋関数名´を指定+(必要な場合、第２パラメータにlParamを指定すること)
-        EnumWindows(hA, 0)
+        EnumWindows(Callback, 0)
 
     End Sub
 

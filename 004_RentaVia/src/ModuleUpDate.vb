@@ -8,8 +8,8 @@ Public Class ModuleUpDate
     ''' programs. The log text is copied to Execute_Update_Log before every return.
     ''' </summary>
     Public Function Execute_UpDate(ByVal FileName As String, ByVal OpOption As String) As Integer
-        Dim lg As Integer, lg2 As Integer, Errf As Boolean, TmpMsg As String
-        Dim WK3_Int As Integer
+        Dim GroupNo As Integer, lg2 As Integer, TmpMsg As String
+        Dim Ret As Integer
         Dim RetVal As Integer
         Dim RetMax As Integer
         Dim Upd As New RentaVia.UpDateFile
@@ -19,10 +19,10 @@ Public Class ModuleUpDate
         Upd.Execute_Update_Log = ""
         Execute_Update_Log = ""
         'XML読込み
-        WK3_Int = XMLInputX(Upd, FileName)
+        Ret = XMLInputX(Upd, FileName)
         ' XMLInputX returns 0 for success, 1 when the file cannot be opened, and 2 when
         ' deserialization fails.
-        Select Case WK3_Int
+        Select Case Ret
             Case 0 '読み込み成功
             Case 1 '読み込み失敗（ファイル不存在）
                 Upd.WriteLog_EU("XML読込みに失敗しました。ファイルが存在するか確認して下さい:" & FileName)
@@ -52,14 +52,14 @@ Public Class ModuleUpDate
         Upd.ExpandPathParams()
         RetMax = Upd.GetMaxGroupNum '-t対応
         ' The upper bound is inclusive, so GetMaxGroupNum is used as the highest group index.
-        For lg = 0 To RetMax
-            Upd.NowGroup = lg
+        For GroupNo = 0 To RetMax
+            Upd.NowGroup = GroupNo
             RetVal = 1
             'アプリ停止
             Me.WriteLog("プロセス削除スタート")
-            WK3_Int = Upd.DestroyApp()
-            If WK3_Int <> 0 Then
-                TmpMsg = "[" & lg & "]終了出来ないプロセスが" & Upd.ActiveProcess & "つあります" & vbCrLf
+            Ret = Upd.DestroyApp()
+            If Ret <> 0 Then
+                TmpMsg = "[" & GroupNo & "]終了出来ないプロセスが" & Upd.ActiveProcess & "つあります" & vbCrLf
                 For lg2 = 0 To Upd.ChangeFilesIndex
                     ' Modules with TerminateExe = 2 are the ones listed as still running.
                     If Upd.ChangeFiles(lg2).TerminateExe = 2 Then
@@ -74,7 +74,7 @@ Public Class ModuleUpDate
             ' unique. For example, index 1 is reported as 2 folders found.
             If Upd.FoundPathIndex <> 0 Then
                 '２発見された場合
-                TmpMsg = "[" & lg & "]該当モジュールを" & (Upd.FoundPathIndex + 1) & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
+                TmpMsg = "[" & GroupNo & "]該当モジュールを" & (Upd.FoundPathIndex + 1) & "つ発見した為、アップデートフォルダが確定出来ません" & vbCrLf
                 For lg2 = 0 To Upd.FoundPathIndex
                     TmpMsg &= "[" & lg2 & "]" & Upd.FoundPath(lg2) & vbCrLf
                 Next
@@ -86,7 +86,7 @@ Public Class ModuleUpDate
             ' Delete failures are only logged; the group goes on to the copy step.
             If Upd.DeleteUpDateFiles() <> 0 Then
                 'ファイルが残ってる場合、エラーだけ
-                TmpMsg = "[" & lg & "]削除出来ないファイル、フォルダがあります" & vbCrLf
+                TmpMsg = "[" & GroupNo & "]削除出来ないファイル、フォルダがあります" & vbCrLf
                 For lg2 = 0 To Upd.ChangeFilesIndex
                     Select Case Upd.ChangeFiles(lg2).CopyStatus
                         Case ModuleStatus.DeleteError
@@ -125,7 +125,7 @@ Public Class ModuleUpDate
                         TmpMsg &= vbCrLf
                     End If
                 Next
-                Upd.WriteLog_EU("[" & lg & "]コピーが失敗しました" & vbCrLf & TmpMsg)
+                Upd.WriteLog_EU("[" & GroupNo & "]コピーが失敗しました" & vbCrLf & TmpMsg)
                 Execute_Update_Log = Upd.Execute_Update_Log
                 Return RetVal
             End If
@@ -140,7 +140,7 @@ Public Class ModuleUpDate
                         TmpMsg &= Upd.ChangeFiles(lg2).ModuleName & vbCrLf
                     End If
                 Next
-                Upd.WriteLog_EU("[" & lg & "]ファイルの実行が失敗しました" & vbCrLf & TmpMsg)
+                Upd.WriteLog_EU("[" & GroupNo & "]ファイルの実行が失敗しました" & vbCrLf & TmpMsg)
                 Execute_Update_Log = Upd.Execute_Update_Log
                 Return RetVal
             End If

@@ -41,7 +41,7 @@ Public Class TCPIP
         Dim stmWriter As StreamWriter
         Dim stmReader As StreamReader
         Dim stream As StreamReader
-        Dim writee As StreamWriter
+        Dim Writer As StreamWriter
 
         Try
             ' Only sends time out. ReadLine and GetFile block until data arrives or the connection
@@ -53,7 +53,7 @@ Public Class TCPIP
             stmReader = New StreamReader(bTcpClient.GetStream())
             stmWriter = New StreamWriter(bTcpClient.GetStream())
             stream = stmReader
-            writee = stmWriter
+            Writer = stmWriter
             isNotEnd = True
             Do
                 Thread.Sleep(1)
@@ -82,20 +82,20 @@ Public Class TCPIP
                     sdString = (Environment.TickCount \ 1000) & ":"
                     Dim Cbuffer As String = DecodeCharToString(rdString.ToCharArray, rdString.Length)
                     sdString = sdString & Cbuffer & "[" & TransMode & "]"
-                    SendEvent(Cbuffer, sdString, writee)
+                    SendEvent(Cbuffer, sdString, Writer)
                     If Cbuffer = "Bye" Then
                         isNotEnd = False
                     End If
                 End If
                 ' Raised on every pass, including empty lines and the pass that received "Bye".
-                SendEvent("", "ループエンド", writee)
+                SendEvent("", "ループエンド", Writer)
             Loop While isNotEnd
             stmReader.Close()
         Catch ex As Exception
             Call LogManagement.WriteLog(LogNum, "接続エラー" + IPAddress + ":" + Port.ToString + ex.Message & "- Err:" & ex.StackTrace)
         Finally
             bTcpClient.Close()
-            SendEvent("", "監視スレッド終了", writee)
+            SendEvent("", "監視スレッド終了", Writer)
             aThread = Thread.CurrentThread
             ' Aborting the current thread raises ThreadAbortException, so the thread ends here
             ' once the close and final event are done.
@@ -109,10 +109,10 @@ Public Class TCPIP
     ''' whole result "Error", so "a" &amp; vbTab &amp; "b" gives "Error".
     ''' </summary>
     Private Function DecodeCharToString(ByVal Buffer() As Char, ByVal bytesTotal As Object) As String
-        Dim Arr1(bytesTotal - 1) As Byte
+        Dim Bytes(bytesTotal - 1) As Byte
         Dim Index As Short, IBuffer As String
         For Index = 0 To bytesTotal - 1
-            Arr1(Index) = AscW(Buffer(Index)) And &HFF
+            Bytes(Index) = AscW(Buffer(Index)) And &HFF
         Next Index
         IBuffer = ""
         For Index = 0 To bytesTotal - 1
@@ -203,7 +203,7 @@ GetFile_Close:
         Dim rdString As String
         Dim sdString As String
         Dim stream As StreamReader
-        Dim writee As StreamWriter
+        Dim Writer As StreamWriter
 
         Try
             ' If resolving fails, iPadd stays Nothing, so the TcpListener constructor also throws
@@ -234,7 +234,7 @@ GetFile_Close:
             lTcpClient.SendTimeout = SendTImeOut '送信のタイムアウト設定
 
             stream = stmReader
-            writee = stmWriter
+            Writer = stmWriter
             isNotEnd = True
             Do
                 Thread.Sleep(1)
@@ -259,19 +259,19 @@ GetFile_Close:
                     sdString = sdString & Cbuffer & "[" & TransMode & "]"
                     ' Commands from the accepted client go through Receive; Listener only carries
                     ' Connect, errors and EndListener.
-                    SendEvent(Cbuffer, sdString, writee)
+                    SendEvent(Cbuffer, sdString, Writer)
                     If Cbuffer = "Bye" Then
                         isNotEnd = False
                     End If
                 End If
-                SendEvent("", "ループエンド", writee)
+                SendEvent("", "ループエンド", Writer)
             Loop While isNotEnd
             stmReader.Close()
         Catch ex As Exception
 
         Finally
             lTcpClient.Close()
-            SendEvent_Lis("EndListener", "リスナースレッド終了", writee)
+            SendEvent_Lis("EndListener", "リスナースレッド終了", Writer)
             tcplis.Stop()
 
             aThread = Thread.CurrentThread

@@ -907,76 +907,76 @@ System.Reflection.Assembly.GetExecutingAssembly.Location)
 
         Dim hProcess As Integer
         Dim ModuleHandles(200) As Integer
-        Dim BytesReturned As Integer
-        Dim CBB As Integer
+        Dim cbNeeded As Integer
+        Dim BufSize As Integer
         Dim cb As Integer
         Dim bRet As Integer
         Dim ModuleName As String
         Dim hSnapShot As Integer
         Dim pe As ProcessDEF.PROCESSENTRY32
-        Dim ProcessNum As Integer
+        Dim HasEntry As Integer
         Dim ProcessModulName As String
-        Dim RETPRO As Boolean
+        Dim Running As Boolean
         Dim ProcA() As Integer
-        Dim BytesReturnedA As Integer
-        Dim CB_A As Integer
+        Dim ProcessCount As Integer
+        Dim cbProcesses As Integer
         Dim ProcNum As Integer
 
-        RETPRO = False
+        Running = False
 
         Select Case OSVersion.getVersion
             Case 1
-                hSnapShot = ProcessDEF.CreateToolhelp32Snapshot(2, 0)
+                hSnapShot = ProcessDEF.CreateToolhelp32Snapshot(ProcessDEF.TH32CS_SNAPPROCESS, 0)
                 If hSnapShot = 0 Then
-                    Return RETPRO
+                    Return Running
                 End If
                 pe.dwSize = Len(pe)
-                ProcessNum = ProcessDEF.Process32First(hSnapShot, pe)
-                Do While ProcessNum
+                HasEntry = ProcessDEF.Process32First(hSnapShot, pe)
+                Do While HasEntry
                     ProcessModulName = ProcessDEF.StrZToStr(pe.szExeFile)
                     If InStr(1, UCase(ProcessModulName), UCase(Process)) > 0 Then
-                        RETPRO = True
+                        Running = True
                     End If
-                    ProcessNum = ProcessDEF.Process32Next(hSnapShot, pe)
+                    HasEntry = ProcessDEF.Process32Next(hSnapShot, pe)
                 Loop
 
                 ProcessDEF.CloseHandle(hSnapShot)
-                Return RETPRO
+                Return Running
 
 
             Case 2
 
-                CBB = 8
-                CB_A = 96
+                BufSize = 8
+                cbProcesses = 96
 
-                Do While CBB <= CB_A
-                    CBB = CBB * 2
-                    ReDim ProcA(CInt(CBB / 4))
-                    bRet = ProcessDEF.EnumProcesses(ProcA(1), CBB, CB_A)
+                Do While BufSize <= cbProcesses
+                    BufSize = BufSize * 2
+                    ReDim ProcA(CInt(BufSize / 4))
+                    bRet = ProcessDEF.EnumProcesses(ProcA(1), BufSize, cbProcesses)
                 Loop
-                BytesReturnedA = CInt(CB_A / 4)
+                ProcessCount = CInt(cbProcesses / 4)
 
-                For ProcNum = 1 To BytesReturnedA
-                    hProcess = ProcessDEF.OpenProcess(1040, 0, ProcA(ProcNum))
+                For ProcNum = 1 To ProcessCount
+                    hProcess = ProcessDEF.OpenProcess(ProcessDEF.PROCESS_QUERY_INFORMATION Or ProcessDEF.PROCESS_VM_READ, 0, ProcA(ProcNum))
                     If hProcess Then
-                        bRet = ProcessDEF.EnumProcessModules(hProcess, ModuleHandles(1), 200, BytesReturned)
+                        bRet = ProcessDEF.EnumProcessModules(hProcess, ModuleHandles(1), 200, cbNeeded)
                         If bRet Then
-                            ModuleName = Space(260)
-                            cb = 260
+                            ModuleName = Space(ProcessDEF.MAX_PATH)
+                            cb = ProcessDEF.MAX_PATH
                             bRet = ProcessDEF.GetModuleFileNameExA(hProcess, ModuleHandles(1), ModuleName, cb)
                             If InStr(1, UCase(Left(ModuleName, bRet)), UCase(Process)) > 0 Then
-                                RETPRO = True
+                                Running = True
                             End If
                         End If
                     End If
                     bRet = ProcessDEF.CloseHandle(hProcess)
                 Next
                 ' GetModuleFileNameExA (h, lModuls(), strImgPath,1000) Returns File Path
-                Return RETPRO
+                Return Running
 
             Case Else
 
-                Return RETPRO
+                Return Running
 
         End Select
 
