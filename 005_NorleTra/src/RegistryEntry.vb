@@ -41,8 +41,6 @@ Friend Class RegistryEntry
         Dim lKeyValue As Integer
         Dim RetStrLen As Integer
         Dim RetStr As String
-        Dim Ctr As Short
-        Dim TmpVal As String
         r = RegOpenKey(hKey, strPath, lKeyValue)
 
         If r <> 0 Then

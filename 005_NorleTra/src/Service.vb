@@ -179,7 +179,6 @@ Module Service
         ServiceIsRunning = False
 
         Dim ErrTmp As String
-        Dim temp As String
         Dim tmp As Integer
         Dim MessageString As String
 

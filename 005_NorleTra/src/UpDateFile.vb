@@ -197,9 +197,7 @@ Public Class UpDateFile
         Dim lDataStr As String  '変換結果
         Dim lHitEnd As Integer
         Dim lHitSt As Integer
-        Dim lWork As String
         Dim LoopFlag As Integer
-        Dim lOrgStr As String
         Dim lDecodeStr As String
 
         lDecodeStr = SoStr
@@ -419,7 +417,6 @@ Public Class UpDateFile
         '　アプリが動作中ならば、アプリを停止する
         '
         Dim lLoop As Integer
-        Dim lidx As Integer
         Dim lHit As Integer
         Dim lModName As String
         Dim lFileName As String
@@ -483,13 +480,11 @@ Public Class UpDateFile
     Private Function TerminateApp(ByVal ModPath As String) As Integer
         'Return Error Code
         Dim lLoop As Integer
-        Dim lFileNAme As String
         Dim LoopIdx As Integer
         Dim TryNum As Integer
         Dim RetryCount As Integer
         Dim lProcessArray() As System.Diagnostics.Process
         Dim UbdProArray As Integer
-        Dim tRet As Integer
         Dim lNumTotal As Integer
         Dim ProArrayInt As Integer
         '
@@ -558,7 +553,6 @@ Public Class UpDateFile
     '
     Public Function EnumProcess() As Integer
         Dim Myprocess() As System.Diagnostics.Process
-        Dim lRet As Integer
         Dim lUbd As Integer
         Dim lLoop As Integer
         Dim tModName As String
@@ -610,12 +604,10 @@ Public Class UpDateFile
         '
         Dim lErrCD As Integer
         Dim lUbdChangeFiles As Integer
-        Dim loopIdx As Integer
         Dim lModuleName As String
         Dim l As Integer
         Dim lMode As String
         Dim lsCmd As String
-        Dim lGrp As Integer
         lErrCD = 0
         lUbdChangeFiles = ChangeFilesIndex
         lsCmd = ""
@@ -654,7 +646,6 @@ Public Class UpDateFile
         Dim lErrCD As Integer
         Dim lUbdChangeFiles As Integer
         Dim l As Integer
-        Dim loopIdx As Integer
         Dim lModuleName As String
         Dim lSource As String
         Dim lMode As String
