@@ -45,13 +45,13 @@ Public Class ExtModComm
 
     Public Shared Function SearchExternMod(ByVal ModName As String, ByVal WCaption As String) As IntPtr
         Dim result As Integer
-        Dim am As IntPtr
-        Dim h As Integer
+        Dim MainWnd As IntPtr
+        Dim hWnd As Integer
 
         Dim FileName As String
 
         '   第２引数に「プロセスの一覧を提供する」値を指定して呼び出し
-        Dim hProcessSnap As Integer = CreateToolhelp32Snapshot(2, 0)
+        Dim hProcessSnap As Integer = CreateToolhelp32Snapshot(TH32CS_SNAPPROCESS, 0)
 
         If hProcessSnap <> 0 Then
 
@@ -79,13 +79,13 @@ Public Class ExtModComm
                     WriteLog(LogNum, "Hit " & uProcess.szExeFile & " PID=" & uProcess.th32ProcessID.ToString)
                     Try
                         Using hProc As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessById(uProcess.th32ProcessID)
-                            am = hProc.MainWindowHandle
-                            h = am.ToInt32
+                            MainWnd = hProc.MainWindowHandle
+                            hWnd = MainWnd.ToInt32
                         End Using
                     Catch ex As Exception
-                        h = 1234
+                        hWnd = 1234
                     End Try
-                    WriteLog(LogNum, "hWnd=" & h.ToString)
+                    WriteLog(LogNum, "hWnd=" & hWnd.ToString)
 
                 End If
                 'プロセスの場合

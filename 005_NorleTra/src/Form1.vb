@@ -140,7 +140,6 @@ Public Class Form1
         Dim Ret As Integer
         Dim WinVer As Integer
         Dim NtRet As Integer
-        Dim MsgStr As String
         Dim AppPath As String
         Dim ModuleXMLPath As String
         Dim UpDateResult As Integer
@@ -648,23 +647,23 @@ UpDate_End1:
 UpDate_End2:
         Call WriteLog(LogNum, "Unlock update mode")
         Dim UnLockRetryCount As Integer
-        Dim realres As Boolean
+        Dim EndFlag As Boolean
         ' Up to six attempts, 500 ms apart. The count goes 5, 4, 3, 2, 1, 0, and the next failure
         ' makes it -1, which ends the loop whether or not the flag was removed.
         UnLockRetryCount = 5
-        realres = False
+        EndFlag = False
         If File.Exists(GetAppPath() & "\NowUD.flg") Then
-            While realres = False
+            While EndFlag = False
 
                 Try
                     Kill(GetAppPath() & "\NowUD.flg")
-                    realres = True
+                    EndFlag = True
                 Catch ex As Exception
                     Call WriteLog(LogNum, "Failed to unlock update mode" & UnLockRetryCount.ToString())
                     System.Threading.Thread.Sleep(500)
                     UnLockRetryCount = UnLockRetryCount - 1
                     If UnLockRetryCount < 0 Then
-                        realres = True
+                        EndFlag = True
                     End If
                 End Try
             End While
@@ -710,13 +709,11 @@ UpDate_End2:
     Private Function GetKeyMacAddr() As String
         Dim KeyValue() As Byte
         Dim StrAsc As String
-        Dim Len As Integer
+        Dim KeyLen As Integer
         Dim Ret As String
         Dim cnt As Integer
         Dim wKeyValue1() As Byte
-        Dim KeyValue1() As Byte
         Dim ModeFlg As Integer
-        Dim OutByte() As Byte
         Dim str1 As String
         Dim KeyValue2() As Byte
 
@@ -729,7 +726,7 @@ UpDate_End2:
         End Try
 
         Try
-            Len = KeyValue.GetLength(0)
+            KeyLen = KeyValue.GetLength(0)
         Catch ex As Exception
             Ret = ""
             Return Ret
@@ -739,12 +736,12 @@ UpDate_End2:
         Dim cntA As Integer = 0
         Dim cntB As Integer = 0
         Dim cntC As Integer
-        Len = KeyValue.GetLength(0)
-        If Len < 50 Then
+        KeyLen = KeyValue.GetLength(0)
+        If KeyLen < 50 Then
             Return ""
         End If
-        ReDim KeyValue2(Len - 1)
-        ReDim wKeyValue1(Len - 1)
+        ReDim KeyValue2(KeyLen - 1)
+        ReDim wKeyValue1(KeyLen - 1)
         ' Mode 1 is selected when bytes 2 and 5 hold these values. Otherwise ModeFlg keeps its
         ' default of 0.
         If KeyValue(2) = 86 And KeyValue(5) = 77 Then
@@ -753,7 +750,7 @@ UpDate_End2:
 
         Select Case ModeFlg
             Case 0
-                For cntC = 0 To Len - 1
+                For cntC = 0 To KeyLen - 1
                     If ((cntC + 1) Mod 3 = 0) And (cntC < 38) Then
                         Call KeyValue2.SetValue(KeyValue.GetValue(cntC), cnt)
                         cnt += 1
@@ -763,7 +760,7 @@ UpDate_End2:
                     End If
                 Next
             Case 1
-                For cntC = 0 To Len - 1
+                For cntC = 0 To KeyLen - 1
                     If ((cntC + 1) Mod 3 = 0) And (cntC < 51) Then
                         Call KeyValue2.SetValue(KeyValue.GetValue(cntC), cnt)
                         cnt += 1
@@ -783,8 +780,8 @@ UpDate_End2:
         ' from 3 on (3, 5, 7, ...). Mode 1 returns the first 17 characters unchanged.
         If ModeFlg = 0 Then
 
-            Len = Microsoft.VisualBasic.Len(StrAsc) - 1
-            For cnt = 1 To Len
+            KeyLen = Len(StrAsc) - 1
+            For cnt = 1 To KeyLen
                 Ret = Mid(StrAsc, cnt, 1)
                 If Asc(Ret) <> 0 Then
                     If (cnt >= 3) And ((cnt + 1) Mod 2 = 0) Then
@@ -925,7 +922,6 @@ UpDate_End2:
     ''' </summary>
     Private Function UpDateMain(ByVal UpdateXMLName As String) As Integer
         Dim UpdateModule As ModuleUpDate
-        Dim MsgStr As String
         Dim Ret As Integer
 
         UpdateModule = New ModuleUpDate
@@ -956,7 +952,6 @@ UpDate_End2:
         Dim i As Integer
         Dim Param As String
         Dim Buf As String
-        Dim Ary() As String
         Dim Cmd As String
 
 
@@ -1061,7 +1056,6 @@ UpDate_End2:
 
     Private Function CmdDecode_n_Instruct(ByVal sender As Object, ByVal Args As TCPIPEventParam)
         Dim ComStr As String
-        Dim NetReader As StreamReader
         Dim NetWrite As StreamWriter
 
         ComStr = Args.Command
@@ -1090,7 +1084,6 @@ UpDate_End2:
         Dim result As Integer
         Dim AppPath As String
         Dim ModuleXMLPath As String
-        Dim result_wait As Integer
         Dim result_wait_cnt As Integer
         Dim WinVer As Integer
         Dim path As String

@@ -50,24 +50,22 @@ Module klib
     End Function
     Public Function getVersion() As Integer
         Dim osinfo As OSVERSIONINFO
-        Dim retvalue As Short
         ' 148 is the byte size of OSVERSIONINFO as the ANSI call sees it: five 4-byte Integers
         ' (20) plus the 128-byte szCSDVersion. GetVersionExA reads this field before it fills the
         ' structure.
         osinfo.dwOSVersionInfoSize = 148
         ' Fills the fixed-length field so the marshalled buffer has its full 128 characters.
         osinfo.szCSDVersion = Space(128)
-        retvalue = GetVersionExA(osinfo)
+        GetVersionExA(osinfo)
         ' IsRunning_old treats 1 as the 95/98 family and 2 as the 2000/XP/2003 family; any other
         ' value gives False there.
         getVersion = osinfo.dwPlatformId
     End Function
     Public Function getVersion_Ex(ByRef OsExt As Integer) As Integer
         Dim osinfo As OSVERSIONINFO
-        Dim retvalue As Short
         osinfo.dwOSVersionInfoSize = 148
         osinfo.szCSDVersion = Space(128)
-        retvalue = GetVersionExA(osinfo)
+        GetVersionExA(osinfo)
         OsExt = osinfo.dwMajorVersion
         getVersion_Ex = osinfo.dwPlatformId
     End Function
@@ -126,10 +124,10 @@ Module klib
     ''' string comes back empty.
     ''' </summary>
     Public Function AdjustPath(ByVal EntPath As String) As String
-        Dim kmlen As Integer
-        kmlen = Len(EntPath)
-        If kmlen <> 0 Then
-            If Mid(EntPath, kmlen, 1) <> "\" Then EntPath &= "\"
+        Dim PathLen As Integer
+        PathLen = Len(EntPath)
+        If PathLen <> 0 Then
+            If Mid(EntPath, PathLen, 1) <> "\" Then EntPath &= "\"
         End If
         Return EntPath
     End Function
@@ -143,9 +141,9 @@ Module klib
     ''' </summary>
     Public Function IsRunning(ByRef Process As String) As Boolean
         Dim Rtn As Boolean = False
-        For Each waiter As System.Diagnostics.Process In System.Diagnostics.Process.GetProcesses()
+        For Each Proc As System.Diagnostics.Process In System.Diagnostics.Process.GetProcesses()
             Try
-                If InStr(1, UCase(waiter.ProcessName), UCase(Process)) > 0 Then
+                If InStr(1, UCase(Proc.ProcessName), UCase(Process)) > 0 Then
                     Rtn = True
                 End If
             Catch ex As Exception
@@ -156,60 +154,60 @@ Module klib
     End Function
     Public Function IsRunning_old(ByRef Process As String) As Boolean
         On Error Resume Next 'エラーハンドラ･オン
-        Dim KmObjectX, KmObjectY, KmErrPos, KmErrState, KmErrCode As Integer, KmRet As Integer, KmProcessID As Integer
-        Dim KmIsRunning As Boolean = False
-        Dim KmTempStr As String
-        Dim KmObjectIDs(200) As Integer
-        Dim KmActualBytes As Integer, KmRtn As Integer, sBuffer As String, KmSize As Integer
-        Dim KmPE32 As PROCESSENTRY32, KmObjectIDs2() As Integer
+        Dim i, ProcessCount, hObject, HasEntry As Integer, Ret As Integer
+        Dim IsRunningFlag As Boolean = False
+        Dim ExeName As String
+        Dim ModuleHandles(200) As Integer
+        Dim cbReturned As Integer, cbNeeded As Integer, sBuffer As String, BufSize As Integer
+        Dim ProcEntry As PROCESSENTRY32, ProcessIds() As Integer
 
         Select Case getVersion()
             Case 1      '95/98 System
-                KmErrPos = CreateToolhelp32Snapshot(&H2, 0)
-                If KmErrPos = 0 Then
-                    IsRunning_old = KmIsRunning : Exit Function
+                hObject = CreateToolhelp32Snapshot(TH32CS_SNAPPROCESS, 0)
+                If hObject = 0 Then
+                    IsRunning_old = IsRunningFlag : Exit Function
                 End If
 
                 ' dwSize must hold the structure size before Process32First, or the call fails.
-                KmPE32.dwSize = Len(KmPE32) : KmErrCode = Process32First(KmErrPos, KmPE32)
-                Do While KmErrCode
-                    KmTempStr = StrZToStr(KmPE32.szExeFile)
-                    If InStr(1, UCase(KmTempStr), UCase(Process)) > 0 Then KmIsRunning = True
-                    KmErrCode = Process32Next(KmErrPos, KmPE32)
+                ProcEntry.dwSize = Len(ProcEntry) : HasEntry = Process32First(hObject, ProcEntry)
+                Do While HasEntry
+                    ExeName = StrZToStr(ProcEntry.szExeFile)
+                    If InStr(1, UCase(ExeName), UCase(Process)) > 0 Then IsRunningFlag = True
+                    HasEntry = Process32Next(hObject, ProcEntry)
                 Loop
 
-                KmErrPos = CloseHandle(KmErrPos)
-                IsRunning_old = KmIsRunning
+                hObject = CloseHandle(hObject)
+                IsRunning_old = IsRunningFlag
             Case 2      '2000/XP/2003 System
-                KmSize = 8 : KmActualBytes = 96
+                BufSize = 8 : cbReturned = 96
                 Do
                     ' Starts at 16 bytes and doubles the buffer. When the bytes returned are fewer
                     ' than the buffer size, all process IDs fitted.
-                    KmSize = KmSize * 2
-                    ' KmSize / 4 slots from index 1, e.g. 16 bytes gives indexes 0..4 with IDs
+                    BufSize = BufSize * 2
+                    ' BufSize / 4 slots from index 1, e.g. 16 bytes gives indexes 0..4 with IDs
                     ' written to 1..4.
-                    ReDim KmObjectIDs2(KmSize / 4)
-                    KmRet = EnumProcesses(KmObjectIDs2(1), KmSize, KmActualBytes)
-                Loop Until KmActualBytes < KmSize
+                    ReDim ProcessIds(BufSize / 4)
+                    Ret = EnumProcesses(ProcessIds(1), BufSize, cbReturned)
+                Loop Until cbReturned < BufSize
 
                 ' Each ID takes 4 bytes, so 96 bytes returned means 24 processes.
-                KmObjectY = KmActualBytes / 4
-                For KmObjectX = 1 To KmObjectY
-                    KmErrPos = OpenProcess(PROCESS_QUERY_INFORMATION Or PROCESS_VM_READ, 0, KmObjectIDs2(KmObjectX))
-                    If KmErrPos <> 0 Then
+                ProcessCount = cbReturned / 4
+                For i = 1 To ProcessCount
+                    hObject = OpenProcess(PROCESS_QUERY_INFORMATION Or PROCESS_VM_READ, 0, ProcessIds(i))
+                    If hObject <> 0 Then
                         ' Only the first module handle is used, which is the one passed to
                         ' GetModuleFileNameExA.
-                        KmRet = EnumProcessModules(KmErrPos, KmObjectIDs(1), 200, KmRtn)
-                        If KmRet <> 0 Then
-                            sBuffer = Space(260)
-                            KmSize = 260
-                            KmRet = GetModuleFileNameExA(KmErrPos, KmObjectIDs(1), sBuffer, KmSize)
-                            If InStr(1, UCase(Microsoft.VisualBasic.Left(sBuffer, KmRet)), UCase(Process)) > 0 Then KmIsRunning = True
+                        Ret = EnumProcessModules(hObject, ModuleHandles(1), 200, cbNeeded)
+                        If Ret <> 0 Then
+                            sBuffer = Space(MAX_PATH)
+                            BufSize = MAX_PATH
+                            Ret = GetModuleFileNameExA(hObject, ModuleHandles(1), sBuffer, BufSize)
+                            If InStr(1, UCase(Microsoft.VisualBasic.Left(sBuffer, Ret)), UCase(Process)) > 0 Then IsRunningFlag = True
                         End If
                     End If
-                    KmRet = CloseHandle(KmErrPos)
+                    Ret = CloseHandle(hObject)
                 Next
-                IsRunning_old = KmIsRunning
+                IsRunning_old = IsRunningFlag
         End Select
     End Function
 End Module
