@@ -459,7 +459,7 @@ Public Class UpDateFile
         For i As Integer = 0 To ChangeFilesIndex
             If ChangeFiles(i).Group = NowGroup Then
                 If StrConv(ChangeFiles(i).Command, VbStrConv.Uppercase) = "SERVICE" Then
-                    Call Service.SetServiceStatus((ChangeFiles(i).ModuleName), 1)
+                    Call Service.SetServiceStatus((ChangeFiles(i).ModuleName), Service.SERVICE_CONTROL_STOP)
                 End If
             End If
         Next
@@ -793,7 +793,7 @@ Public Class UpDateFile
                     Case 2
                         ' service
                         If StrConv(ChangeFiles(i).Command, VbStrConv.Uppercase) = "SERVICE" Then
-                            If Service.SetServiceStatus((ChangeFiles(i).ModuleName), 16) Then
+                            If Service.SetServiceStatus((ChangeFiles(i).ModuleName), Service.SERVICE_START) Then
 
                             Else
                                 ret = 1
