@@ -400,7 +400,7 @@ Public Class UpDateFile
             If ChangeFiles(idx).Group = NowGroup Then
                 If StrConv(ChangeFiles(idx).Command, vbUpperCase) = "SERVICE" Then
                     ModuleName = ChangeFiles(idx).ModuleName
-                    resultBool = Service.SetServiceStatus(ModuleName, 1)
+                    resultBool = Service.SetServiceStatus(ModuleName, Service.SERVICE_CONTROL_STOP)
                 End If
             End If
         Next
@@ -694,7 +694,7 @@ Public Class UpDateFile
         Dim ExecuteFile As String
         Dim CmdLine As String
         Dim RetExec As Integer = 0
-        Dim thisdic As Integer
+        Dim ExecFailed As Integer
 
         MaxNum = ChangeFilesIndex
         For idx = 0 To MaxNum
@@ -705,16 +705,15 @@ Public Class UpDateFile
                     Case 1
                         ExecuteFile = ChangeFiles(idx).ModulePath + ChangeFiles(idx).ModuleName
                         CmdLine = ChangeFiles(idx).CommandLine
-                        Dim idx5 As Integer = 5
 
-                        thisdic = 0
+                        ExecFailed = 0
                         Try
                             Shell(Chr(34) & ExecuteFile & Chr(34) & " " & Chr(34) & CmdLine & Chr(34), vbMinimizedFocus, False, -1)
                         Catch
-                            thisdic = 1
+                            ExecFailed = 1
                         End Try
                         Thread.Sleep(500)
-                        If thisdic = 1 Then
+                        If ExecFailed = 1 Then
                             RetExec = 1
                             ChangeFiles(idx).Execute = 999
                         End If
@@ -722,13 +721,13 @@ Public Class UpDateFile
                         ExecuteFile = ChangeFiles(idx).ModulePath + ChangeFiles(idx).ModuleName
                         CmdLine = ChangeFiles(idx).CommandLine
 
-                        thisdic = 0
+                        ExecFailed = 0
                         Try
                             Shell(Chr(34) & ExecuteFile & Chr(34) & " " & Chr(34) & CmdLine & Chr(34), vbMinimizedFocus, True, 60000)
                         Catch
-                            thisdic = 1
+                            ExecFailed = 1
                         End Try
-                        If thisdic = 1 Then
+                        If ExecFailed = 1 Then
                             RetExec = 1
                             ChangeFiles(idx).Execute = 999
                         End If
@@ -738,7 +737,7 @@ Public Class UpDateFile
                             Dim ModuleName As String
                             Dim resultBool As Boolean
                             ModuleName = ChangeFiles(idx).ModuleName
-                            resultBool = Service.SetServiceStatus(ModuleName, 16)
+                            resultBool = Service.SetServiceStatus(ModuleName, Service.SERVICE_START)
                             If resultBool = False Then
                                 RetExec = 1
                                 ChangeFiles(idx).Execute = 999
