@@ -454,7 +454,7 @@ Public Class UpDateFile
             If ChangeFiles(lLoop).Group = NowGroup Then
                 If StrConv(ChangeFiles(lLoop).Command, vbUpperCase) = "SERVICE" Then
                     lChk = ChangeFiles(lLoop).ModuleName
-                    lRet = 1 ' Stop
+                    lRet = Service.SERVICE_CONTROL_STOP
                     lRam = Service.SetServiceStatus(lChk, lRet)
                 End If
             End If
@@ -824,7 +824,7 @@ Public Class UpDateFile
                             Dim lchk As String
                             Dim lrom As Boolean
                             lchk = ChangeFiles(loopIdx).ModuleName
-                            lRet = 16 'Start
+                            lRet = Service.SERVICE_START
                             lrom = Service.SetServiceStatus(lchk, lRet)
                             If lrom = False Then
                                 ExecuteUpdateFile = 1
